@@ -1,0 +1,6 @@
+namespace DevExpress.XtraReports.Import {
+	public enum UnrecognizedFunctionBehavior {
+		InsertWarning,
+		Ignore
+	}
+}

@@ -1,0 +1,7 @@
+namespace DevExpress.XtraReports.Design.Wizard
+{
+    interface IReportClassInfoService
+    {
+        string ClassName { get; }
+    }
+}

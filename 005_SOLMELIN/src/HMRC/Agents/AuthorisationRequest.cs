@@ -1,0 +1,10 @@
+namespace SOLMELIN.HMRC.Agents
+{
+    public class authorisationRequest
+    {
+        public byte[] service { get; set; }
+        public string clientIdType { get; set; }
+        public string clientId { get; set; }
+        public string knownFact { get; set; }
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace SOLMELIN.HMRC.VAT
+{
+    public class obligationsResponse
+    {
+        public List<Obligation> obligations { get; set; }
+    }
+}

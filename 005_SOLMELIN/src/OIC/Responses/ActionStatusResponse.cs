@@ -1,0 +1,7 @@
+namespace SOLMELIN.OIC.Responses
+{
+    public class actionStatusResponse
+    {
+        public string ActionStatus { get; set; }
+    }
+}

@@ -1,0 +1,13 @@
+using System;
+using System.Collections.Generic;
+using System.Data.SqlClient;
+using static System.String;
+
+namespace SOLMELIN.beAAPI.Classes
+{
+    public class SendMessageValidationRequest
+    {
+        public List<beA.validation> Validations { get; set; }
+        public string ValidationTokenMSG { get; set; }
+    }
+}
