@@ -19,7 +19,7 @@ namespace SOLMELIN.beA
         public T CallAPI<T>(RestClient client, string endpoint, string bexIdent, string json)
         {
             beAClient _client = new beAClient();
-            return _client.APIExecute<T>(client, Method.POST, endpoint, bexIdent, json);
+            return _client.APIExecute<T>(client, Method.Post, endpoint, bexIdent, json);
         }
 
         //bea_connectivity
@@ -654,7 +654,7 @@ namespace SOLMELIN.beA
                                 else
                                     pKey = Convert.FromBase64String(strDecObjEx);
 
-                                (string, byte[]) recovered = CryptoUtil.DecryptCBC(pKey, cipherText);
+                                (string, byte[]) recovered = CryptoUtil.DecryptCBC(pKey, cipherText, nonce);
                                 xMLdataStr_dec = recovered.Item1;
                                 plainText = recovered.Item2;
 

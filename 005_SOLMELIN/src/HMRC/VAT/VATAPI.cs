@@ -98,7 +98,7 @@ namespace SOLMELIN.HMRC.VAT
 
                 if (returndata.errors != null && returndata.errors.Count > 0)
                 {
-                    foreach (SOLMELIN.HMRC.VAT.Error item in returndata.errors)
+                    foreach (SOLMELIN.HMRC.Error item in returndata.errors)
                     {
                         ret = ret + item.message + " ";
                     }
@@ -210,7 +210,7 @@ namespace SOLMELIN.HMRC.VAT
 
                 if (returndata.errors != null && returndata.errors.Count > 0)
                 {
-                    foreach (SOLMELIN.HMRC.VAT.Error item in returndata.errors)
+                    foreach (SOLMELIN.HMRC.Error item in returndata.errors)
                     {
                         ret = ret + item.message + " ";
                     }
@@ -299,7 +299,7 @@ namespace SOLMELIN.HMRC.VAT
 
                 if (returndata.errors != null && returndata.errors.Count > 0)
                 {
-                    foreach (SOLMELIN.HMRC.VAT.Error item in returndata.errors)
+                    foreach (SOLMELIN.HMRC.Error item in returndata.errors)
                     {
                         ret = ret + item.message + " ";
                     }
@@ -386,7 +386,7 @@ namespace SOLMELIN.HMRC.VAT
 
                 if (returndata.errors != null && returndata.errors.Count > 0)
                 {
-                    foreach (SOLMELIN.HMRC.VAT.Error item in returndata.errors)
+                    foreach (SOLMELIN.HMRC.Error item in returndata.errors)
                     {
                         ret = ret + item.message + " ";
                     }
@@ -477,7 +477,7 @@ namespace SOLMELIN.HMRC.VAT
 
                 if (returndata.errors != null && returndata.errors.Count > 0)
                 {
-                    foreach (SOLMELIN.HMRC.VAT.Error item in returndata.errors)
+                    foreach (SOLMELIN.HMRC.Error item in returndata.errors)
                     {
                         ret = ret + item.message + " ";
                     }
@@ -565,7 +565,7 @@ namespace SOLMELIN.HMRC.VAT
 
                 if (returndata.errors != null && returndata.errors.Count > 0)
                 {
-                    foreach (SOLMELIN.HMRC.VAT.Error item in returndata.errors)
+                    foreach (SOLMELIN.HMRC.Error item in returndata.errors)
                     {
                         ret = ret + item.message + " ";
                     }
@@ -652,7 +652,7 @@ namespace SOLMELIN.HMRC.VAT
 
                 if (returndata.errors != null && returndata.errors.Count > 0)
                 {
-                    foreach (SOLMELIN.HMRC.VAT.Error item in returndata.errors)
+                    foreach (SOLMELIN.HMRC.Error item in returndata.errors)
                     {
                         ret = ret + item.message + " ";
                     }

@@ -12,7 +12,7 @@ namespace SOLMELIN.OIC.Requests
     [DebuggerStepThrough()]
     [XmlInclude(typeof(PersonalInformation))]
     [XmlInclude(typeof(SignatoryDetails))]
-    [XmlInclude(typeof(Accident))]
+    [XmlInclude(typeof(Classes.Accident))]
     [XmlInclude(typeof(Witness))]
     [XmlInclude(typeof(Defendant))]
     [XmlInclude(typeof(OtherVehicle))]
@@ -40,7 +40,7 @@ namespace SOLMELIN.OIC.Requests
         public SignatoryDetails signatoryDetails { get; set; }
 
         [XmlElement("accident")]
-        public Accident accident { get; set; }
+        public Classes.Accident accident { get; set; }
 
         [XmlElement("witness")]
         public List<Witness> witness { get; set; }

@@ -26,7 +26,7 @@ namespace SOLMELIN.OIC.Requests
         public SignatoryDetails signatoryDetails { get; set; }
 
         [XmlElement("accident", IsNullable = true)]
-        public Accident accident { get; set; }
+        public Classes.Accident accident { get; set; }
 
         [XmlElement("witness")]
         public List<Witness> witness { get; set; }

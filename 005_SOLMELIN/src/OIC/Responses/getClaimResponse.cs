@@ -53,7 +53,7 @@ namespace SOLMELIN.OIC.Responses {
     [XmlInclude(typeof(getClaimResponse.DefendantContactDetails))]
     [XmlInclude(typeof(Medical))]
     [XmlInclude(typeof(AddressHomePostCode))]
-    [XmlInclude(typeof(Accident))]
+    [XmlInclude(typeof(Classes.Accident))]
     [XmlInclude(typeof(Witness))]
     [XmlInclude(typeof(MedicalInformation))]
     [XmlInclude(typeof(ExceptionalCircumstances))]
@@ -133,7 +133,7 @@ namespace SOLMELIN.OIC.Responses {
         public SignatoryDetails signatoryDetailsCompensator { get; set; }
 
         [XmlElement("accident")]
-        public Accident accident { get; set; }
+        public Classes.Accident accident { get; set; }
 
         [XmlElement("witness")]
         public List<Witness> witness { get; set; }

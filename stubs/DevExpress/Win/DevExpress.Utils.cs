@@ -1,0 +1,23 @@
+// Stand-in for DevExpress.Utils (DevExpress WinForms): the appearance of a control.
+using System.Drawing;
+using System.Windows.Forms;
+
+namespace DevExpress.Utils
+{
+    public class AppearanceObject
+    {
+        readonly Control owner;
+        Font font;
+        Color backColor;
+        public AppearanceObject(Control owner = null) { this.owner = owner; }
+        public AppearanceOptions Options { get; } = new AppearanceOptions();
+        public Font Font { get => owner?.Font ?? font; set { font = value; Options.UseFont = true; if (owner != null) owner.Font = value; } }
+        public Color BackColor { get => owner?.BackColor ?? backColor; set { backColor = value; Options.UseBackColor = true; if (owner != null) owner.BackColor = value; } }
+    }
+
+    public class AppearanceOptions
+    {
+        public bool UseFont { get; set; }
+        public bool UseBackColor { get; set; }
+    }
+}
