@@ -1,0 +1,69 @@
+using System;
+using System.Data.SqlClient;
+using SOLMELIN;
+using Xunit;
+
+namespace CSharp.Tests.DatabaseTests
+{
+    // SOLMELIN's readers and writers through Mono's SqlClient, the SQL Server stand-in and MariaDB (started by stubs/start.sh).
+    public class DatabaseTests
+    {
+        private static readonly string Conn = Environment.GetEnvironmentVariable("INSIGHT_TEST_CONN") ?? "Server=127.0.0.1;Database=Insight;User ID=insight;Password=insight";
+        // The form InsightBatch builds: packet size 4096, pooling and MARS.
+        private static readonly string MarsConn = "packet size=4096;Trusted_Connection=no;" + Conn + ";Application Name=Insight;Pooling=True;MultipleActiveResultSets=true";
+
+        private static int NewCaseID()
+        {
+            return new Random().Next(1000000, int.MaxValue);
+        }
+
+        [Fact]
+        public void LoadVATRatesReadsCurrentThenPreviousRates()
+        {
+            VATRates rates = new VATRates();
+            rates.LoadVATRates(Conn);
+            Assert.Equal(new[] { 20m, 5m, 17.5m, 5m, 0m }, new[] { rates.Standard, rates.Reduced, rates.StandardOld, rates.ReducedOld, rates.Zero });
+        }
+
+        [Fact]
+        public void AddUpdateReturnsTheNewIDAndReadReturnsWhatWasWrittenOverMars()
+        {
+            ClaimValues written = new ClaimValues { CaseID = NewCaseID(), TransactionDate = new DateTime(2024, 3, 1, 10, 30, 0), Type = "Général damages", ClaimValueUsedForCalcs = 12345.6789m };
+            try
+            {
+                written.AddUpdate(MarsConn, "tester");
+                ClaimValues read = new ClaimValues { CaseID = written.CaseID };
+                read.Read(MarsConn, "tester", true);
+
+                Assert.True(written.ID > 0);
+                Assert.Equal(written.ID, read.ID);
+                Assert.Equal(written.TransactionDate, read.TransactionDate);
+                Assert.Equal(written.Type, read.Type);
+                Assert.Equal(12345.6789m, read.ClaimValueUsedForCalcs);
+                Assert.Equal("tester", read.LastUpdatedUser);
+                Assert.NotNull(read.AddedTime);
+                Assert.Empty(read.ClaimValuesTransactions);
+            }
+            finally
+            {
+                written.Delete(MarsConn);
+            }
+        }
+
+        [Fact]
+        public void ASecondHeaderForTheSameCaseReachesTheCallerAsSqlException()
+        {
+            ClaimValues first = new ClaimValues { CaseID = NewCaseID(), Type = "first" };
+            try
+            {
+                first.AddUpdate(Conn, "tester");
+                SqlException e = Assert.Throws<SqlException>(() => new ClaimValues { CaseID = first.CaseID, Type = "second" }.AddUpdate(Conn, "tester"));
+                Assert.Contains("Duplicate entry", e.Message);
+            }
+            finally
+            {
+                first.Delete(Conn);
+            }
+        }
+    }
+}
