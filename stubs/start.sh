@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts what a run needs: MariaDB with the database loaded from db/, and the SQL Server stand-in (TDS on 127.0.0.1).
+# Starts what a run needs: MariaDB with the database loaded from db/, the SQL Server stand-in (TDS on 127.0.0.1) and the web/mail stand-in.
 # Usage: stubs/start.sh [start|stop|reset]   (reset drops the database and loads it anew from db/)
 set -euo pipefail
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
@@ -12,6 +12,7 @@ up() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 
 stop() {
   if [ -f "$RUN/sqlserver.pid" ]; then kill "$(cat "$RUN/sqlserver.pid")" 2>/dev/null || true; rm -f "$RUN/sqlserver.pid"; fi
+  if [ -f /tmp/webstub.pid ]; then kill "$(cat /tmp/webstub.pid)" 2>/dev/null || true; rm -f /tmp/webstub.pid; fi
   if mariadb-admin --socket="$SOCK" -uroot ping >/dev/null 2>&1; then mariadb-admin --socket="$SOCK" -uroot shutdown; fi
 }
 
@@ -49,7 +50,7 @@ start_sqlserver() {
 
 case "${1:-start}" in
   stop) stop ;;
-  start|reset) start_mariadb; load_db "${1:-start}"; start_sqlserver
+  start|reset) start_mariadb; load_db "${1:-start}"; start_sqlserver; bash "$ROOT/stubs/web-start.sh"
     echo "MariaDB: $SOCK, database $DB; SQL Server stand-in: 127.0.0.1:$TDS_PORT (uid=$DBUSER;pwd=$DBPASS)" ;;
   *) echo "usage: $0 [start|stop|reset]" >&2; exit 2 ;;
 esac
