@@ -112,7 +112,7 @@ Partial Public Module CommonFormsubs
         'Only checks dates assuming they are in UK format
         Dim strDay As String, strMonth As String, strYear As String
         Dim iDay As Integer, iMonth As Integer, iYear As Integer
-        Dim arrDate() As String = ptxtDate.Split("/", "-", " ")
+        Dim arrDate() As String = ptxtDate.Split("/"c, "-"c, " "c)
         If arrDate.Length <> 3 Then
             Return False
         End If

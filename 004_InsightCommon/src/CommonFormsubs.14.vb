@@ -704,7 +704,7 @@ Partial Public Module CommonFormsubs
 
         If Not pRecurrenceInfo Is Nothing Then
             Dim lStorage As SchedulerStorage = New SchedulerStorage
-            Dim lAppointment As Appointment = lStorage.CreateAppointment(AppointmentType.Pattern)
+            Dim lAppointment As DevExpress.XtraScheduler.Appointment = lStorage.CreateAppointment(AppointmentType.Pattern)
 
             lAppointment.RecurrenceInfo.FromXml(pRecurrenceInfo)
 

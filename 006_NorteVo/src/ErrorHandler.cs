@@ -25,7 +25,7 @@ namespace NorteVo
         {
             UnhandledExceptionHandler(ex, pMoreInfo, pDebug, pDisplayErrorBox, pUserId, pApplication, pAppVersion, pCompanyName, pAttachmentFileName, null, 0, false, null, null);
         }
-        public static void UnhandledExceptionHandler( Exception ex, string pMoreInfo, bool pDebug, bool pDisplayErrorBox, string pUserId, string pApplication, string pAppVersion, string pCompanyName, string pAttachmentFileName, string pSMTPServer, int pSMTPServerPort, bool pSMTPServerUseSSL, string pSMTPUserID, string pSMTPPassword)
+        public static void UnhandledExceptionHandler( Exception ex, string pMoreInfo = null, bool pDebug = false, bool pDisplayErrorBox = false, string pUserId = null, string pApplication = null, string pAppVersion = null, string pCompanyName = null, string pAttachmentFileName = null, string pSMTPServer = null, int pSMTPServerPort = 0, bool pSMTPServerUseSSL = false, string pSMTPUserID = null, string pSMTPPassword = null)
         {
             try
             {

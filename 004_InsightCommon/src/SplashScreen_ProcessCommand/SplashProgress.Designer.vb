@@ -23,7 +23,7 @@ Partial Public Class SplashProgress
 
 #Region "Component Designer generated code"
     Private Sub InitializeComponent()
-        Dim resources As New ComponentModel.ComponentResourceManager(GetType(SplashProgress))
+        Dim resources As New System.ComponentModel.ComponentResourceManager(GetType(SplashProgress))
         Me.labelControl1 = New LabelControl()
         Me.pictureEdit1 = New PictureEdit()
         Me.progressBarControl1 = New ProgressBarControl()

@@ -10,7 +10,7 @@ namespace DevExpress.XtraEditors.Repository
     public class RepositoryItem : Component, ISupportInitialize
     {
         Control owner;
-        public Control Owner { get => owner; set { owner = value; Appearance = new AppearanceObject(value); } }
+        internal Control Owner { get => owner; set { owner = value; Appearance = new AppearanceObject(value); } }
         public AppearanceObject Appearance { get; private set; } = new AppearanceObject();
         public void BeginInit() { }
         public void EndInit() { }
@@ -57,9 +57,9 @@ namespace DevExpress.XtraEditors.Repository
             foreach (PropertyDescriptor p in ListBindingHelper.GetListItemProperties(dataSource)) Columns.Add(new LookUpColumnInfo(p.Name));
         }
 
-        public object ValueAt(int index) => Field(List[index], ValueMember);
+        internal object ValueAt(int index) => Field(List[index], ValueMember);
 
-        public int IndexOfValue(object value)
+        internal int IndexOfValue(object value)
         {
             IList list = List;
             for (int i = 0; i < list.Count; i++) if (Equals(Field(list[i], ValueMember), value)) return i;

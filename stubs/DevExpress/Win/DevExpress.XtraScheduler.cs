@@ -26,16 +26,16 @@ namespace DevExpress.XtraScheduler
     public class RecurrenceInfo
     {
         const string DateFormat = "MM/dd/yyyy HH:mm:ss";
-        public Guid Id { get; set; } = Guid.NewGuid();
+        internal Guid Id { get; set; } = Guid.NewGuid();
         public DateTime Start { get; set; } = DateTime.Today;
         public DateTime End { get; set; } = DateTime.MaxValue;
         public RecurrenceType Type { get; set; }
         public int Periodicity { get; set; } = 1;
-        public int DayNumber { get; set; } = 1;
-        public int WeekOfMonth { get; set; }
-        public int WeekDays { get; set; } = 127;
-        public int Month { get; set; } = 1;
-        public int OccurrenceCount { get; set; } = 1;
+        internal int DayNumber { get; set; } = 1;
+        internal int WeekOfMonth { get; set; }
+        internal int WeekDays { get; set; } = 127;
+        internal int Month { get; set; } = 1;
+        internal int OccurrenceCount { get; set; } = 1;
 
         public void FromXml(string xml)
         {
