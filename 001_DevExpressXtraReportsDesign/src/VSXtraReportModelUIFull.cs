@@ -35,7 +35,7 @@ namespace DevExpress.XtraReports.Design {
             var jsonConnectionStorage = serviceProvider.GetService<IJsonConnectionStorageService>();
             var mongoDBConnectionStorage = serviceProvider.GetService<IMongoDBConnectionStorageService>();
 
-            var vscoreWizardClient = new VSXtraReportWizardClient(ConnectionStorageService ?? new DataAccess.Wizard.Native.ConnectionStorageService(), parameterService, solutionTypesProvider, connectionStringsProvider, dbSchemaProvider, syncDbSchemaProvider, null, serviceProvider, OperationMode.Both, dataSourceWizardSettings, null, new DevExpress.DataAccess.Excel.ExcelSchemaProvider(), XRDataSourceType.AllEx, validator, dataDirectoryPatchingService, serviceProvider) {
+            var vscoreWizardClient = new VSXtraReportWizardClient(ConnectionStorageService ?? new DevExpress.DataAccess.Wizard.Native.ConnectionStorageService(), parameterService, solutionTypesProvider, connectionStringsProvider, dbSchemaProvider, syncDbSchemaProvider, null, serviceProvider, OperationMode.Both, dataSourceWizardSettings, null, new DevExpress.DataAccess.Excel.ExcelSchemaProvider(), XRDataSourceType.AllEx, validator, dataDirectoryPatchingService, serviceProvider) {
                 RepositoryItemsProvider = repositoryItemsProvider,
                 Options = options,
                 EFOptions = efOptions,

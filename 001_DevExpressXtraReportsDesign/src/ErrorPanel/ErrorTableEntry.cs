@@ -27,60 +27,60 @@ namespace DevExpress.XtraReports.Design.ErrorPanel {
         public override bool TryGetValue(string keyName, out object content) {
             bool found = true;
             switch(keyName) {
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.Line:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.Line:
                     content = Line;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.Column:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.Column:
                     content = Column;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.DetailsExpander:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.DetailsExpander:
                     content = IsExpandable;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.ErrorCode:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.ErrorCode:
                     content = data.Code;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames2.ErrorCategory:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.ErrorCategory:
                     content = ErrorPanelHelper.GetDisplayName(data.ErrorSource);
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.Text:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.Text:
                     content = data.Message;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.ErrorSource:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.ErrorSource:
                     content = Microsoft.VisualStudio.Shell.TableManager.ErrorSource.Build;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.ErrorSeverity:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.ErrorSeverity:
                     content = ToErrorSeverity(data.ErrorType);
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.TaskCategory:
-                    content = VSTASKCATEGORY.VSTC_TYPECHECK;
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.TaskCategory:
+                    content = VSTASKCATEGORY.CAT_BUILDCOMPILE;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.FullText:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.FullText:
                     content = IsExpandable ? data.Description: null;
                     found = IsExpandable;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.DocumentName:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.DocumentName:
                     content = commonInfo.DocumentName;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.ProjectGuid:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.ProjectGuid:
                     content = commonInfo.ProjectGuid;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.ProjectName:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.ProjectName:
                     content = commonInfo.ProjectName;
                     break;
 #pragma warning disable CS0612 // Type or member is obsolete
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.HelpLink:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.HelpLink:
 #pragma warning restore CS0612 // Type or member is obsolete
                     content = data.GetHelpLink();
                     found = !string.IsNullOrEmpty((string)content);
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames.HelpKeyword:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.HelpKeyword:
                     content = data.Code;
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames2.ErrorCodeToolTip:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.ErrorCodeToolTip:
                     content = data.GetToolTip();
                     found = !string.IsNullOrEmpty((string)content);
                     break;
-                case Microsoft.VisualStudio.Shell.TableControl.StandardTableKeyNames3.BuildTool:
+                case Microsoft.VisualStudio.Shell.TableManager.StandardTableKeyNames.BuildTool:
                     content = "XtraReport Designer";
                     break;
                 default:

@@ -3,7 +3,7 @@ using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using DevExpress.Utils.Extensions;
-using DevExpress.Utils.SafeXml;
+using static DevExpress.Utils.SafeXml;
 using DevExpress.XtraReports.Native;
 using DevExpress.XtraReports.UI;
 using DevExpress.Data.Extensions;

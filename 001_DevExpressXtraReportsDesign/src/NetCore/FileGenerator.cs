@@ -73,7 +73,7 @@ namespace DevExpress.XtraReports.Design.NetCore {
 	internal class FileGeneratorCS : FileGenerator {
 		public FileGeneratorCS(Project project, IServiceProvider serviceProvider, FileGeneratorHelper helper) : base(project, serviceProvider, helper) { }
 		protected override string GenerateNamespace(string repxFilePath) {
-			IProject project = VisualStudioInterop.GetProject(Project);
+			IProject project = DevExpress.VisualStudioInterop.Base.VisualStudioInterop.GetProject(Project);
 			var defaultNamespace = ProjectHelper.GetDefaultNamespace(project);
 			var fullProjectPath = (string)ProjectHelper.GetPropertyValue(project, "FullPath");
 			var dir = Path.GetDirectoryName(repxFilePath);
@@ -82,7 +82,7 @@ namespace DevExpress.XtraReports.Design.NetCore {
 			return result;
 		}
 		protected override string GenerateRepxResourceName(string repxFilePath) {
-			IProject project = VisualStudioInterop.GetProject(Project);
+			IProject project = DevExpress.VisualStudioInterop.Base.VisualStudioInterop.GetProject(Project);
 			var defaultNamespace = ProjectHelper.GetDefaultNamespace(project);
 			var fullProjectPath = (string)ProjectHelper.GetPropertyValue(project, "FullPath");
 			var relativeFilePath = repxFilePath.Substring(string.IsNullOrWhiteSpace(fullProjectPath) ? 0 : fullProjectPath.Length);
@@ -119,7 +119,7 @@ namespace {0}
 			return string.Empty;
 		}
 		protected override string GenerateRepxResourceName(string repxFilePath) {
-			var defaultNamespace = ProjectHelper.GetDefaultNamespace(VisualStudioInterop.GetProject(Project));
+			var defaultNamespace = ProjectHelper.GetDefaultNamespace(DevExpress.VisualStudioInterop.Base.VisualStudioInterop.GetProject(Project));
 			var reportName = Path.GetFileName(repxFilePath);
 			return CombineTypeNames(defaultNamespace, reportName);
 		}

@@ -11,6 +11,7 @@ using DevExpress.DataAccess.Wizard.Views;
 using DevExpress.Entity.ProjectModel;
 using DevExpress.Utils.IoC;
 using DevExpress.Xpo;
+using DevExpress.XtraReports.Wizards;
 using DevExpress.XtraReports.Wizards.Presenters;
 
 namespace DevExpress.XtraReports.Design.Wizard {

@@ -13,6 +13,7 @@ using DevExpress.XtraReports.UI;
 namespace DevExpress.XtraReports.Design.NetCore.CustomControl {
     class UpdateStateRootXmlObject : IRootXmlObject, IExtensionsProvider, IXtraSupportDeserializeCollectionItem {
         private readonly XRControl control;
+        public UpdateStateRootXmlObject(XRControl control) { this.control = control; }
         void IRootXmlObject.PerformAsLoad(Action0 action) {
         }
 

@@ -121,7 +121,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
 			try {
 				var package = pkg ?? GetVSPackage();
 				if(package == null) return;
-				package.ResetDefaults((uint)__PKGRESETFLAGS.PKG_RESET_TOOLBOXITEMS);
+				package.ResetDefaults((uint)__VSPKGRESETFLAGS.PKGRF_TOOLBOXITEMS);
 			} finally {
 				Cursor.Current = oldCursor;
 			}

@@ -38,11 +38,11 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
             var service = designerHost.GetService<IUIService>();
             if (base.DataSource.EntityType == null) {
                 if (service != null)
-                    service.ShowMessage(DataAccess.UI.Localization.DataAccessUILocalizer.GetString(DataAccess.UI.Localization.DataAccessUIStringId.XPObjectSourceDesignerPopulateProperties_MessageNoEntity));
+                    service.ShowMessage(DevExpress.DataAccess.UI.Localization.DataAccessUILocalizer.GetString(DevExpress.DataAccess.UI.Localization.DataAccessUIStringId.XPObjectSourceDesignerPopulateProperties_MessageNoEntity));
                 return;
             }
             if (DataSource.Properties.Count > 0) {
-                if (service != null && service.ShowMessage(DataAccess.UI.Localization.DataAccessUILocalizer.GetString(DataAccess.UI.Localization.DataAccessUIStringId.XPObjectSourceDesignerPopulateProperties_MessageWarning), null, MessageBoxButtons.YesNo) != DialogResult.Yes)
+                if (service != null && service.ShowMessage(DevExpress.DataAccess.UI.Localization.DataAccessUILocalizer.GetString(DevExpress.DataAccess.UI.Localization.DataAccessUIStringId.XPObjectSourceDesignerPopulateProperties_MessageWarning), null, MessageBoxButtons.YesNo) != DialogResult.Yes)
                     return;
             }
             PropertyDescriptor propDescr = TypeDescriptor.GetProperties(typeof(XPObjectSource))["Properties"];

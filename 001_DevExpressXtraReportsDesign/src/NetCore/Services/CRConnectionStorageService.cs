@@ -9,7 +9,7 @@ using DevExpress.DataAccess.Wizard.Services;
 using DevExpress.Utils.Design.NetCore;
 using DevExpress.DataAccess.Design.NetCore;
 using DevExpress.DataAccess.Design;
-using static DevExpress.XtraReports.Design.NetCore.Helpers.ReportProjectHelper;
+using static DevExpress.XtraReports.Design.ReportProjectHelper;
 using DevExpress.VisualStudioInterop.Base.Helpers;
 using static DevExpress.VisualStudioInterop.Base.VisualStudioInterop;
 using EnvDTE;

@@ -388,22 +388,22 @@ namespace DevExpress.XtraReports.Design.NetCore.Services
             ITypeResolutionService resolver = baseResolver;
             if(resolver is ProjectTypeResolutionService) {
                 ProjectTypeResolutionService prj = (ProjectTypeResolutionService)resolver;
-                result = prj.GetType(name, false, ignoreCase, ReferenceType.Application);
+                result = prj.GetType(name, false, ignoreCase, ReferenceType.Normal);
                 if(result != null)
                     return result;
                 result = GetTypeFromGlobalObjects(name, false, ignoreCase);
                 if(result != null)
                     return result;
-                result = prj.GetType(name, false, ignoreCase, ReferenceType.Document);
+                result = prj.GetType(name, false, ignoreCase, ReferenceType.Generated);
                 if(result != null)
                     return result;
                 result = prj.GetType(name, false, ignoreCase, ReferenceType.Project);
                 if(result != null)
                     return result;
-                result = prj.GetType(name, false, ignoreCase, ReferenceType.Referenced);
+                result = prj.GetType(name, false, ignoreCase, ReferenceType.NormalFast);
                 if(result != null)
                     return result;
-                result = prj.GetType(name, false, ignoreCase, ReferenceType.ReferencedResolved);
+                result = prj.GetType(name, false, ignoreCase, ReferenceType.None);
                 if(result != null)
                     return result;
                 if(SearchInCodeModels)

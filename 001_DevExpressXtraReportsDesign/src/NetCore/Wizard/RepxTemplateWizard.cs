@@ -33,7 +33,7 @@ using DevExpress.XtraReports.Design.ReportExtensions;
 using DevExpress.XtraReports.Design.NetCore.Services;
 using System.ComponentModel.Composition.Hosting;
 using DevExpress.DataAccess.Design.NuGet;
-using CrProjectHelper = DevExpress.XtraReports.Design.NetCore.ReportProjectHelper;
+using CrProjectHelper = DevExpress.XtraReports.Design.ReportProjectHelper;
 
 namespace DevExpress.XtraReports.Design.NetCore.Wizard {
     public class RepxTemplateWizard : ReportTemplateWizardBase {

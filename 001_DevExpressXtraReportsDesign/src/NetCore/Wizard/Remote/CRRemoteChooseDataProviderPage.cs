@@ -7,7 +7,7 @@ using DevExpress.Entity.ProjectModel;
 using DevExpress.XtraReports.Design.VSCore;
 
 namespace DevExpress.XtraReports.Design.NetCore.Wizard.Remote {
-    class CRRemoteChooseDataProviderPage<TModel> : DataAccess.Wizard.Presenters.ChooseDataProviderPage<TModel> where TModel : class, IDataSourceModel {
+    class CRRemoteChooseDataProviderPage<TModel> : DevExpress.DataAccess.Wizard.Presenters.ChooseDataProviderPage<TModel> where TModel : class, IDataSourceModel {
         protected ExternalDesignerToolLauncher externalToolLauncher;
         public CRRemoteChooseDataProviderPage(IChooseDataProviderPageView view, IWizardRunnerContext context, IConnectionStorageService connectionStorageService,
             ISolutionTypesProvider solutionTypesProvider, SqlWizardOptions options, IJsonConnectionStorageService jsonConnectionStorageService, ExternalDesignerToolLauncher externalToolLauncher)

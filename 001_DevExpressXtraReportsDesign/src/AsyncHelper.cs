@@ -1,0 +1,4 @@
+namespace DevExpress.XtraReports.Design {
+    static class AsyncHelper {
+    }
+}

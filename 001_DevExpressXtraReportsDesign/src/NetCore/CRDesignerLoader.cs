@@ -1,0 +1,32 @@
+using System.ComponentModel.Design.Serialization;
+using System.IO;
+using DevExpress.XtraReports.Design.NetCore.Services;
+using DevExpress.XtraReports.UI;
+
+namespace DevExpress.XtraReports.Design.NetCore {
+    class CRDesignerLoader : BasicDesignerLoader, IRootClassNameProvider {
+        readonly string repxPath;
+        readonly FileGeneratorHelper helper;
+        public CRDesignerLoader(EnvDTE.Project project, string repxPath) {
+            this.repxPath = repxPath;
+            helper = new FileGeneratorHelper(project, repxPath);
+        }
+        public string ClassName { get { return helper.ReportClassName; } }
+        public string Namespace { get { return null; } }
+        protected override void PerformLoad(IDesignerSerializationManager serializationManager) {
+            XtraReport report;
+            if(File.Exists(repxPath)) {
+                using(var stream = File.OpenRead(repxPath))
+                    report = XtraReport.FromStreamInternal(stream, true, true);
+            } else
+                report = new XtraReport();
+            LoaderHost.Container.Add(report, ClassName);
+            foreach(var control in report.AllControls())
+                LoaderHost.Container.Add(control, control.Name);
+            LoaderHost.AddService(typeof(IRootClassNameProvider), this);
+        }
+        protected override void PerformFlush(IDesignerSerializationManager serializationManager) {
+            (LoaderHost.RootComponent as XtraReport)?.SaveLayoutToXml(repxPath);
+        }
+    }
+}
