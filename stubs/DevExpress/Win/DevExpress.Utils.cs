@@ -1,4 +1,4 @@
-// Stand-in for DevExpress.Utils (DevExpress WinForms): the appearance of a control.
+// Stand-in for DevExpress.Utils (DevExpress WinForms): the appearance of a control, mouse event arguments, shortcuts and options.
 using System.Drawing;
 using System.Windows.Forms;
 
@@ -20,4 +20,21 @@ namespace DevExpress.Utils
         public bool UseFont { get; set; }
         public bool UseBackColor { get; set; }
     }
+
+    public class SerializableAppearanceObject : AppearanceObject { }
+
+    public class DXMouseEventArgs : MouseEventArgs
+    {
+        public DXMouseEventArgs(MouseButtons buttons, int clicks, int x, int y, int delta) : base(buttons, clicks, x, y, delta) { }
+    }
+
+    public class KeyShortcut
+    {
+        public KeyShortcut(Keys key) { Key = key; }
+        public Keys Key { get; }
+    }
+
+    public enum DefaultBoolean { True, False, Default }
+
+    public enum ToolTipAnchor { Default, BoundsCenter, Cursor, Object }
 }

@@ -1,5 +1,6 @@
 // Stand-in for DevExpress.XtraEditors.Repository (DevExpress WinForms): editor settings, applied to the editor that owns them.
 using System.Collections;
+using System.Collections.Generic;
 using System.ComponentModel;
 using System.Windows.Forms;
 using DevExpress.Utils;
@@ -12,14 +13,27 @@ namespace DevExpress.XtraEditors.Repository
         Control owner;
         internal Control Owner { get => owner; set { owner = value; Appearance = new AppearanceObject(value); } }
         public AppearanceObject Appearance { get; private set; } = new AppearanceObject();
+        public string Name { get; set; }
+        public bool AutoHeight { get; set; } = true;
         public void BeginInit() { }
         public void EndInit() { }
     }
 
-    public class RepositoryItemMemoEdit : RepositoryItem
+    public class RepositoryItemTextEdit : RepositoryItem
     {
         bool readOnly;
+        CharacterCasing characterCasing;
         public bool ReadOnly { get => readOnly; set { readOnly = value; if (Owner is TextBox t) t.ReadOnly = value; } }
+        public CharacterCasing CharacterCasing { get => characterCasing; set { characterCasing = value; if (Owner is TextBox t) t.CharacterCasing = value; } }
+    }
+
+    public class RepositoryItemMemoEdit : RepositoryItemTextEdit { }
+
+    public class RepositoryItemButtonEdit : RepositoryItemTextEdit
+    {
+        public List<EditorButton> Buttons { get; } = new List<EditorButton>();
+        public event ButtonPressedEventHandler ButtonClick;
+        internal void RaiseButtonClick(object sender, EditorButton button) => ButtonClick?.Invoke(sender, new ButtonPressedEventArgs(button));
     }
 
     public class RepositoryItemComboBox : RepositoryItem

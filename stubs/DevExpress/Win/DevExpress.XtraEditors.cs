@@ -1,5 +1,6 @@
-// Stand-in for DevExpress.XtraEditors (DevExpress WinForms): the editors as their nearest WinForms controls.
+// Stand-in for DevExpress.XtraEditors (DevExpress WinForms): the editors and panels as their nearest WinForms controls.
 using System;
+using System.ComponentModel;
 using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
@@ -28,6 +29,13 @@ namespace DevExpress.XtraEditors
     {
         public SimpleButton() { Appearance = new AppearanceObject(this); }
         public AppearanceObject Appearance { get; }
+        public object StyleController { get; set; }
+    }
+
+    public class PanelControl : Panel, ISupportInitialize
+    {
+        public void BeginInit() { }
+        public void EndInit() { }
     }
 
     public class CheckEdit : CheckBox { }
@@ -37,12 +45,18 @@ namespace DevExpress.XtraEditors
         public int SelectedIndex { get; set; } = -1;
     }
 
-    public class TextEdit : TextBox { }
+    public class TextEdit : TextBox
+    {
+        public TextEdit() { Properties = new RepositoryItemTextEdit { Owner = this }; }
+        public RepositoryItemTextEdit Properties { get; }
+        public object StyleController { get; set; }
+        public object EditValue { get => Text; set => Text = value?.ToString(); }
+    }
 
     public class MemoEdit : TextEdit
     {
         public MemoEdit() { Multiline = true; Properties = new RepositoryItemMemoEdit { Owner = this }; }
-        public RepositoryItemMemoEdit Properties { get; }
+        public new RepositoryItemMemoEdit Properties { get; }
     }
 
     public class ComboBoxEdit : ComboBox
