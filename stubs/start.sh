@@ -31,7 +31,7 @@ load_db() {
   [ "${1:-}" = reset ] && sql -e "DROP DATABASE IF EXISTS \`$DB\`"
   if [ -z "$(sql -N -e "SHOW DATABASES LIKE '$DB'")" ]; then
     sql -e "CREATE DATABASE \`$DB\`"
-    { echo "SET FOREIGN_KEY_CHECKS=0;"; cat "$ROOT"/db/tables/*.sql; echo "SET FOREIGN_KEY_CHECKS=1;"; cat "$ROOT/db/seed.sql"; } | sql "$DB"
+    { echo "SET FOREIGN_KEY_CHECKS=0;"; cat "$ROOT"/db/tables/*.sql; echo "SET FOREIGN_KEY_CHECKS=1;"; cat "$ROOT/db/seed.sql"; cat "$ROOT"/db/seed/*.sql 2>/dev/null || true; } | sql "$DB"
   fi
   for f in "$ROOT"/db/procedures/*.sql; do sql "$DB" <"$f"; done
   sql -e "CREATE USER IF NOT EXISTS '$DBUSER'@'localhost'; ALTER USER '$DBUSER'@'localhost' IDENTIFIED BY '$DBPASS';

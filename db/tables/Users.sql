@@ -1,4 +1,9 @@
--- Only ID and TempPassword are used here; the users table of uspReadUsers / uspGetUserDetails.
+-- Users of uspReadUsers / uspGetUserDetails; Password is TDES-encrypted, TempPassword a SHA-512 hash.
 CREATE TABLE IF NOT EXISTS Users (
-  ID VARCHAR(50) NOT NULL PRIMARY KEY, TempPassword VARCHAR(128) NULL
+  ID VARCHAR(50) NOT NULL PRIMARY KEY, Surname VARCHAR(50) NULL, Forename VARCHAR(50) NULL, MiddleName VARCHAR(50) NULL, Title VARCHAR(20) NULL,
+  ViewAdjustments CHAR(1) NULL, AddAdjustments CHAR(1) NULL, JobTitle VARCHAR(100) NULL, ChargingRate FLOAT NULL, Password VARCHAR(128) NULL,
+  AccessLevel VARCHAR(10) NULL, Revoked CHAR(1) NOT NULL DEFAULT 'N', EmailAddress VARCHAR(255) NULL, WorkPhone VARCHAR(50) NULL,
+  WorkExtensionNumber VARCHAR(20) NULL, Mobile VARCHAR(50) NULL, Fax VARCHAR(50) NULL, LastUpdatedTime DATETIME NULL, LastUpdatedUser VARCHAR(50) NULL,
+  OwnBranchID INT NULL, LinkedStaffID VARCHAR(50) NULL, AppVersionNumber INT NULL, LastLoginTime DATETIME NULL, UserType VARCHAR(20) NULL,
+  TempPassword VARCHAR(128) NULL, FeeCategoryCode VARCHAR(20) NULL
 );

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data.SqlClient;
 using SOLMELIN;
 using Xunit;
@@ -64,6 +65,29 @@ namespace CSharp.Tests.DatabaseTests
             {
                 first.Delete(Conn);
             }
+        }
+
+        [Fact]
+        public void InjuriesAreSavedInOneTransactionAndAFailureRollsThemAllBack()
+        {
+            int caseID = NewCaseID();
+            CaseInjury injuries = new CaseInjury();
+            injuries.UpdateInjuryDetails(Conn, "tester", caseID, new List<CaseInjury> {
+                new CaseInjury { added = true, InjuryType = "NK", WhipLash = true, InjuryDescription = "Neck" },
+                new CaseInjury { added = true, InjuryType = "BK", Fracture = true, InjuryDescription = "Back" } });
+            List<CaseInjury> saved = injuries.ReadCaseInjury(Conn, caseID);
+            Assert.Equal(new[] { "NK", "BK" }, saved.ConvertAll(i => i.InjuryType));
+            Assert.True(saved[0].WhipLash && saved[1].Fracture);
+
+            saved[0].deleted = true;
+            Assert.Throws<SqlException>(() => injuries.UpdateInjuryDetails(Conn, "tester", caseID, new List<CaseInjury> {
+                saved[0], new CaseInjury { added = true, InjuryType = null, InjuryDescription = "no type" } }));
+            Assert.Equal(2, injuries.ReadCaseInjury(Conn, caseID).Count);
+
+            saved[0].deleted = false;
+            saved[1].deleted = true;
+            injuries.UpdateInjuryDetails(Conn, "tester", caseID, saved);
+            Assert.Equal("NK", Assert.Single(injuries.ReadCaseInjury(Conn, caseID)).InjuryType);
         }
     }
 }
