@@ -1,0 +1,6 @@
+-- One claimed item of a claim pack.
+CREATE TABLE IF NOT EXISTS tblClaimPackDetail (
+  ID INT AUTO_INCREMENT PRIMARY KEY, ClaimPackID INT NOT NULL, ClaimType INT NOT NULL DEFAULT 0, ClaimSubType INT NULL, GroundsForDefence VARCHAR(100) NULL,
+  EvidenceFileName VARCHAR(100) NULL, Comments VARCHAR(500) NULL, GrossValue DECIMAL(19,4) NULL, VATValue DECIMAL(19,4) NULL, NetValue DECIMAL(19,4) NULL,
+  LastUpdatedTime DATETIME NULL, LastUpdatedUser VARCHAR(50) NULL, AddedTime DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP, KEY IX_ClaimPackDetail (ClaimPackID)
+);
