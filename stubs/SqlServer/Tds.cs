@@ -156,7 +156,9 @@ namespace SqlServerStandIn
                 case MySqlDbType.UByte: return new TdsType(0x26, 1);
                 case MySqlDbType.Byte: case MySqlDbType.Int16: case MySqlDbType.Year: return new TdsType(0x26, 2);
                 case MySqlDbType.UInt16: case MySqlDbType.Int24: case MySqlDbType.UInt24: case MySqlDbType.Int32: return new TdsType(0x26, 4);
-                case MySqlDbType.UInt32: case MySqlDbType.Int64: case MySqlDbType.UInt64: return new TdsType(0x26, 8);
+                // COUNT/SUM of ints are int in T-SQL (MariaDB widens them to BIGINT, also through CAST and derived tables): values that fit go as int.
+                case MySqlDbType.UInt32: case MySqlDbType.Int64: case MySqlDbType.UInt64:
+                    return new TdsType(0x26, values.All(v => v == null || v is DBNull || Convert.ToDecimal(v) is >= int.MinValue and <= int.MaxValue) ? 4 : 8);
                 case MySqlDbType.Decimal: case MySqlDbType.NewDecimal:
                     return c.NumericPrecision == 19 && c.NumericScale == 4 ? new TdsType(0x6E, 8)
                         : new TdsType(0x6A, 17, (byte)Math.Min(38, c.NumericPrecision ?? 38), (byte)Math.Min(38, c.NumericScale ?? 0));
