@@ -33,6 +33,8 @@ load_db() {
     sql -e "CREATE DATABASE \`$DB\`"
     { echo "SET FOREIGN_KEY_CHECKS=0;"; cat "$ROOT"/db/tables/*.sql; echo "SET FOREIGN_KEY_CHECKS=1;"; cat "$ROOT/db/seed.sql"; cat "$ROOT"/db/seed/*.sql 2>/dev/null || true; } | sql "$DB"
   fi
+  [ "${1:-}" = reset ] && sql -e "DROP DATABASE IF EXISTS InsightEPOS"
+  if [ -z "$(sql -N -e "SHOW DATABASES LIKE 'InsightEPOS'")" ]; then sql -e "CREATE DATABASE InsightEPOS"; cat "$ROOT"/db/epos/*.sql | sql InsightEPOS; fi
   for f in "$ROOT"/db/procedures/*.sql; do sql "$DB" <"$f"; done
   sql -e "CREATE USER IF NOT EXISTS '$DBUSER'@'localhost'; ALTER USER '$DBUSER'@'localhost' IDENTIFIED BY '$DBPASS';
     GRANT ALL ON *.* TO '$DBUSER'@'localhost';"

@@ -110,7 +110,7 @@ namespace SqlServerStandIn
                 var ps = new List<Param>();
                 while (r.More && r.B[r.Pos] != 0x80 && r.B[r.Pos] != 0xFF && r.B[r.Pos] != 0xFE)
                 {
-                    var p = new Param { Name = r.BVar().TrimStart('@') };
+                    var p = new Param { Name = r.BVar().TrimStart('@').TrimEnd() };
                     p.Out = (r.U8() & 0x01) != 0;
                     p.Type = TdsType.Read(r);
                     p.Value = p.Type.ReadValue(r);
@@ -129,7 +129,7 @@ namespace SqlServerStandIn
 
         void Procedure(string name, List<Param> ps, Wr w)
         {
-            using var cmd = new MySqlCommand(name, db) { CommandType = CommandType.StoredProcedure };
+            using var cmd = new MySqlCommand(name.Contains(' ') ? "`" + name + "`" : name, db) { CommandType = CommandType.StoredProcedure };
             MySqlCommandBuilder.DeriveParameters(cmd);
             MySqlParameter Find(string n) => cmd.Parameters.Cast<MySqlParameter>().FirstOrDefault(x => x.ParameterName.TrimStart('@').Equals(n, StringComparison.OrdinalIgnoreCase));
             foreach (var p in ps)
