@@ -511,8 +511,9 @@ Module InsightBatch
                 If _Payment.Childpayments IsNot Nothing AndAlso _Payment.Childpayments.Count > 0 Then
                     For Each Childpayment In _Payment.Childpayments
                         ' Find returns Nothing when the child's recurring payment created no
-                        ' record in this run. This loop is outside the per-row Try.
+                        ' record in this run; that child is not linked.
                         Dim parentpaymenttoLinkto = ProcessedPayments.Find(Function(p) p.RecurringPaymentID = Childpayment.ID)
+                        If parentpaymenttoLinkto Is Nothing Then Continue For
                         Dim ChildExpense As New Expense
 
                         ' The child's created record gets AddChildExpense with the parent's
@@ -1661,6 +1662,7 @@ Module InsightBatch
 
 
         Catch ex As Exception
+            If ex.Message.StartsWith("SMS credits not available") Then SMSCreditsUnavilableCount += 1
             Console.Out.WriteLine(Now.ToString & " An Error has occurred " & ex.Message)
             Console.Out.WriteLine(ex.Message)
             Console.Out.WriteLine(ex.StackTrace)
@@ -1845,15 +1847,15 @@ Module InsightBatch
 
                         job.Id = Appt.Custom_LinkedID
                         RecurrenceInfo.FromXml(Appt.RecurrenceInfo)
-                        ' Result -9 skips the appointment. Result -1 ends the recurrence now and
-                        ' saves the appointment.
+                        ' Result -9 skips the appointment. Result 0 (no such job) ends the recurrence
+                        ' now and saves the appointment.
                         Dim Result = job.TryLock(gUser.ID)
                         Select Case Result
                             Case Is = -9
                                 Console.Out.WriteLine(Now.ToString & " Job " & job.Id.ToString & " is currently being used by user so ignored")
                                 Continue For
 
-                            Case Is = -1
+                            Case Is = 0
                                 Console.Out.WriteLine(Now.ToString & " Job " & job.Id.ToString & "  is not on the database. Set the " & pAppointmentType & " recurrence end date from " & RecurrenceInfo.End.ToShortDateString & " to " & Date.Now.ToShortDateString)
                                 RecurrenceInfo.End = Date.Now
                                 Appt.RecurrenceInfo = RecurrenceInfo.ToXml

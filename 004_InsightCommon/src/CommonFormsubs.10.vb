@@ -692,7 +692,7 @@ Partial Public Module CommonFormsubs
                 End If
 
                 If Not dr.IsDBNull(11) Then
-                    lJobPayment.BaseValueNet = dr.GetSqlMoney(11).Value
+                    lJobPayment.BaseValueVAT = dr.GetSqlMoney(11).Value
                 End If
 
                 If Not dr.IsDBNull(12) Then

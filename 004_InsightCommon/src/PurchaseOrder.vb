@@ -430,6 +430,7 @@ Public Class PurchaseOrder
             Else
                 If Me.PurchaseOrderDetails IsNot Nothing Then 'Detail records required to be added
                     For Each PODetail In Me.PurchaseOrderDetails
+                        PODetail.HeaderID = Me.ID
                         Me.AddUpdatePurchaseOrderDetail(_SqlConn, PODetail, pUserID)
                     Next
                 End If

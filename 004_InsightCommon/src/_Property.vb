@@ -446,6 +446,7 @@ Public Structure _Property
     lCmd.Parameters.Add("@UserID", SqlDbType.VarChar).Value = pUserID
     Try
       lConn.Open()
+      LockUser = Nothing
       lCmd.CommandText = "Select LockUser FROM dbo.[tblProperty] WHERE ID = @PropertyID"
       Dim lDR As SqlClient.SqlDataReader = lCmd.ExecuteReader
       Do While lDR.Read

@@ -101,7 +101,7 @@ namespace SOLMELIN
                         this.Title = reader.GetString(4);
 
                     if (!reader.IsDBNull(5))
-                        this.Title = reader.GetString(5);
+                        this.Suffix = reader.GetString(5);
 
                     if (!reader.IsDBNull(6))
                         this.Gender = Convert.ToChar(reader.GetString(6));

@@ -230,6 +230,7 @@ namespace SOLMELIN
                     {
                         messAttachment.AttachmentFileName = reader.GetString(3);
                     }
+                    Attachments.Add(messAttachment);
                 }
                 reader.NextResult();
                 // listing recipients
@@ -258,6 +259,7 @@ namespace SOLMELIN
                     {
                         messRec.RecipientType = reader.GetString(4);
                     }
+                    Recipients.Add(messRec);
                 }
                 reader.Close();
             }
