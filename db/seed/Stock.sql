@@ -1,0 +1,23 @@
+-- Car makes and models for the vehicle lists (uspGetCarMakes, uspGetCarModels).
+INSERT IGNORE INTO tblCarModel (Make, Model) VALUES
+  ('Audi', 'A1'), ('Audi', 'A3'), ('Audi', 'A4'), ('Audi', 'Q3'), ('Audi', 'Q5'),
+  ('BMW', '1 Series'), ('BMW', '3 Series'), ('BMW', '5 Series'), ('BMW', 'X1'), ('BMW', 'X3'),
+  ('Citroen', 'Berlingo'), ('Citroen', 'C3'), ('Citroen', 'Dispatch'),
+  ('Fiat', '500'), ('Fiat', 'Doblo'), ('Fiat', 'Ducato'), ('Fiat', 'Panda'),
+  ('Ford', 'Fiesta'), ('Ford', 'Focus'), ('Ford', 'Kuga'), ('Ford', 'Mondeo'), ('Ford', 'Puma'), ('Ford', 'Ranger'), ('Ford', 'Transit'), ('Ford', 'Transit Connect'),
+  ('Honda', 'Civic'), ('Honda', 'CR-V'), ('Honda', 'Jazz'),
+  ('Hyundai', 'i10'), ('Hyundai', 'i20'), ('Hyundai', 'i30'), ('Hyundai', 'Tucson'),
+  ('Kia', 'Ceed'), ('Kia', 'Niro'), ('Kia', 'Picanto'), ('Kia', 'Sportage'),
+  ('Land Rover', 'Defender'), ('Land Rover', 'Discovery'), ('Land Rover', 'Range Rover Evoque'),
+  ('Mercedes-Benz', 'A-Class'), ('Mercedes-Benz', 'C-Class'), ('Mercedes-Benz', 'E-Class'), ('Mercedes-Benz', 'Sprinter'), ('Mercedes-Benz', 'Vito'),
+  ('MINI', 'Cooper'), ('MINI', 'Countryman'),
+  ('Nissan', 'Juke'), ('Nissan', 'Leaf'), ('Nissan', 'Micra'), ('Nissan', 'Navara'), ('Nissan', 'Qashqai'),
+  ('Peugeot', '208'), ('Peugeot', '308'), ('Peugeot', '2008'), ('Peugeot', '3008'), ('Peugeot', 'Partner'),
+  ('Renault', 'Captur'), ('Renault', 'Clio'), ('Renault', 'Kangoo'), ('Renault', 'Master'), ('Renault', 'Trafic'),
+  ('SEAT', 'Arona'), ('SEAT', 'Ibiza'), ('SEAT', 'Leon'),
+  ('Skoda', 'Fabia'), ('Skoda', 'Karoq'), ('Skoda', 'Octavia'), ('Skoda', 'Superb'),
+  ('Tesla', 'Model 3'), ('Tesla', 'Model Y'),
+  ('Toyota', 'Aygo'), ('Toyota', 'C-HR'), ('Toyota', 'Corolla'), ('Toyota', 'Hilux'), ('Toyota', 'RAV4'), ('Toyota', 'Yaris'),
+  ('Vauxhall', 'Astra'), ('Vauxhall', 'Corsa'), ('Vauxhall', 'Mokka'), ('Vauxhall', 'Movano'), ('Vauxhall', 'Vivaro'),
+  ('Volkswagen', 'Caddy'), ('Volkswagen', 'Crafter'), ('Volkswagen', 'Golf'), ('Volkswagen', 'Polo'), ('Volkswagen', 'Tiguan'), ('Volkswagen', 'Transporter'),
+  ('Volvo', 'XC40'), ('Volvo', 'XC60'), ('Volvo', 'XC90');

@@ -1,0 +1,5 @@
+-- An organisation (and contact) filling a dynamic entity for the parent record FKID; EntityID is set when its fields are saved.
+CREATE TABLE IF NOT EXISTS tblDynamicOrg (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY, EntityID INT NULL, FKID INT NULL, OrgID VARCHAR(10) NULL, OrgContactID VARCHAR(10) NULL, Ref VARCHAR(100) NULL,
+  LastUpdatedTime DATETIME NULL, KEY IX_tblDynamicOrg_FK (FKID)
+);

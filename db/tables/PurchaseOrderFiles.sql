@@ -1,0 +1,4 @@
+CREATE TABLE IF NOT EXISTS tblPurchaseOrderFiles (
+  ID INT AUTO_INCREMENT PRIMARY KEY, HeaderID INT NOT NULL, FileType VARCHAR(10) NULL, FileName VARCHAR(100) NULL, FullFilePath VARCHAR(255) NULL,
+  KEY IX_tblPurchaseOrderFiles_Header (HeaderID)
+);

@@ -1,0 +1,1 @@
+CREATE TABLE IF NOT EXISTS tblTeamMember (TeamID INT NOT NULL, UserID VARCHAR(50) NOT NULL, PRIMARY KEY (TeamID, UserID), KEY IX_tblTeamMember_User (UserID));

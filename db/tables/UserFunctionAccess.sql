@@ -1,0 +1,1 @@
+CREATE TABLE IF NOT EXISTS tblUserFunctionAccess (UserID VARCHAR(50) NOT NULL, FunctionID INT NOT NULL, AccessType CHAR(1) NOT NULL, PRIMARY KEY (UserID, FunctionID));

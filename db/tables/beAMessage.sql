@@ -1,0 +1,10 @@
+-- beA (German lawyers' mailbox) messages kept for sending or received; UserID is the user who added the message.
+CREATE TABLE IF NOT EXISTS tblbeAMessage (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY, OutgoingMessage TINYINT(1) NOT NULL DEFAULT 0, CaseID INT NULL, Status VARCHAR(10) NULL, StatusMessage VARCHAR(500) NULL,
+  SenderID VARCHAR(100) NULL, UserID VARCHAR(50) NULL, MessageTime DATETIME NULL, SendDateTime DATETIME NULL, SaveToDrafts TINYINT(1) NOT NULL DEFAULT 0,
+  MessageType VARCHAR(50) NULL, Subject VARCHAR(255) NULL, OurRef VARCHAR(150) NULL, YourRef VARCHAR(150) NULL, MessageBody LONGTEXT NULL,
+  Urgent TINYINT(1) NOT NULL DEFAULT 0, EEBRequired TINYINT(1) NULL, Is_EEB TINYINT(1) NOT NULL DEFAULT 0, EEBID VARCHAR(100) NULL, EEBAccept TINYINT(1) NULL,
+  EEBRejectCode VARCHAR(10) NULL, EEBRejectReason VARCHAR(255) NULL, xj TINYINT(1) NOT NULL DEFAULT 0, beAMessageID VARCHAR(20) NULL, DeliveryConfirmation LONGTEXT NULL,
+  BillingID INT NULL, RetryCount INT NOT NULL DEFAULT 0, LockUser VARCHAR(50) NULL, LastUpdatedTime DATETIME NULL, LastUpdatedUser VARCHAR(50) NULL, OriginalID INT NULL,
+  KEY IX_tblbeAMessage_Status (Status)
+);
