@@ -7,12 +7,12 @@ namespace CSharp.Tests.Cases
     // S2: a case's accident, vehicles, hire vehicle, bus, insurance, funding and tags through SOLMELIN's classes.
     public class CaseDetailsTests
     {
-        private static readonly string Conn = CasesDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         [Fact]
         public void AnAccidentIsAddedUpdatedAndReadBack()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 Accident acc = new Accident { CaseID = caseID, AccidentDetails = "Hit from behind", TimeOfAccident = "08:15", NoOfLanes = 2, SpeedLimit = 30,
@@ -34,7 +34,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void AVehicleKeepsItsKeeperAndDriverUntilTheyAreCleared()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 CaseVehicle car = new CaseVehicle { Registration = "CA53VAN", Make = "Ford", Year = 2015, Value = 4500.5f, RepairCost = 800.25f, TotalLoss = 'N',
@@ -57,7 +57,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void RemovingTheHireVehicleKeepsOnlyWhetherOneWasRequiredAndProvided()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 AltVeh hire = new AltVeh { CaseID = caseID, AltVehRequired = 'Y', AltVehProvided = 'Y', HireOngoing = 'Y', ProviderID = "HIRE1", ProviderContactID = "C1",
@@ -78,7 +78,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void TheBusAndTheFundingPolicyAreReadBack()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             Insurance policy = new Insurance { CaseID = caseID, InsuranceCompanyID = "ATE1", PolicyNumber = "ATE-77", PolicyType = 'A', PolicyExcess = 250.5f,
                 PolicyStartDate = new DateTime(2024, 1, 1), LegalExpenses = true, LevelOfCover = 50000f };
             try
@@ -103,13 +103,13 @@ namespace CSharp.Tests.Cases
                 funding.Read(Conn);
                 Assert.Equal(0, new Insurance { CaseID = caseID }.ReadFundingIns(Conn, "FundingInsurance"));
             }
-            finally { CasesDb.DeleteCase(caseID); CasesDb.Exec("DELETE FROM tblInsurance WHERE ID = @p0", policy.ID); }
+            finally { CasesDb.DeleteCase(caseID); TestDb.Exec("DELETE FROM tblInsurance WHERE ID = @p0", policy.ID); }
         }
 
         [Fact]
         public void EachPartyHasItsOwnPolicyOnTheCase()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             Insurance client = new Insurance { CaseID = caseID, PersonID = "CLI1", InsuranceCompanyID = "INS1", PolicyNumber = "P-1", ClaimHandler = "" };
             Insurance defendant = new Insurance { CaseID = caseID, PersonID = "DEF1", InsuranceCompanyID = "INS2", PolicyNumber = "P-2", ClaimHandler = "H1" };
             try
@@ -126,13 +126,13 @@ namespace CSharp.Tests.Cases
                 Assert.Equal(new object[] { defendant.ID, "P-2b", "H1" }, new object[] { readDef.ID, readDef.PolicyNumber, readDef.ClaimHandler });
                 Assert.Equal(0, new Insurance { PersonID = "CLI1" }.ReadDefIns(Conn, caseID));
             }
-            finally { CasesDb.DeleteCase(caseID); CasesDb.Exec("DELETE FROM tblInsurance WHERE ID IN (@p0, @p1)", client.ID, defendant.ID); }
+            finally { CasesDb.DeleteCase(caseID); TestDb.Exec("DELETE FROM tblInsurance WHERE ID IN (@p0, @p1)", client.ID, defendant.ID); }
         }
 
         [Fact]
         public void ATagIsHeldOnceByACase()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 CaseTag urgent = new CaseTag { Tag = "Urgent" }, again = new CaseTag { Tag = "Urgent" }, vip = new CaseTag { Tag = "VIP" };

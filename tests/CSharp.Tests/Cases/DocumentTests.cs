@@ -9,12 +9,12 @@ namespace CSharp.Tests.Cases
     // S3: case documents with their locks, letters and PDF letter fields, checklists, alerts, notifications and correspondence pending review.
     public class DocumentTests
     {
-        private static readonly string Conn = CasesDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         [Fact]
         public void ACaseDocumentIsSavedLockedForOneUserAndDeleted()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 CaseDocument doc = new CaseDocument { CaseID = caseID, DocumentID = "DOC-" + caseID, Type = "L", Title = "Letter before claim", Filename = "lbc.docx",
@@ -49,7 +49,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void ALetterTemplateKeepsItsFlagsAndItsPdfFieldMap()
         {
-            string code = "L" + CasesDb.NewID() % 100000000;
+            string code = "L" + TestDb.NewID() % 100000000;
             try
             {
                 new Letter { Code = code, Name = "Client care", Filename = "care.docx", ActionDays = 7, AutoPrint = true, NoOfCopies = 2, ShowPrintDialog = false,
@@ -65,18 +65,18 @@ namespace CSharp.Tests.Cases
                 again.AddUpdate(Conn, "tester");
                 new PDFLetterField { LetterCode = code, PDFFormField = "txtRef", Entity = "Case", FieldName = "Ref" }.AddUpdate(Conn, "tester");
                 Assert.Equal(name.ID, again.ID);
-                Assert.Equal("Forename", CasesDb.Exec("SELECT FieldName FROM tblPDFLetterField WHERE ID = @p0", name.ID));
+                Assert.Equal("Forename", TestDb.Exec("SELECT FieldName FROM tblPDFLetterField WHERE ID = @p0", name.ID));
 
                 name.DeleteAllForLetterCode(Conn);
-                Assert.Equal(0L, Convert.ToInt64(CasesDb.Exec("SELECT COUNT(*) FROM tblPDFLetterField WHERE LetterCode = @p0", code)));
+                Assert.Equal(0L, Convert.ToInt64(TestDb.Exec("SELECT COUNT(*) FROM tblPDFLetterField WHERE LetterCode = @p0", code)));
             }
-            finally { CasesDb.Exec("DELETE FROM tblLetter WHERE Code = @p0", code); }
+            finally { TestDb.Exec("DELETE FROM tblLetter WHERE Code = @p0", code); }
         }
 
         [Fact]
         public void AChecklistLineTakesItsEntityAndStaysMarkedWhenDeleted()
         {
-            int entityID = Convert.ToInt32(CasesDb.Exec("INSERT INTO tblCheckListEntity (EntityType, TypeOfEntity, Description) VALUES ('C', 'PI', 'PI cases'); SELECT LAST_INSERT_ID()"));
+            int entityID = Convert.ToInt32(TestDb.Exec("INSERT INTO tblCheckListEntity (EntityType, TypeOfEntity, Description) VALUES ('C', 'PI', 'PI cases'); SELECT LAST_INSERT_ID()"));
             CheckList line = new CheckList { Title = "ID checked", Sequence = 3, WarnIfNotComplete = true, CheckListEntityID = entityID };
             try
             {
@@ -93,19 +93,19 @@ namespace CSharp.Tests.Cases
             }
             finally
             {
-                CasesDb.Exec("DELETE FROM tblCheckList WHERE CheckListEntityID = @p0", entityID);
-                CasesDb.Exec("DELETE FROM tblCheckListEntity WHERE ID = @p0", entityID);
+                TestDb.Exec("DELETE FROM tblCheckList WHERE CheckListEntityID = @p0", entityID);
+                TestDb.Exec("DELETE FROM tblCheckListEntity WHERE ID = @p0", entityID);
             }
         }
 
         [Fact]
         public void AnAlertIsQueuedForTheUserAndCase()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 new Alert { CaseID = caseID, UserID = "u1", Caption = "Limitation", Text = "Limitation date in 7 days", ImageIndex = 2 }.AddAlert(Conn);
-                Assert.Equal("u1|Limitation|2|0", CasesDb.Exec("SELECT CONCAT_WS('|', UserID, Caption, ImageIndex, Displayed) FROM tblAlert WHERE CaseID = @p0", caseID));
+                Assert.Equal("u1|Limitation|2|0", TestDb.Exec("SELECT CONCAT_WS('|', UserID, Caption, ImageIndex, Displayed) FROM tblAlert WHERE CaseID = @p0", caseID));
             }
             finally { CasesDb.DeleteCase(caseID); }
         }
@@ -131,13 +131,13 @@ namespace CSharp.Tests.Cases
                 Assert.True(shown.Deleted);
                 Assert.NotNull(shown.DeletedTime);
             }
-            finally { CasesDb.Exec("DELETE FROM tblNotification WHERE ID = @p0", n.ID); }
+            finally { TestDb.Exec("DELETE FROM tblNotification WHERE ID = @p0", n.ID); }
         }
 
         [Fact]
         public void CorrespondenceWaitsForItsAuthoriser()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 CorrespondancePendingReview mine = new CorrespondancePendingReview { Status = "P", CaseID = caseID, FileName = "a.docx", Email = true, EmailTo = "x@acme.example",

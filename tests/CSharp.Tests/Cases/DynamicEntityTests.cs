@@ -10,22 +10,22 @@ namespace CSharp.Tests.Cases
     // S4: dynamic entities of a case (an organisation entity and a repeating data entity) and their fields.
     public class DynamicEntityTests
     {
-        private static readonly string Conn = CasesDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         private static int NewEntity(char pType, string pName, bool pMultiple)
         {
-            int id = Convert.ToInt32(CasesDb.Exec("INSERT INTO tblDynamicEntity (EntityType, EntityName, EntityLabel, MultiplePerCase, Type, LetterFolder, OpenByDefault, " +
+            int id = Convert.ToInt32(TestDb.Exec("INSERT INTO tblDynamicEntity (EntityType, EntityName, EntityLabel, MultiplePerCase, Type, LetterFolder, OpenByDefault, " +
                 "Closeable, ParentImageIndex) VALUES (@p0, @p1, @p1, @p2, 'Z', 'Letters', 1, 1, 3); SELECT LAST_INSERT_ID()", pType.ToString(), pName, pMultiple));
-            CasesDb.Exec("INSERT INTO tblDynamicField (EntityID, FieldType, FieldName, FieldLabel, FieldMaxLength, FieldURLString, FieldReadOnly) " +
+            TestDb.Exec("INSERT INTO tblDynamicField (EntityID, FieldType, FieldName, FieldLabel, FieldMaxLength, FieldURLString, FieldReadOnly) " +
                 "VALUES (@p0, 'Text', 'Ref', 'Reference', 20, 'http://x/{0}', 1)", id);
             return id;
         }
 
         private static void DeleteEntity(int pID)
         {
-            CasesDb.Exec("DELETE FROM tblDynamicData WHERE EntityID = @p0", pID);
-            CasesDb.Exec("DELETE FROM tblDynamicField WHERE EntityID = @p0", pID);
-            CasesDb.Exec("DELETE FROM tblDynamicEntity WHERE ID = @p0", pID);
+            TestDb.Exec("DELETE FROM tblDynamicData WHERE EntityID = @p0", pID);
+            TestDb.Exec("DELETE FROM tblDynamicField WHERE EntityID = @p0", pID);
+            TestDb.Exec("DELETE FROM tblDynamicEntity WHERE ID = @p0", pID);
         }
 
         private static DynamicEntity Find(int pCaseID, int pEntityID)
@@ -48,7 +48,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void AnOrganisationFillsACaseEntityAndItsFieldsHoldTheCaseValues()
         {
-            int caseID = CasesDb.NewID(), entityID = NewEntity('O', "Ins" + caseID, false);
+            int caseID = TestDb.NewID(), entityID = NewEntity('O', "Ins" + caseID, false);
             Org insurer = new Org { Name = "Dyn Insurer", Status = "Active", SubType = "Motor" };
             try
             {
@@ -82,7 +82,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void RepeatedDataSetsAreNumberedAndRemovedOneByOne()
         {
-            int caseID = CasesDb.NewID(), entityID = NewEntity('D', "Hear" + caseID, true);
+            int caseID = TestDb.NewID(), entityID = NewEntity('D', "Hear" + caseID, true);
             try
             {
                 DynamicEntity ent = Find(caseID, entityID);

@@ -11,7 +11,7 @@ namespace CSharp.Tests.Cases
     // S1: clients, third parties, organisations, contacts and address blocks through SOLMELIN's classes.
     public class PeopleTests
     {
-        private static readonly string Conn = CasesDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         private static ThirdParty NewPerson(string pType, string pSurname)
         {
@@ -24,10 +24,10 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void AnOrganisationWithItsContactReadsBackWithItsAddressBlock()
         {
-            ThirdParty contact = NewPerson("Contact", "Case" + CasesDb.NewID() % 1000);
+            ThirdParty contact = NewPerson("Contact", "Case" + TestDb.NewID() % 1000);
             Org org = new Org { Entity = "Insurer", Name = "Acme Insurance", HouseID = "1", Street1 = "Main Road", Street2 = "", District = "", Town = "York",
                 County = "", Country = "United Kingdom", Postcode = "YO1 1AA", Phone = "01904 1", Fax = "", EmailAddress = "", Status = "Active",
-                AlternativeID = "ACM" + CasesDb.NewID(), SecureID = Guid.NewGuid().ToString("N"), ContactIDs = new ArrayList { contact.ID } };
+                AlternativeID = "ACM" + TestDb.NewID(), SecureID = Guid.NewGuid().ToString("N"), ContactIDs = new ArrayList { contact.ID } };
             try
             {
                 org.Add(Conn, "tester");
@@ -54,7 +54,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void AClientAddedOnACaseReadsBackWithEmploymentAndVehicle()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             Client client = new Client { Title = "Mr", Forename = "Bob", Surname = "Client", Suffix = "Jr", Gender = 'M', DateofBirth = new DateTime(1980, 5, 6),
                 NINumber = "AB123456C", HouseID = "3", Street1 = "Low Lane", Town = "Hull", Postcode = "HU1 1AA", PreferredContactMethod = 'E',
                 EmploymentStatus = 'E', Profession = "Welder", Salary = 25000.5f, StillOffWork = true, Registration = "AB12CDE" };
@@ -75,7 +75,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void ADefendantOnACaseCarriesItsVehicleAndNominatedSolicitorUntilTheSolicitorIsRemoved()
         {
-            int caseID = CasesDb.NewID();
+            int caseID = TestDb.NewID();
             ThirdParty def = NewPerson("Defendant", "Defend");
             try
             {
@@ -101,7 +101,7 @@ namespace CSharp.Tests.Cases
         public void PeopleWithTheSameNameGetTheNextNumber()
         {
             string surname = "";
-            for (int i = 0, n = CasesDb.NewID(); i < 5; i++, n /= 26) surname += (char)('a' + n % 26);
+            for (int i = 0, n = TestDb.NewID(); i < 5; i++, n /= 26) surname += (char)('a' + n % 26);
             ThirdParty first = NewPerson("Contact", surname), second = NewPerson("Contact", surname);
             try
             {
@@ -113,7 +113,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void UpdatingAnOrganisationThatIsNotThereFails()
         {
-            Org gone = new Org { ID = "NONE" + CasesDb.NewID() % 100000, Name = "Gone" };
+            Org gone = new Org { ID = "NONE" + TestDb.NewID() % 100000, Name = "Gone" };
             Exception e = Assert.Throws<Exception>(() => gone.Update(Conn, "tester"));
             Assert.Contains("Record Not Updated", e.Message);
         }
@@ -121,7 +121,7 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void AnLAACodeNamesOnePoliceStation()
         {
-            string code = "PS" + CasesDb.NewID();
+            string code = "PS" + TestDb.NewID();
             Org first = new Org { Name = "Central Police Station", AlternativeID = code, Status = "Active" };
             Org second = new Org { Name = "Other Police Station", AlternativeID = code, Status = "Active" };
             try
@@ -139,13 +139,13 @@ namespace CSharp.Tests.Cases
         [Fact]
         public void CourtDutyClientsAreTheClientsOfCasesConcludedAsCourtDuty()
         {
-            int dutyCase = CasesDb.NewID(), otherCase = CasesDb.NewID();
+            int dutyCase = TestDb.NewID(), otherCase = TestDb.NewID();
             Client duty = new Client { Forename = "Dee", Surname = "Duty", EmployerID = "EMP1" }, other = new Client { Forename = "Oli", Surname = "Other", EmployerID = "EMP1" };
             try
             {
                 duty.Add(Conn, "tester", dutyCase);
                 other.Add(Conn, "tester", otherCase);
-                CasesDb.Exec("INSERT INTO LAACaseBillingStage (CaseID, OutcomeCode) VALUES (@p0, 'PROD'), (@p1, 'CN01')", dutyCase, otherCase);
+                TestDb.Exec("INSERT INTO LAACaseBillingStage (CaseID, OutcomeCode) VALUES (@p0, 'PROD'), (@p1, 'CN01')", dutyCase, otherCase);
                 var ids = new ArrayList();
                 foreach (System.Data.DataRow r in new Client().GetCourtDutyClients(Conn).Rows) ids.Add(r["ClientID"]);
                 Assert.Contains(duty.ID, ids.ToArray());

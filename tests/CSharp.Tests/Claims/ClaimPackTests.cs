@@ -10,7 +10,7 @@ namespace CSharp.Tests.Claims
     // S5: claim packs with judgments, settlement and interim settlement packs with their losses, OIC claim packs.
     public class ClaimPackTests
     {
-        private static readonly string Conn = ClaimsDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
         private static readonly User Tester = new User { ID = "tester" };
 
         private static ClaimPackDetail Item(int pType, decimal pNet, decimal pVat)
@@ -21,7 +21,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void ClaimPackJudgmentRulesOnClaimedItemsAndListsThoseStillOpen()
         {
-            ClaimPack pack = new ClaimPack { PackType = "C", CaseID = ClaimsDb.NewID(), Comments = "claim", ClaimPackDetails = new List<ClaimPackDetail> { Item(1, 1000m, 200m), Item(2, 300m, 0m) } };
+            ClaimPack pack = new ClaimPack { PackType = "C", CaseID = TestDb.NewID(), Comments = "claim", ClaimPackDetails = new List<ClaimPackDetail> { Item(1, 1000m, 200m), Item(2, 300m, 0m) } };
             ClaimPackJudgment judgment = new ClaimPackJudgment { TypeOfJudgment = "Default", PaymentStatus = "O", JudgmentGivenDate = new DateTime(2024, 5, 2) };
             try
             {
@@ -56,7 +56,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void DeletingAClaimedItemDropsTheJudgmentsOutcomeForIt()
         {
-            ClaimPack pack = new ClaimPack { PackType = "D", CaseID = ClaimsDb.NewID(), ClaimPackDetails = new List<ClaimPackDetail> { Item(1, 50m, 10m) } };
+            ClaimPack pack = new ClaimPack { PackType = "D", CaseID = TestDb.NewID(), ClaimPackDetails = new List<ClaimPackDetail> { Item(1, 50m, 10m) } };
             try
             {
                 pack.Update(Conn, Tester);
@@ -79,7 +79,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void SettlementPackKeepsLossesAndReplacesDisbursementsOnEachSave()
         {
-            int caseID = ClaimsDb.NewID();
+            int caseID = TestDb.NewID();
             SettlementPack pack = new SettlementPack { CaseID = caseID, S2LossComments = "losses", AgreementReached = true, DateOfAgreement = new DateTime(2024, 6, 1),
                 AgreedGrossAmount = 2500m, CRUReference = "CRU1",
                 S2Losses = new List<LossDetails> { new LossDetails { added = true, LossType = 3, GrossValue = 800m, GrossValueAfterContrib = 600m } },
@@ -103,14 +103,14 @@ namespace CSharp.Tests.Claims
             }
             finally
             {
-                ClaimsDb.Exec("DELETE FROM tblCaseSettlementPack WHERE CaseID = @p0; DELETE FROM tblCaseDisbursement WHERE CaseID = @p0; DELETE FROM LossDetails WHERE CaseID = @p0", caseID);
+                TestDb.Exec("DELETE FROM tblCaseSettlementPack WHERE CaseID = @p0; DELETE FROM tblCaseDisbursement WHERE CaseID = @p0; DELETE FROM LossDetails WHERE CaseID = @p0", caseID);
             }
         }
 
         [Fact]
         public void InterimPackIsPerPackAndDeletingItTakesItsLosses()
         {
-            int caseID = ClaimsDb.NewID();
+            int caseID = TestDb.NewID();
             InterimSettlementPack first = new InterimSettlementPack { CaseID = caseID, PackID = 1, ReasonsForInterimPaymentRequest = "rehab", ValueOfInterimRequest = 1500m, PaymentDecision = "Agreed",
                 InterimLosses = new List<LossDetails> { new LossDetails { added = true, GrossValue = 1500m } }, InterimOffer = new List<LossDetails> { new LossDetails { added = true, GrossValue = 1000m } } };
             InterimSettlementPack second = new InterimSettlementPack { CaseID = caseID, PackID = 2, ReasonsForInterimPaymentRequest = "hire" };
@@ -139,7 +139,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void OICClaimPackWithoutPackTypeIsSavedAndReadWithItsLosses()
         {
-            OICClaimPack pack = new OICClaimPack { CaseID = ClaimsDb.NewID(), ClaimComments = "whiplash", InterimPaymentAmount = 250m, CourtProceedings = true, Payee = "Client",
+            OICClaimPack pack = new OICClaimPack { CaseID = TestDb.NewID(), ClaimComments = "whiplash", InterimPaymentAmount = 250m, CourtProceedings = true, Payee = "Client",
                 ClaimLosses = new List<LossDetails> { new LossDetails { added = true, LossType = 1, GrossValue = 840m } } };
             try
             {
@@ -159,7 +159,7 @@ namespace CSharp.Tests.Claims
             }
             finally
             {
-                ClaimsDb.Exec("DELETE FROM tblOICClaimPack WHERE CaseID = @p0; DELETE FROM LossDetails WHERE CaseID = @p0", pack.CaseID);
+                TestDb.Exec("DELETE FROM tblOICClaimPack WHERE CaseID = @p0; DELETE FROM LossDetails WHERE CaseID = @p0", pack.CaseID);
             }
         }
     }

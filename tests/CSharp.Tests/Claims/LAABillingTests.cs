@@ -10,7 +10,7 @@ namespace CSharp.Tests.Claims
     // S6: LAA billing stages claim recorded work under the claim code's limit, batches take stages, CRM7 claims, RVG fees.
     public class LAABillingTests
     {
-        private static readonly string Conn = ClaimsDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
         private static readonly VATRates Vat = new VATRates { Standard = 20 };
 
         private static int Work(int pCaseID, string pType, decimal pCost, bool pNonChargeable = false)
@@ -35,15 +35,15 @@ namespace CSharp.Tests.Claims
 
         private static void CleanUp(int pCaseID)
         {
-            ClaimsDb.Exec("DELETE FROM tblCRM7Details WHERE CaseID = @p0; DELETE FROM LAACaseBillingStage WHERE CaseID = @p0; DELETE FROM tblBilling WHERE CaseID = @p0", pCaseID);
+            TestDb.Exec("DELETE FROM tblCRM7Details WHERE CaseID = @p0; DELETE FROM LAACaseBillingStage WHERE CaseID = @p0; DELETE FROM tblBilling WHERE CaseID = @p0", pCaseID);
         }
 
         [Fact]
         public void BillingStageClaimsTheCasesChargeableWorkCappedAtTheClaimCodeLimit()
         {
-            int caseID = ClaimsDb.NewID(), dateRange = ClaimsDb.NewID();
+            int caseID = TestDb.NewID(), dateRange = TestDb.NewID();
             string area = "T" + dateRange % 100000;
-            ClaimsDb.Exec("INSERT INTO LAAClaimCodeLimits (ClaimCodeRule, Area, DateRange, Type, ClaimLimit) VALUES ('INV', @p0, @p1, 'FixedFee', 350)", area, dateRange);
+            TestDb.Exec("INSERT INTO LAAClaimCodeLimits (ClaimCodeRule, Area, DateRange, Type, ClaimLimit) VALUES ('INV', @p0, @p1, 'FixedFee', 350)", area, dateRange);
             try
             {
                 Work(caseID, "Attendance", 200m); Work(caseID, "Preparation", 150m); Work(caseID, "Travel", 50m); Work(caseID, "Attendance", 99m, true);
@@ -67,7 +67,7 @@ namespace CSharp.Tests.Claims
             }
             finally
             {
-                ClaimsDb.Exec("DELETE FROM LAAClaimCodeLimits WHERE Area = @p0", area);
+                TestDb.Exec("DELETE FROM LAAClaimCodeLimits WHERE Area = @p0", area);
                 CleanUp(caseID);
             }
         }
@@ -75,7 +75,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void DeletingAStageFreesItsWorkAndDropsItsCRM7Claim()
         {
-            int caseID = ClaimsDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 int work = Work(caseID, "Attendance", 120m);
@@ -107,7 +107,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void BatchTakesItsStagesAndDeletingItReleasesThem()
         {
-            int caseID = ClaimsDb.NewID();
+            int caseID = TestDb.NewID();
             LAABatch batch = new LAABatch { Status = "Open", SubmissionPeriod = new DateTime(2024, 4, 1), AreaOfLaw = "CRIME LOWER", BilledDate = new DateTime(2024, 4, 5),
                 TransactionCount = 2, ValueNet = 500m, ValueVAT = 100m, ValueGross = 600m };
             try
@@ -145,8 +145,8 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void RVGFeeIsTheFirstValueStepHoldingTheAmountAtTheRate()
         {
-            int dateRange = ClaimsDb.NewID();
-            ClaimsDb.Exec("INSERT INTO tblRVGFees (DateRange, ValueLimit, Fee) VALUES (@p0, 500, 49), (@p0, 1000, 88), (@p0, 1500, 127)", dateRange);
+            int dateRange = TestDb.NewID();
+            TestDb.Exec("INSERT INTO tblRVGFees (DateRange, ValueLimit, Fee) VALUES (@p0, 500, 49), (@p0, 1000, 88), (@p0, 1500, 127)", dateRange);
             try
             {
                 List<DateRange> ranges = new List<DateRange> { new DateRange { ID = dateRange, Type = MyEnums.Parm_DateRanges_RVGFees, StartDate = new DateTime(2021, 1, 1), EndDate = new DateTime(2030, 12, 31) } };
@@ -157,7 +157,7 @@ namespace CSharp.Tests.Claims
             }
             finally
             {
-                ClaimsDb.Exec("DELETE FROM tblRVGFees WHERE DateRange = @p0", dateRange);
+                TestDb.Exec("DELETE FROM tblRVGFees WHERE DateRange = @p0", dateRange);
             }
         }
     }

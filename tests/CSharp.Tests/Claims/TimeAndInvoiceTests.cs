@@ -10,12 +10,12 @@ namespace CSharp.Tests.Claims
     // S7: time recording, invoices with sections, lines and payments, prepayments and accruals, user time logs.
     public class TimeAndInvoiceTests
     {
-        private static readonly string Conn = ClaimsDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         [Fact]
         public void CaseInvoiceIsReadBackWithItsSectionsLinesAndPaymentsAndDeletedWhole()
         {
-            InvoiceHeader invoice = new InvoiceHeader { BranchID = 1, Type = "I", Status = "Draft", Ref = "Costs", CaseID = ClaimsDb.NewID(), InvoiceDate = new DateTime(2024, 7, 1),
+            InvoiceHeader invoice = new InvoiceHeader { BranchID = 1, Type = "I", Status = "Draft", Ref = "Costs", CaseID = TestDb.NewID(), InvoiceDate = new DateTime(2024, 7, 1),
                 InvoiceNumber = 7001, PaymentTerms = 30, ISOCurrencyCode = "GBP", BaseISOCurrencyCode = "GBP" };
             invoice.AddUpdate(Conn, "U1");
             InvoiceSection section = new InvoiceSection { InvoiceHeaderID = invoice.ID, Description = "Profit costs" };
@@ -49,7 +49,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void TimeEntryCostsWholeUnitsAtTheChargingRateAndIsListedForItsCase()
         {
-            int caseID = ClaimsDb.NewID();
+            int caseID = TestDb.NewID();
             Billing entry = new Billing { CaseID = caseID, FeeEarnerID = "FE1", StartTime = new DateTime(2024, 3, 1, 9, 0, 0), EndTime = new DateTime(2024, 3, 1, 9, 20, 0),
                 ActiveTimeSeconds = 1000, TypeofEntry = "T", TypeOfWork = "Preparation", Narrative = "Drafting", beAMail = true, NonChargeable = true };
             try
@@ -76,7 +76,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void PrePaymentsAreReadAndDeletedPerExpenseOnly()
         {
-            int expenseID = ClaimsDb.NewID(), incomeID = ClaimsDb.NewID();
+            int expenseID = TestDb.NewID(), incomeID = TestDb.NewID();
             PrePayAccrual spec = new PrePayAccrual();
             try
             {
@@ -106,7 +106,7 @@ namespace CSharp.Tests.Claims
         public void UserTimeLogEntryIsClosedByAnUpdate()
         {
             UserTimeLog log = new UserTimeLog { Type = "W", StartTime = new DateTime(2024, 3, 1, 9, 0, 0) };
-            log.AddUpdate(Conn, "U" + ClaimsDb.NewID());
+            log.AddUpdate(Conn, "U" + TestDb.NewID());
             try
             {
                 log.EndTime = new DateTime(2024, 3, 1, 17, 30, 0);

@@ -9,14 +9,9 @@ namespace CSharp.Tests.DatabaseTests
     // SOLMELIN's readers and writers through Mono's SqlClient, the SQL Server stand-in and MariaDB (started by stubs/start.sh).
     public class DatabaseTests
     {
-        private static readonly string Conn = Environment.GetEnvironmentVariable("INSIGHT_TEST_CONN") ?? "Server=127.0.0.1;Database=Insight;User ID=insight;Password=insight";
+        private static readonly string Conn = TestDb.Conn;
         // The form InsightBatch builds: packet size 4096, pooling and MARS.
         private static readonly string MarsConn = "packet size=4096;Trusted_Connection=no;" + Conn + ";Application Name=Insight;Pooling=True;MultipleActiveResultSets=true";
-
-        private static int NewCaseID()
-        {
-            return new Random().Next(1000000, int.MaxValue);
-        }
 
         [Fact]
         public void LoadVATRatesReadsCurrentThenPreviousRates()
@@ -29,7 +24,7 @@ namespace CSharp.Tests.DatabaseTests
         [Fact]
         public void AddUpdateReturnsTheNewIDAndReadReturnsWhatWasWrittenOverMars()
         {
-            ClaimValues written = new ClaimValues { CaseID = NewCaseID(), TransactionDate = new DateTime(2024, 3, 1, 10, 30, 0), Type = "Général damages", ClaimValueUsedForCalcs = 12345.6789m };
+            ClaimValues written = new ClaimValues { CaseID = TestDb.NewID(), TransactionDate = new DateTime(2024, 3, 1, 10, 30, 0), Type = "Général damages", ClaimValueUsedForCalcs = 12345.6789m };
             try
             {
                 written.AddUpdate(MarsConn, "tester");
@@ -54,7 +49,7 @@ namespace CSharp.Tests.DatabaseTests
         [Fact]
         public void ASecondHeaderForTheSameCaseReachesTheCallerAsSqlException()
         {
-            ClaimValues first = new ClaimValues { CaseID = NewCaseID(), Type = "first" };
+            ClaimValues first = new ClaimValues { CaseID = TestDb.NewID(), Type = "first" };
             try
             {
                 first.AddUpdate(Conn, "tester");
@@ -70,7 +65,7 @@ namespace CSharp.Tests.DatabaseTests
         [Fact]
         public void InjuriesAreSavedInOneTransactionAndAFailureRollsThemAllBack()
         {
-            int caseID = NewCaseID();
+            int caseID = TestDb.NewID();
             CaseInjury injuries = new CaseInjury();
             injuries.UpdateInjuryDetails(Conn, "tester", caseID, new List<CaseInjury> {
                 new CaseInjury { added = true, InjuryType = "NK", WhipLash = true, InjuryDescription = "Neck" },

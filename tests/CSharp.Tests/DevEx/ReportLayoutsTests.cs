@@ -16,7 +16,7 @@ namespace CSharp.Tests.DevEx
     // The stand-in grid has a 20-pixel header and 20-pixel rows; Delete is the first column (49 wide), Report Type the next (233) where shown.
     public class ReportLayoutsTests : IDisposable
     {
-        private static readonly string Conn = Environment.GetEnvironmentVariable("INSIGHT_TEST_CONN") ?? "Server=127.0.0.1;Database=Insight;User ID=insight;Password=insight";
+        private static readonly string Conn = TestDb.Conn;
         private readonly string reportID = "T" + Guid.NewGuid().ToString("N").Substring(0, 9);
         private frmReportLayouts form;
 

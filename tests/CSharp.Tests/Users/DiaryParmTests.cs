@@ -9,12 +9,12 @@ namespace CSharp.Tests.Users
     // S10 diary appointments, S11 parameters (saved reports: DevEx/ReportLayoutsTests).
     public class DiaryParmTests
     {
-        private static readonly string Conn = UsersDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         [Fact]
         public void DiaryAppointmentIsAddedReadByIDAndLinkUpdatedAndDeleted()
         {
-            string linked = "C" + UsersDb.NewID();
+            string linked = "C" + TestDb.NewID();
             Appointment appt = new Appointment { StartDate = new DateTime(2025, 3, 4, 10, 0, 0), EndDate = new DateTime(2025, 3, 4, 11, 30, 0), Subject = "Hearing",
                 Location = "Court 2", Status = 2, Label = 3, ResourceID = NorteVo.DevEx.DevExUtils.DexEvAppointmentResource(7), Custom_AppointmentType = "Diary",
                 Custom_SubType = "CASE", Custom_LinkedID = linked, Custom_BranchID = 1 };
@@ -44,7 +44,7 @@ namespace CSharp.Tests.Users
         [Fact]
         public void ParametersGetTheNextIDListInDisplayOrderAndDeleteOneRecord()
         {
-            int code = 900000 + UsersDb.NewID() % 90000;
+            int code = 900000 + TestDb.NewID() % 90000;
             try
             {
                 List<Parm> cache = new List<Parm>();
@@ -64,7 +64,7 @@ namespace CSharp.Tests.Users
                 Assert.Equal(new[] { "Alpha sub", "Zulu" }, new Parm { Code = code }.GetDynamicLookupList(Conn).Select(p => p.CharValue));
                 Assert.Equal(2, new Parm { Code = code }.GetParameters(Conn, null, true).Count);
             }
-            finally { UsersDb.Exec("DELETE FROM tblParameters WHERE Code = @p0", code); }
+            finally { TestDb.Exec("DELETE FROM tblParameters WHERE Code = @p0", code); }
         }
     }
 }

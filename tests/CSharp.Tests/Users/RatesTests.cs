@@ -7,12 +7,12 @@ namespace CSharp.Tests.Users
     // S8: exchange rates and minimum wage rates (VAT rates: Database/DatabaseTests).
     public class RatesTests
     {
-        private static readonly string Conn = UsersDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         [Fact]
         public void AnExchangeRateSavedAgainForTheSameMonthReplacesTheFirst()
         {
-            string code = "X" + (char)('A' + UsersDb.NewID() % 26) + (char)('A' + UsersDb.NewID() % 26);
+            string code = "X" + (char)('A' + TestDb.NewID() % 26) + (char)('A' + TestDb.NewID() % 26);
             try
             {
                 ExchangeRate rate = new ExchangeRate { BaseISOCurrencyCode = "GBP", ISOCurrencyCode = code, EffectiveDate = new DateTime(2024, 5, 1), Rate = 1.1682m };
@@ -21,10 +21,10 @@ namespace CSharp.Tests.Users
                 rate.AddUpdate(Conn, "tester");
                 new ExchangeRate { BaseISOCurrencyCode = "GBP", ISOCurrencyCode = code, EffectiveDate = new DateTime(2024, 6, 1), Rate = 1.2m }.AddUpdate(Conn, "tester");
 
-                Assert.Equal(2L, Convert.ToInt64(UsersDb.Exec("SELECT COUNT(*) FROM tblExchangeRate WHERE ISOCurrencyCode = @p0", code)));
-                Assert.Equal(1.1712m, UsersDb.Exec("SELECT Rate FROM tblExchangeRate WHERE ISOCurrencyCode = @p0 AND EffectiveDate = '2024-05-01'", code));
+                Assert.Equal(2L, Convert.ToInt64(TestDb.Exec("SELECT COUNT(*) FROM tblExchangeRate WHERE ISOCurrencyCode = @p0", code)));
+                Assert.Equal(1.1712m, TestDb.Exec("SELECT Rate FROM tblExchangeRate WHERE ISOCurrencyCode = @p0 AND EffectiveDate = '2024-05-01'", code));
             }
-            finally { UsersDb.Exec("DELETE FROM tblExchangeRate WHERE ISOCurrencyCode = @p0", code); }
+            finally { TestDb.Exec("DELETE FROM tblExchangeRate WHERE ISOCurrencyCode = @p0", code); }
         }
 
         [Fact]

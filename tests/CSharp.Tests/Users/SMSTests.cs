@@ -9,7 +9,7 @@ namespace CSharp.Tests.Users
     // S12: SMS subscriptions (due first and second reminders, expired reminders) and the SMS audit.
     public class SMSTests
     {
-        private static readonly string Conn = UsersDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         private static void Add(string pType, string pVRN, int pEventInDays, int? pSentDaysAgo)
         {
@@ -20,7 +20,7 @@ namespace CSharp.Tests.Users
         [Fact]
         public void RemindersFallDueFirstThenSecondAndPassedOnesAreExpired()
         {
-            string type = "T" + UsersDb.NewID();
+            string type = "T" + TestDb.NewID();
             try
             {
                 Add(type, "FIRST", 20, null);
@@ -42,12 +42,12 @@ namespace CSharp.Tests.Users
                 new SMSAudit { SMSSubscriptionID = Convert.ToInt32(first["ID"]), Action = "SMS Sent - First Reminder" }.Add(Conn, "tester");
 
                 Assert.Equal("SECOND", Assert.Single(new SMSSubscription().GetDueSMSMessages(Conn, type).Rows.Cast<DataRow>())["VRN"]);
-                Assert.Equal("SMS Sent - First Reminder", UsersDb.Exec("SELECT Action FROM tblSMSAudit WHERE SMSSubscriptionID = @p0", first["ID"]));
+                Assert.Equal("SMS Sent - First Reminder", TestDb.Exec("SELECT Action FROM tblSMSAudit WHERE SMSSubscriptionID = @p0", first["ID"]));
             }
             finally
             {
-                UsersDb.Exec("DELETE FROM tblSMSAudit WHERE SMSSubscriptionID IN (SELECT ID FROM tblSMSSubscription WHERE Type = @p0)", type);
-                UsersDb.Exec("DELETE FROM tblSMSSubscription WHERE Type = @p0", type);
+                TestDb.Exec("DELETE FROM tblSMSAudit WHERE SMSSubscriptionID IN (SELECT ID FROM tblSMSSubscription WHERE Type = @p0)", type);
+                TestDb.Exec("DELETE FROM tblSMSSubscription WHERE Type = @p0", type);
             }
         }
     }

@@ -9,7 +9,7 @@ namespace CSharp.Tests.Users
     // S9: login and password check, change password, shifts, resources, function access, access tokens, last email address per case.
     public class UserTests
     {
-        private static readonly string Conn = UsersDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         private static int Login(string pID, string pPassword, out User pUser, bool pMultipleEmails = false)
         {
@@ -30,7 +30,7 @@ namespace CSharp.Tests.Users
                 Assert.Equal('A', user.DefaultCaseType);
                 Assert.Equal("Out", user.InOut);
                 Assert.NotNull(user.LastLoginTime);
-                Assert.Equal(TDES.SHA512_Encoding1252("SECRET1"), UsersDb.Exec("SELECT TempPassword FROM Users WHERE ID = @p0", id));
+                Assert.Equal(TDES.SHA512_Encoding1252("SECRET1"), TestDb.Exec("SELECT TempPassword FROM Users WHERE ID = @p0", id));
 
                 Assert.Equal(0, Login(id, "secret1", out _));
                 Assert.Equal(-1, Login(id, "secret2", out _));
@@ -71,7 +71,7 @@ namespace CSharp.Tests.Users
             try
             {
                 User user = new User { ID = id };
-                UsersDb.Exec("INSERT INTO tblUserTimeLog (UserID, Type, StartTime, EndTime) VALUES (@p0, 'S', NOW() - INTERVAL 90 MINUTE, NOW() - INTERVAL 30 MINUTE)", id);
+                TestDb.Exec("INSERT INTO tblUserTimeLog (UserID, Type, StartTime, EndTime) VALUES (@p0, 'S', NOW() - INTERVAL 90 MINUTE, NOW() - INTERVAL 30 MINUTE)", id);
                 user.StartEndShift(Conn, "In");
                 DateTime? start = user.StartTime;
                 Assert.NotNull(start);
@@ -103,7 +103,7 @@ namespace CSharp.Tests.Users
             {
                 int resource = new User { ID = id, Forename = "Tess", Surname = "Tester" }.AddResource(Conn);
                 Assert.True(resource > 0);
-                Assert.Equal(NorteVo.DevEx.DevExUtils.DexEvAppointmentResource(resource), UsersDb.Exec("SELECT ResourceID FROM tblResource WHERE UniqueID = @p0", resource));
+                Assert.Equal(NorteVo.DevEx.DevExUtils.DexEvAppointmentResource(resource), TestDb.Exec("SELECT ResourceID FROM tblResource WHERE UniqueID = @p0", resource));
                 User read = new User { ID = id };
                 read.GetDetails(Conn, false, false, false, 0, out _);
                 Assert.Equal(resource.ToString(), read.ResourceID);
@@ -118,12 +118,12 @@ namespace CSharp.Tests.Users
             int team = 0;
             try
             {
-                UsersDb.Exec("INSERT INTO tblUserFunctionAccess (UserID, FunctionID, AccessType) SELECT @p0, ID, 'F' FROM tblUserFunction WHERE FunctionName = 'MaintainUsers'", id);
-                UsersDb.Exec("INSERT INTO tblUserCaseType (UserID, CaseType, ChargingRate) VALUES (@p0, 'A', 200), (@p0, 'C', NULL)", id);
-                UsersDb.Exec("INSERT INTO tblUserEmailAddress (UserID, EmailAddress) VALUES (@p0, 'b@acme.example')", id);
-                UsersDb.Exec("INSERT INTO tblUserDelegate (UserID, DelegateUserID) VALUES (@p0, @p1)", other, id);
-                team = Convert.ToInt32(UsersDb.Exec("INSERT INTO tblTeam (Name) VALUES (@p0); SELECT LAST_INSERT_ID();", "Team " + id));
-                UsersDb.Exec("INSERT INTO tblTeamMember (TeamID, UserID) VALUES (@p0, @p1)", team, id);
+                TestDb.Exec("INSERT INTO tblUserFunctionAccess (UserID, FunctionID, AccessType) SELECT @p0, ID, 'F' FROM tblUserFunction WHERE FunctionName = 'MaintainUsers'", id);
+                TestDb.Exec("INSERT INTO tblUserCaseType (UserID, CaseType, ChargingRate) VALUES (@p0, 'A', 200), (@p0, 'C', NULL)", id);
+                TestDb.Exec("INSERT INTO tblUserEmailAddress (UserID, EmailAddress) VALUES (@p0, 'b@acme.example')", id);
+                TestDb.Exec("INSERT INTO tblUserDelegate (UserID, DelegateUserID) VALUES (@p0, @p1)", other, id);
+                team = Convert.ToInt32(TestDb.Exec("INSERT INTO tblTeam (Name) VALUES (@p0); SELECT LAST_INSERT_ID();", "Team " + id));
+                TestDb.Exec("INSERT INTO tblTeamMember (TeamID, UserID) VALUES (@p0, @p1)", team, id);
 
                 Assert.Equal(0, Login(id, "secret1", out User user, true));
                 Assert.Equal(21, user.UserFunctionAccess.Count);
@@ -139,7 +139,7 @@ namespace CSharp.Tests.Users
             {
                 UsersDb.DeleteUser(id);
                 UsersDb.DeleteUser(other);
-                UsersDb.Exec("DELETE FROM tblTeam WHERE ID = @p0", team);
+                TestDb.Exec("DELETE FROM tblTeam WHERE ID = @p0", team);
             }
         }
 
@@ -147,22 +147,22 @@ namespace CSharp.Tests.Users
         public void ChargingRateIsTheCasesRateForTheUserThenForAllThenTheCaseTypes()
         {
             string id = UsersDb.NewUser("secret1");
-            int caseID = UsersDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
-                UsersDb.Exec("INSERT INTO tblUserCaseType (UserID, CaseType, ChargingRate) VALUES (@p0, 'A', 200)", id);
-                UsersDb.Exec("INSERT INTO tblCaseChargingRate (CaseID, UserID, ChargingRate) VALUES (@p0, NULL, 175)", caseID);
+                TestDb.Exec("INSERT INTO tblUserCaseType (UserID, CaseType, ChargingRate) VALUES (@p0, 'A', 200)", id);
+                TestDb.Exec("INSERT INTO tblCaseChargingRate (CaseID, UserID, ChargingRate) VALUES (@p0, NULL, 175)", caseID);
                 User user = new User { ID = id, ChargingRate = 150.5m };
                 Assert.Equal(200m, user.GetChargingRate(Conn, caseID, "A", 0));
                 Assert.Equal(175m, user.GetChargingRate(Conn, caseID, "A", 1));
-                UsersDb.Exec("INSERT INTO tblCaseChargingRate (CaseID, UserID, ChargingRate) VALUES (@p0, @p1, 250)", caseID, id);
+                TestDb.Exec("INSERT INTO tblCaseChargingRate (CaseID, UserID, ChargingRate) VALUES (@p0, @p1, 250)", caseID, id);
                 Assert.Equal(250m, user.GetChargingRate(Conn, caseID, "A", 1));
                 Assert.Equal(200m, user.GetChargingRate(Conn, caseID + 1, "A", 1));
             }
             finally
             {
                 UsersDb.DeleteUser(id);
-                UsersDb.Exec("DELETE FROM tblCaseChargingRate WHERE CaseID = @p0", caseID);
+                TestDb.Exec("DELETE FROM tblCaseChargingRate WHERE CaseID = @p0", caseID);
             }
         }
 
@@ -178,10 +178,10 @@ namespace CSharp.Tests.Users
                 read.GetDetails(Conn, false, false, false, 0, out _);
                 Assert.Equal(new object[] { "acc-" + id, "ref-" + id, until, until.AddDays(30) }, new object[] { read.AccessToken, read.RefreshToken, read.AccessTokenValidUntil, read.RefreshTokenValidUntil });
 
-                UsersDb.Exec("UPDATE Users SET Signature = @p1 WHERE ID = @p0", id, new byte[] { 1, 2, 3 });
+                TestDb.Exec("UPDATE Users SET Signature = @p1 WHERE ID = @p0", id, new byte[] { 1, 2, 3 });
                 Assert.Equal(new byte[] { 1, 2, 3 }, read.GetSignature(Conn));
 
-                UsersDb.Exec("INSERT INTO tblUserEmailAddress (UserID, EmailAddress) VALUES (@p0, @p1)", id, "other-" + id + "@acme.example");
+                TestDb.Exec("INSERT INTO tblUserEmailAddress (UserID, EmailAddress) VALUES (@p0, @p1)", id, "other-" + id + "@acme.example");
                 User found = new User();
                 Assert.True(found.GetUserIDByEmailAddress(Conn, "other-" + id + "@acme.example"));
                 Assert.Equal(new[] { id, "Tess", "Tester" }, new[] { found.ID, found.Forename, found.Surname });
@@ -196,14 +196,14 @@ namespace CSharp.Tests.Users
             string id = UsersDb.NewUser("secret1");
             try
             {
-                UsersDb.Exec("INSERT INTO tblCase (Status, FeeEarnerID, SupervisorID) VALUES ('NEW', @p0, NULL), ('CLOSED', @p0, NULL), ('NEW', 'other', @p0)", id);
-                UsersDb.Exec("INSERT INTO tblTask (Status, Type, UserID, Task) VALUES ('N', 'M', @p0, 'call'), ('C', 'M', @p0, 'done')", id);
+                TestDb.Exec("INSERT INTO tblCase (Status, FeeEarnerID, SupervisorID) VALUES ('NEW', @p0, NULL), ('CLOSED', @p0, NULL), ('NEW', 'other', @p0)", id);
+                TestDb.Exec("INSERT INTO tblTask (Status, Type, UserID, Task) VALUES ('N', 'M', @p0, 'call'), ('C', 'M', @p0, 'done')", id);
                 Assert.Equal((1, 1, 1), new User { ID = id }.GetUserCasesAndTaskCount(Conn));
             }
             finally
             {
-                UsersDb.Exec("DELETE FROM tblCase WHERE FeeEarnerID = @p0 OR SupervisorID = @p0", id);
-                UsersDb.Exec("DELETE FROM tblTask WHERE UserID = @p0", id);
+                TestDb.Exec("DELETE FROM tblCase WHERE FeeEarnerID = @p0 OR SupervisorID = @p0", id);
+                TestDb.Exec("DELETE FROM tblTask WHERE UserID = @p0", id);
                 UsersDb.DeleteUser(id);
             }
         }
@@ -211,8 +211,8 @@ namespace CSharp.Tests.Users
         [Fact]
         public void LastEmailAddressPerCaseKeepsTheLatest()
         {
-            string id = "u" + UsersDb.NewID();
-            int caseID = UsersDb.NewID();
+            string id = "u" + TestDb.NewID();
+            int caseID = TestDb.NewID();
             try
             {
                 new UserCaseLastEmailAddress { UserID = id, CaseID = caseID, EmailAddress = "first@acme.example" }.AddUpdate(Conn, id);

@@ -9,7 +9,7 @@ namespace CSharp.Tests.Users
     // S13: the beA message store: message with attachments and recipients, status list, locking, sent/failed/confirmed.
     public class beAMessageTests
     {
-        private static readonly string Conn = UsersDb.Conn;
+        private static readonly string Conn = TestDb.Conn;
 
         private static beaMessage NewMessage(string pStatus)
         {
@@ -22,7 +22,7 @@ namespace CSharp.Tests.Users
         [Fact]
         public void MessageIsStoredWithAttachmentsAndRecipientsAndListedByStatus()
         {
-            string status = "O" + UsersDb.NewID() % 1000000;
+            string status = "O" + TestDb.NewID() % 1000000;
             beaMessage message = NewMessage(status);
             message.AddUpdate(Conn, "tester");
             try

@@ -1,10 +1,10 @@
 using System;
 using System.Data.SqlClient;
 
-namespace CSharp.Tests.Claims
+namespace CSharp.Tests
 {
-    /// <summary>The test database, fresh case numbers and plain SQL for rows no project code writes (fee tables, limits).</summary>
-    internal static class ClaimsDb
+    /// <summary>The test database (started by stubs/start.sh), fresh numeric keys and plain SQL for rows no project code writes and for clearing up.</summary>
+    internal static class TestDb
     {
         public static readonly string Conn = Environment.GetEnvironmentVariable("INSIGHT_TEST_CONN") ?? "Server=127.0.0.1;Database=Insight;User ID=insight;Password=insight";
         private static readonly Random Rnd = new Random();
