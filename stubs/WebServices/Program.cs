@@ -1,4 +1,4 @@
-// Stand-in for the outside web services (HMRC, DVLA/MOT, SMS gateways, Google geocoding) on 127.0.0.1, plus an SMTP sink.
+// Stand-in for the outside web services (HMRC, DVLA/MOT, SMS gateways, Google geocoding, OIC claims portal, beA gateway) on 127.0.0.1, plus an SMTP sink.
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
@@ -31,6 +31,8 @@ public static class Program
     {
         Hmrc.Register();
         Services.Register();
+        Oic.Register();
+        BeA.Register();
         var lHttp = new TcpListener(IPAddress.Loopback, int.Parse(Setting("WEBSTUB_PORT", "8089")));
         var lSmtp = new TcpListener(IPAddress.Loopback, int.Parse(Setting("WEBSTUB_SMTP_PORT", "2525")));
         Smtp.Folder = Setting("WEBSTUB_MAIL_DIR", Path.Combine(Path.GetTempPath(), "webstub-mail"));

@@ -7,7 +7,7 @@ namespace CSharp.Tests.WebServices
 {
     public class VehicleTests
     {
-        private readonly string mVrn = "WS" + WebStub.Digits(2) + "ABC";
+        private readonly string mVrn = "WS" + WebStub.Digits(2) + WebStub.Letters(3);
 
         private void HoldVehicle()
         {

@@ -37,6 +37,16 @@ namespace CSharp.Tests.WebServices
             }
         }
 
+        public static string Letters(int pCount)
+        {
+            lock (Rnd)
+            {
+                char[] lLetters = new char[pCount];
+                for (int i = 0; i < pCount; i++) lLetters[i] = (char)('A' + Rnd.Next(26));
+                return new string(lLetters);
+            }
+        }
+
         public static string Get(string pPath)
         {
             using (WebClient lClient = new WebClient()) return lClient.DownloadString(Url + pPath);

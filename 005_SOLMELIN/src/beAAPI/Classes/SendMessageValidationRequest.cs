@@ -7,7 +7,7 @@ namespace SOLMELIN.beAAPI.Classes
 {
     public class SendMessageValidationRequest
     {
-        public List<beA.validation> Validations { get; set; }
+        public List<beA.validation> Validations { get; set; } = new List<beA.validation>();
         public string ValidationTokenMSG { get; set; }
     }
 }
