@@ -6,12 +6,13 @@ BEGIN
     WHEN 'PO' THEN 'tblPurchaseOrderHeader' WHEN 'RecurPay' THEN 'tblRecurringPayment' END;
 END //
 
--- Locks record RecordID of RecordType, or with RecordType 'Entity' the named entity of the branch, for UserID.
+-- Locks record RecordID of RecordType (through uspLockEntityRecord, its codes mapped), or with RecordType 'Entity' the named entity of the branch, for UserID.
 -- Returncode: -1 locked for UserID (also when already held by UserID), -9 held by another user (LockUser names them), 0 no such record.
 CREATE OR REPLACE PROCEDURE uspLockRecord(IN BranchID INT, IN RecordType VARCHAR(10), IN RecordID INT, IN EntityName VARCHAR(50), IN UserID VARCHAR(10),
   OUT Returncode INT, OUT LockUser VARCHAR(10))
 BEGIN
   DECLARE tbl VARCHAR(64) DEFAULT LedgerLockTable(RecordType);
+  DECLARE rc INT;
   IF RecordType = 'Entity' THEN
     INSERT IGNORE INTO tblEntityLock (BranchID, EntityName, LockUser, LockedTime) VALUES (IFNULL(BranchID, 0), EntityName, UserID, NOW());
     SELECT l.LockUser INTO LockUser FROM tblEntityLock l WHERE l.BranchID = IFNULL(BranchID, 0) AND l.EntityName = EntityName;
@@ -19,16 +20,8 @@ BEGIN
   ELSEIF tbl IS NULL THEN
     SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'uspLockRecord: unknown record type';
   ELSE
-    SET @llID = RecordID, @llUser = UserID, @llCount = 0, @llHolder = NULL;
-    SET @llSql = CONCAT('UPDATE ', tbl, ' SET LockUser = ? WHERE ID = ? AND (LockUser IS NULL OR LockUser = '''' OR LockUser = ?)');
-    PREPARE llStmt FROM @llSql;
-    EXECUTE llStmt USING @llUser, @llID, @llUser;
-    SET @llSql = CONCAT('SELECT COUNT(*), MAX(LockUser) INTO @llCount, @llHolder FROM ', tbl, ' WHERE ID = ?');
-    PREPARE llStmt FROM @llSql;
-    EXECUTE llStmt USING @llID;
-    DEALLOCATE PREPARE llStmt;
-    SET LockUser = @llHolder;
-    SET Returncode = CASE WHEN @llCount = 0 THEN 0 WHEN @llHolder = UserID THEN -1 ELSE -9 END;
+    CALL uspLockEntityRecord(tbl, RecordID, UserID, LockUser, rc);
+    SET Returncode = CASE rc WHEN 0 THEN -1 WHEN -1 THEN 0 ELSE -9 END;
   END IF;
 END //
 
@@ -42,15 +35,7 @@ BEGIN
   ELSEIF tbl IS NULL THEN
     SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'uspUnLockRecord: unknown record type';
   ELSE
-    SET @llID = RecordID, @llCount = 0;
-    SET @llSql = CONCAT('UPDATE ', tbl, ' SET LockUser = NULL WHERE ID = ?');
-    PREPARE llStmt FROM @llSql;
-    EXECUTE llStmt USING @llID;
-    SET @llSql = CONCAT('SELECT COUNT(*) INTO @llCount FROM ', tbl, ' WHERE ID = ?');
-    PREPARE llStmt FROM @llSql;
-    EXECUTE llStmt USING @llID;
-    DEALLOCATE PREPARE llStmt;
-    SET Returncode = IF(@llCount = 0, -1, 0);
+    CALL uspUnLockEntityRecord(tbl, RecordID, Returncode);
   END IF;
 END //
 DELIMITER ;
