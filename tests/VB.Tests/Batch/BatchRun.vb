@@ -25,6 +25,15 @@ Friend Module BatchRun
         End Using
     End Function
 
+    Private ReadOnly Rnd As New Random()
+
+    ''' <summary>A fresh test key: pPrefix and seven random digits.</summary>
+    Friend Function Key(pPrefix As String) As String
+        SyncLock Rnd
+            Return pPrefix & Rnd.Next(1000000, 9999999).ToString
+        End SyncLock
+    End Function
+
     ''' <summary>Runs SQL text with @p0, @p1... and returns the first column of the first row.</summary>
     Friend Function Sql(pText As String, ParamArray pValues() As Object) As Object
         Using c As New SqlConnection(Conn), cmd As New SqlCommand(pText, c)

@@ -12,10 +12,6 @@ Namespace People
             gDefault_ISOCurrencyCode = "GBP"
         End Sub
 
-        Friend Shared Function Key(pPrefix As String) As String
-            Return pPrefix & Rnd.Next(1000000, 9999999).ToString
-        End Function
-
         ''' <summary>A person row, as staff maintenance keeps them.</summary>
         Friend Shared Function NewPerson(pSurname As String, pForename As String, Optional pPostcode As String = Nothing, Optional pType As String = "Contact",
                                          Optional pStatus As String = "Active", Optional pID2 As String = Nothing, Optional pBranchID As Integer = 1) As String

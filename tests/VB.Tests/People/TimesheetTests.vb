@@ -49,7 +49,7 @@ Namespace People
             End Using
             NorteVo.Addressing.GeocodeURL = WebStub & "maps/api/geocode/json"
             NorteVo.Addressing.GoogleApiKey = "maps-key"
-            Dim org = OrgTests.Key("C")
+            Dim org = Key("C")
             Dim section As New ClientSection With {.Type = "C"c, .OrgID = org, .AddressLine1 = "2 Mill Road", .AddressLine3 = " ", .Postcode = postcode, .Title = "Depot",
                 .ScheduleType = "O"c, .OddMonHours = 2, .OddMonMins = 30, .EvenSunHours = 1, .Number1 = 1.5D}
             Assert.True(section.getLatLong())
@@ -74,8 +74,8 @@ Namespace People
 
         <Fact>
         Public Sub I14_Timesheets_FromRotaToWeeklyGridAndBack()
-            Dim employee = OrgTests.NewPerson(OrgTests.Key("Cl"), "Cleo", pType:="Staff")
-            Dim section = NewSection(OrgTests.Key("C"))
+            Dim employee = OrgTests.NewPerson(Key("Cl"), "Cleo", pType:="Staff")
+            Dim section = NewSection(Key("C"))
             Try
                 AddRota(section.ID, employee, Monday, "O", 1, "03:00")
                 AddRota(section.ID, employee, Monday, "O", 3, "02:30")
@@ -112,8 +112,8 @@ Namespace People
 
         <Fact>
         Public Sub Rota_CopiedToANewDateOnceAndDeletedByDate()
-            Dim employee = OrgTests.NewPerson(OrgTests.Key("Ro"), "Rita", pType:="Staff")
-            Dim section = NewSection(OrgTests.Key("C"))
+            Dim employee = OrgTests.NewPerson(Key("Ro"), "Rita", pType:="Staff")
+            Dim section = NewSection(Key("C"))
             Dim later = Monday.AddDays(28)
             Try
                 AddRota(section.ID, employee, Monday, "O", 1, "03:00")
@@ -133,8 +133,8 @@ Namespace People
 
         <Fact>
         Public Sub BankHolidayAndLockedDays_CountAsHolidayAndCannotChange()
-            Dim employee = OrgTests.NewPerson(OrgTests.Key("Bh"), "Ben", pType:="Staff")
-            Dim section = NewSection(OrgTests.Key("C"))
+            Dim employee = OrgTests.NewPerson(Key("Bh"), "Ben", pType:="Staff")
+            Dim section = NewSection(Key("C"))
             Try
                 AddRota(section.ID, employee, Monday, "O", 1, "03:00")
                 AddRota(section.ID, employee, Monday, "O", 2, "02:30")
@@ -163,7 +163,7 @@ Namespace People
 
         <Fact>
         Public Sub ExtraHours_GoOnTheClientsOpenInvoiceAtItsPrice()
-            Dim client = OrgTests.Key("X")
+            Dim client = Key("X")
             Dim line As New JobDetail With {.Status = "A", .InvoiceRef = "Cleaning", .Quantity = 10, .UnitPrice = 12D, .ValueNet = 120D, .VATRate = 20D, .ValueVAT = 24D, .ValueGross = 144D}
             Dim job As New Job With {.BranchID = 1, .TypeOfJob = "P"c, .Ref = "March cleaning", .OrgId = client, .ISOCurrencyCode = "GBP", .BaseISOCurrencyCode = "GBP", .VATRate = 20D,
                 .JobSections = New List(Of JobSection) From {New JobSection With {.Narrative = "Site", .JobDetails = New List(Of JobDetail) From {line}}}}
@@ -178,7 +178,7 @@ Namespace People
                 Dim added = extra.JobSections.Single.JobDetails.Single(Function(d) d.ID = detailId)
                 Assert.Equal((2D, 12D, 24D, 4.8D, 28.8D), (added.Quantity, added.UnitPrice, added.ValueNet, added.ValueVAT, added.ValueGross))
                 Dim none, noDetail As Integer
-                CommonFormsubs.UpdateExtraHoursOnActiveInvoice("E1", Monday, OrgTests.Key("X"), 0, "Extra", New TimeSpan(1, 0, 0), none, noDetail)
+                CommonFormsubs.UpdateExtraHoursOnActiveInvoice("E1", Monday, Key("X"), 0, "Extra", New TimeSpan(1, 0, 0), none, noDetail)
                 Assert.Equal((0, 0), (none, noDetail))
             Finally
                 job.Delete("SYSTEM", False, True, True)

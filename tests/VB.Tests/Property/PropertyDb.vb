@@ -3,17 +3,11 @@ Namespace PropertyArea
     ''' <summary>Points InsightCommon at the test database; makes and removes test properties, tenancies and tenants.</summary>
     Friend Module PropertyDb
 
-        Private ReadOnly Rnd As New Random()
-
         Friend Sub Connect()
             gConn = BatchRun.Conn & ";MultipleActiveResultSets=true"
             gUser.ID = "SYSTEM"
             gProperties = New List(Of PropertyInfo)
         End Sub
-
-        Friend Function Key(pPrefix As String) As String
-            Return pPrefix & Rnd.Next(1000000, 9999999).ToString
-        End Function
 
         Friend Function NewProperty(pName As String, Optional pStatus As String = "Active", Optional pBranchID As Integer = 1) As _Property
             Dim p As New _Property With {.Status = pStatus, .BranchID = pBranchID, .BuildingType = "Flat", .NickName = pName, .AddressLine1 = "1 Mill Road",

@@ -12,10 +12,6 @@ Namespace Staff
             gUser.ID = "SYSTEM"
         End Sub
 
-        Private Shared Function Key(pPrefix As String) As String
-            Return pPrefix & Rnd.Next(1000000, 9999999).ToString
-        End Function
-
         Private Shared Function NewPerson(pType As String, pSurname As String) As ThirdParty
             Dim p As New ThirdParty With {.TypeOfPerson = pType, .Surname = pSurname, .Forename = "Sam", .Gender = "F"c, .AddressLine1 = "1 Mill Road", .Postcode = "LS1 1AA",
                 .BranchID = 1, .Status = "Active", .DateofBirth = #5/17/1990#, .DateStarted = #1/6/2020#, .HolidayEntitlement = 28D, .JobTitle = "Dispenser",
