@@ -57,7 +57,6 @@ public static class BeA
     static string B64(byte[] pData) => Convert.ToBase64String(pData);
     static string NewToken() => B64(RandomNumberGenerator.GetBytes(24)).Replace('+', '-').Replace('/', '_');
     static string NewId() => (++Ids).ToString();
-    static string Str(JsonNode pNode, string pName) => pNode?[pName] is JsonValue v && v.TryGetValue(out string s) ? s : null;
     static Res Ok(object pBody) => Res.Json(200, pBody is JsonNode n ? n.ToJsonString() : pBody);
     static Res Fail(string pError) => Res.Json(200, new { error = pError });
     static Res NoSession() => Res.Json(401, new { error = "session invalid or expired" });

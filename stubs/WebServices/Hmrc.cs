@@ -43,7 +43,6 @@ public static class Hmrc
 
     static string NewId() => Guid.NewGuid().ToString("N");
     static string D(DateTime pDate) => pDate.ToString("yyyy-MM-dd", Inv);
-    static string Str(JsonNode pNode, string pName) => pNode?[pName] is JsonValue v && v.TryGetValue(out string s) ? s : null;
     static decimal Num(JsonNode pNode, string pName) => pNode?[pName] is JsonValue v && v.TryGetValue(out decimal d) ? d : 0;
     static bool TryDate(string pText, out DateTime pDate) => DateTime.TryParseExact(pText, "yyyy-MM-dd", Inv, DateTimeStyles.None, out pDate);
     static Res Error(int pStatus, string pCode, string pMessage, object pErrors = null) => Res.Json(pStatus, pErrors == null ? new { code = pCode, message = pMessage } : new { code = pCode, message = pMessage, errors = pErrors });

@@ -45,7 +45,6 @@ public static class Oic
     }
 
     static string Now() => DateTime.Now.ToString("s", Inv);
-    static string Str(JsonNode pNode, string pName) => pNode?[pName] is JsonValue v && v.TryGetValue(out string s) ? s : null;
     static decimal Num(JsonNode pNode, string pName) => pNode?[pName] is JsonValue v && (v.TryGetValue(out decimal d) || decimal.TryParse(v.ToString(), NumberStyles.Number, Inv, out d)) ? d : 0;
     static bool Yes(JsonNode pNode, string pName) => Regex.IsMatch(pNode?[pName]?.ToString() ?? "", "^(true|yes|y)$", RegexOptions.IgnoreCase);
     static Refusal Error(int pStatus, string pId, string pMessage, params (string Path, string Text)[] pInvalid) => new(Res.Json(pStatus, new { code = pStatus.ToString(), description = pMessage,

@@ -25,6 +25,9 @@ public static class Program
 
     public static void Route(string pMethod, string pPattern, Func<Req, Match, Res> pHandler) => Routes.Add((pMethod, new Regex("^" + pPattern + "$", RegexOptions.IgnoreCase), pHandler));
 
+    /// <summary>A JSON object's string member, or null.</summary>
+    public static string Str(JsonNode pNode, string pName) => pNode?[pName] is JsonValue v && v.TryGetValue(out string s) ? s : null;
+
     static string Setting(string pName, string pDefault) => Environment.GetEnvironmentVariable(pName) ?? pDefault;
 
     public static async Task Main()

@@ -37,7 +37,6 @@ public static class Services
     static T Add<T>(List<T> pList, T pItem) { pList.Add(pItem); return pItem; }
     static string Reg(string pText) => Regex.Replace(pText ?? "", @"\s", "").ToUpperInvariant();
     static string Norm(string pText) => Regex.Replace(pText ?? "", "[^A-Za-z0-9]", "").ToUpperInvariant();
-    static string Str(JsonNode pNode, string pName) => pNode?[pName] is JsonValue v && v.TryGetValue(out string s) ? s : null;
 
     static Res MotTests(Req r, Match m)
     {
