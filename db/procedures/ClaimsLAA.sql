@@ -108,7 +108,7 @@ END //
 CREATE OR REPLACE PROCEDURE uspReadLAABatches(IN IncludeCurrentDummyRow TINYINT(1))
 BEGIN
   SELECT * FROM (
-    SELECT 0 AS ID, 'Current' AS Status, NULL AS SubmissionPeriod, NULL AS AreaOfLaw, NULL AS BilledDate, CAST(COUNT(*) AS INT) AS TransactionCount,
+    SELECT 0 AS ID, 'Current' AS Status, NULL AS SubmissionPeriod, NULL AS AreaOfLaw, NULL AS BilledDate, COUNT(*) AS TransactionCount,
       CAST(IFNULL(SUM(s.ClaimedValueNET), 0) AS DECIMAL(19,4)) AS ValueNet, CAST(IFNULL(SUM(s.ClaimedValueVAT), 0) AS DECIMAL(19,4)) AS ValueVAT,
       CAST(IFNULL(SUM(s.ClaimedValueGross), 0) AS DECIMAL(19,4)) AS ValueGross, CAST(IFNULL(SUM(s.ActualValueNet), 0) AS DECIMAL(19,4)) AS ActualValueNet,
       CAST(IFNULL(SUM(s.ActualValueVAT), 0) AS DECIMAL(19,4)) AS ActualValueVAT, CAST(IFNULL(SUM(s.ActualValueGross), 0) AS DECIMAL(19,4)) AS ActualValueGross,

@@ -2,7 +2,7 @@ DELIMITER //
 -- The site's rota dates, latest first (date in column 2).
 CREATE OR REPLACE PROCEDURE uspGetClientSectionRotaDates(IN ClientSectionID INT)
 BEGIN
-  SELECT r.ClientSectionID, CAST(COUNT(DISTINCT r.EmployeeID) AS INT) AS Employees, r.EffectiveFrom
+  SELECT r.ClientSectionID, COUNT(DISTINCT r.EmployeeID) AS Employees, r.EffectiveFrom
   FROM tblRota r WHERE r.ClientSectionID = ClientSectionID GROUP BY r.ClientSectionID, r.EffectiveFrom ORDER BY r.EffectiveFrom DESC;
 END //
 

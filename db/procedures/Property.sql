@@ -264,7 +264,7 @@ END //
 CREATE OR REPLACE PROCEDURE uspGetPropertiesWithMultipleTenancies(IN BranchID INT)
 BEGIN
   SELECT p.ID, p.BranchID, p.Status, IFNULL(NULLIF(p.NickName, ''), p.AddressLine1) AS NickName, p.BuildingType, p.AddressLine1, p.AddressLine2,
-    p.AddressLine3, p.AddressLine4, p.AddressLine5, p.Postcode, p.ParentID, p.LandlordID, CAST(COUNT(*) AS INT) AS ActiveTenancies
+    p.AddressLine3, p.AddressLine4, p.AddressLine5, p.Postcode, p.ParentID, p.LandlordID, COUNT(*) AS ActiveTenancies
   FROM tblProperty p JOIN tblTenancyDetails t ON t.PropertyID = p.ID AND t.Status = 'Active'
   WHERE IFNULL(BranchID, 0) = 0 OR p.BranchID = BranchID
   GROUP BY p.ID HAVING COUNT(*) > 1 ORDER BY p.ID;
