@@ -14,6 +14,7 @@ namespace CSharp.Tests.DevEx
 {
     // D1: the report layouts dialog shown under Xvfb over the database (stubs/start.sh), each test with its own report ID.
     // The stand-in grid has a 20-pixel header and 20-pixel rows; Delete is the first column (49 wide), Report Type the next (233) where shown.
+    [Collection("Forms")]
     public class ReportLayoutsTests : IDisposable
     {
         private static readonly string Conn = TestDb.Conn;

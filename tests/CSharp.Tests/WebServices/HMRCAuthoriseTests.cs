@@ -11,6 +11,7 @@ using Xunit;
 namespace CSharp.Tests.WebServices
 {
     // S20: the HMRC authorise dialog shown modally under Xvfb and driven as a user would against the web stand-in.
+    [Collection("Forms")]
     public class HMRCAuthoriseTests
     {
         private readonly string mClient = "auth-" + WebStub.Digits(9);

@@ -13,7 +13,7 @@ Friend Module BatchRun
     ''' <summary>Returns the batch's console output.</summary>
     Friend Function Run(Optional pPassword As String = Credential) As String
         Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "InsightBatchProcess.exe")
-        Dim args = String.Join(" ", "127.0.0.1", "Insight", Credential, pPassword, "1")
+        Dim args = String.Join(" ", "127.0.0.1", New SqlConnectionStringBuilder(Conn).InitialCatalog, Credential, pPassword, "1")
         Dim info = If(Type.GetType("Mono.Runtime") IsNot Nothing, New ProcessStartInfo("mono", """" & exe & """ " & args), New ProcessStartInfo(exe, args))
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
@@ -27,10 +27,10 @@ Friend Module BatchRun
 
     Private ReadOnly Rnd As New Random()
 
-    ''' <summary>A fresh test key: pPrefix and seven random digits.</summary>
-    Friend Function Key(pPrefix As String) As String
+    ''' <summary>A fresh test key: pPrefix and pDigits random digits.</summary>
+    Friend Function Key(pPrefix As String, Optional pDigits As Integer = 7) As String
         SyncLock Rnd
-            Return pPrefix & Rnd.Next(1000000, 9999999).ToString
+            Return pPrefix & Rnd.Next(CInt(10 ^ (pDigits - 1)), CInt(10 ^ pDigits)).ToString
         End SyncLock
     End Function
 

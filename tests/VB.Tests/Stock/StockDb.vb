@@ -2,20 +2,15 @@ Imports System.Net
 
 Namespace StockArea
 
-    ''' <summary>Points InsightCommon at the test database; test keys and the web stand-in's admin calls.</summary>
+    ''' <summary>Points InsightCommon at the test database; the web stand-in's admin calls.</summary>
     Friend Module StockDb
 
-        Private ReadOnly Rnd As New Random()
         Friend ReadOnly WebUrl As String = If(Environment.GetEnvironmentVariable("WEBSTUB_URL"), "http://127.0.0.1:8089").TrimEnd("/"c) & "/"
 
         Friend Sub Connect()
             gConn = BatchRun.Conn
             gUser.ID = "SYSTEM"
         End Sub
-
-        Friend Function Key(pPrefix As String, Optional pDigits As Integer = 6) As String
-            Return pPrefix & Rnd.Next(CInt(10 ^ (pDigits - 1)), CInt(10 ^ pDigits)).ToString
-        End Function
 
         Friend Function Post(pPath As String, pJson As String) As String
             Using client As New WebClient()
