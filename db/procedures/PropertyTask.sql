@@ -64,7 +64,7 @@ BEGIN
   IF Type IS NULL THEN
     DELETE t FROM tblTask t WHERE t.LinkedReference = LinkedReference AND (Task IS NULL OR t.Task = Task);
   ELSE
-    SELECT t.ID INTO tid FROM tblTask t WHERE (t.ID = ID OR (t.LinkedReference = LinkedReference AND t.Type = Type))
+    SELECT t.ID INTO tid FROM tblTask t WHERE (t.ID = ID OR (t.LinkedReference = LinkedReference AND t.Type = Type AND t.Task = Task))
     ORDER BY t.ID = ID DESC, t.ID DESC LIMIT 1;
     IF tid IS NULL THEN
       INSERT INTO tblTask (Status, Type, UserID, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, Overdue, AutoReminder,

@@ -56,24 +56,27 @@ Public Class JobBatchTests
     End Sub
 
     <Fact>
-    Public Sub B9_BillingAppointment_SetsTheNextBillingDateAndAddsATask()
+    Public Sub B9_BillingAppointment_SetsTheNextBillingDateAndAddsATaskBesideTheClientsOthers()
         Dim client = JobTests.NewClient()
         Dim id = JobTests.NewJob("X"c, client).Add("SYSTEM", Nothing, "Single", False)
-        Dim appt As New Appointment
+        Dim quoteID = Quote(client, Today, 5)
+        Dim appt As New Appointment, inspection As New Appointment
         CommonFormsubs.SaveRecurringCalendarEntry(0, MonthlyRule(15), appt, "Billing", Nothing, id.ToString, "Cleaning " & client)
+        CommonFormsubs.SaveRecurringCalendarEntry(0, MonthlyRule(15), inspection, "Inspection", Nothing, id.ToString, "Check " & client)
         Try
             Dim output = Run()
             Assert.Contains("Billing Appointments Processed", output)
             Dim due = New Date(Today.AddDays(-1).Year, Today.AddDays(-1).Month, 15)
             If due < Today.AddDays(-1) Then due = due.AddMonths(1)
-            Assert.Equal(due, ReadJob(id).NextBillingDate)
-            Dim task = Tasks(client).Single
-            Assert.Equal(("Invoice Due: Cleaning " & client, due), (task.TaskDetails, task.DueDate))
+            Dim job = ReadJob(id)
+            Assert.Equal(due, job.NextBillingDate)
+            Dim found = Tasks(client).OrderBy(Function(t) t.TaskDetails).Select(Function(t) (t.TaskDetails, t.DueDate)).ToArray
+            Assert.Equal({("Inspection Due: Check " & client, job.NextInspectionDate), ("Invoice Due: Cleaning " & client, due), ("Quote " & quoteID & " Due to Expire Soon", Today.AddDays(5))}, found)
             Assert.Equal(1, New Appointment With {.Custom_LinkedID = id.ToString, .Custom_AppointmentType = "Billing"}.Read(gConn))
         Finally
-            appt.Delete(gConn)
+            appt.Delete(gConn) : inspection.Delete(gConn)
             RemoveTasks(client)
-            JobTests.Remove(id)
+            JobTests.Remove(id) : JobTests.Remove(quoteID)
         End Try
     End Sub
 
