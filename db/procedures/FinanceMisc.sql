@@ -40,7 +40,7 @@ BEGIN
   SELECT v.Registration FROM tblVehicle v WHERE v.SaleDate IS NULL OR v.SaleDate > NOW() ORDER BY v.Registration;
 END //
 
--- Current employees of the branch (all when BranchID <= 0) whose current standard rate is below the national minimum wage for their age today, with
+-- Current hourly-paid employees of the branch (all when BranchID <= 0) whose current standard rate is below the national minimum wage for their age today, with
 -- the new rates; overtime rates scale with the standard rate where ChangeOTn is set. Mode Update ends each current rate yesterday and starts the new one today.
 CREATE OR REPLACE PROCEDURE uspBatchUpdatePayRates(IN BranchID INT, IN BatchNumber INT, IN Mode VARCHAR(10), IN ChangeOT1 TINYINT(1), IN ChangeOT2 TINYINT(1),
   IN ChangeOT3 TINYINT(1), IN ChangeOT4 TINYINT(1), IN UserID VARCHAR(10))
@@ -57,9 +57,9 @@ BEGIN
            AND (w.AgeUpTo IS NULL OR w.AgeUpTo >= TIMESTAMPDIFF(YEAR, t.DateOfBirth, CURDATE()))
          ORDER BY w.EffectiveDate DESC, w.AgeUpTo IS NULL, w.AgeUpTo LIMIT 1) AS NewRateStd
       FROM tblEmployeePayRate r JOIN tblThirdParty t ON t.ID = r.EmployeeID
-      WHERE r.EffectiveEndDate IS NULL AND r.EffectiveStartDate < CURDATE() AND (t.DateFinished IS NULL OR t.DateFinished >= CURDATE())
+      WHERE r.EffectiveEndDate IS NULL AND r.EffectiveStartDate < CURDATE() AND r.HourlyRateStd > 0 AND (t.DateFinished IS NULL OR t.DateFinished >= CURDATE())
         AND (IFNULL(BranchID, 0) <= 0 OR t.BranchID = BranchID)) x
-    WHERE x.NewRateStd > IFNULL(x.HourlyRateStd, 0);
+    WHERE x.NewRateStd > x.HourlyRateStd;
   IF Mode = 'Update' THEN
     UPDATE tblEmployeePayRate r JOIN tmpPayRate p ON p.PayRateID = r.ID
     SET r.EffectiveEndDate = CURDATE() - INTERVAL 1 DAY, r.LastUpdatedTime = NOW(), r.LastUpdatedUser = UserID;

@@ -36,11 +36,12 @@ Namespace Finance
         End Sub
 
         <Fact>
-        Public Sub BatchUpdatePayRates_PreviewsThenRaisesRatesBelowTheMinimumWage()
+        Public Sub BatchUpdatePayRates_PreviewsThenRaisesHourlyRatesBelowTheMinimumWage()
             Dim branch = FinanceDb.Connect()
             Dim employee = "F" & branch
             Sql("INSERT INTO tblThirdParty (ID, Surname, Forename, DateOfBirth, BranchID) VALUES (@p0, 'Low', 'Paid', @p1, @p2)", employee, Today.AddYears(-30), branch)
-            Sql("INSERT INTO tblEmployeePayRate (EmployeeID, EffectiveStartDate, HourlyRateStd, HourlyRateOT1, HourlyRateOT2) VALUES (@p0, '2020-01-01', 5, 7.5, 10)", employee)
+            Sql("INSERT INTO tblThirdParty (ID, Surname, Forename, DateOfBirth, BranchID) VALUES (@p0, 'On', 'Salary', @p1, @p2)", employee & "S", Today.AddYears(-30), branch)
+            Sql("INSERT INTO tblEmployeePayRate (EmployeeID, EffectiveStartDate, AnnualSalary, HourlyRateStd, HourlyRateOT1, HourlyRateOT2) VALUES (@p0, '2020-01-01', NULL, 5, 7.5, 10), (@p1, '2020-01-01', 30000, 0, 0, 0)", employee, employee & "S")
             Try
                 Dim minimum = CDec(Sql("SELECT PayRate FROM tblMinimumWageRate WHERE Apprentice = 0 AND EffectiveDate <= CURDATE() AND AgeUpTo >= 30 ORDER BY EffectiveDate DESC, AgeUpTo LIMIT 1"))
                 Dim preview = CommonFormsubs.BatchUpdatePayRates(branch, "Preview", "SYSTEM", True, False, False, False).Tables(0)
@@ -51,8 +52,8 @@ Namespace Finance
                 Assert.Equal(10D, CDec(Sql("SELECT HourlyRateOT2 FROM tblEmployeePayRate WHERE EmployeeID = @p0 AND EffectiveStartDate = CURDATE()", employee)))
                 Assert.Equal(0, CommonFormsubs.BatchUpdatePayRates(branch, "Preview", "SYSTEM", True, False, False, False).Tables(0).Rows.Count)
             Finally
-                Sql("DELETE FROM tblEmployeePayRate WHERE EmployeeID = @p0", employee)
-                Sql("DELETE FROM tblThirdParty WHERE ID = @p0", employee)
+                Sql("DELETE FROM tblEmployeePayRate WHERE EmployeeID IN (@p0, @p1)", employee, employee & "S")
+                Sql("DELETE FROM tblThirdParty WHERE ID IN (@p0, @p1)", employee, employee & "S")
             End Try
         End Sub
 
