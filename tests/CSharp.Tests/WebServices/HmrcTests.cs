@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using SOLMELIN.HMRC;
+using SOLMELIN.HMRC.Agents;
 using SOLMELIN.HMRC.Hello;
 using SOLMELIN.HMRC.VAT;
 using SOLMELIN.oAuth;
@@ -47,6 +48,14 @@ namespace CSharp.Tests.WebServices
             Obligation lMet = Assert.Single(Obligations(lToken, new DateTime(2018, 4, 1), new DateTime(2018, 12, 31), "F").obligations);
             Assert.Equal("18A2", lMet.periodKey);
             Assert.Equal(DateTime.UtcNow.Date, lMet.receivedDate);
+        }
+
+        [Fact]
+        public void AgentInvitationForAVatClientIsAccepted()
+        {
+            string lToken = WebStub.UserToken("agent-" + mVrn).access_token;
+            authorisationRequest lRequest = new authorisationRequest { clientIdType = "vrn", clientId = mVrn, knownFact = "2018-04-01" };
+            Assert.True(new AgentAPI().createNewAuthorisation(WebStub.Url, lToken, "AARN" + WebStub.Digits(7), lRequest));
         }
 
         [Fact]

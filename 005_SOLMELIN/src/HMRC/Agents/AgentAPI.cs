@@ -1,3 +1,4 @@
+using System.Collections.Generic;
 using Newtonsoft.Json;
 using RestSharp;
 using NorteVo;
@@ -23,8 +24,7 @@ namespace SOLMELIN.HMRC.Agents
                     wb.Headers.Add("Accept", "application/vnd.hmrc.1.0+json");
                     wb.Headers.Add("Content-Type", "application/json");
                     wb.Headers.Add("Authorization", "Bearer " + token);
-                    byte[] serviceList = System.Text.Encoding.Default.GetBytes("{\"service\": [ \"MTD-VAT\" ] }");
-                    request.service = serviceList;
+                    request.service = new List<string> { "MTD-VAT" };
                     JavaScriptSerializer json = new JavaScriptSerializer();
                     string msg1 = json.Serialize(request);
                     string response = wb.UploadString(mtdBASE_URL + string.Format("agents/{0}/invitations", arn), "POST", msg1);
