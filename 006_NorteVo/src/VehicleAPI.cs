@@ -28,9 +28,9 @@ namespace NorteVo
         /// <summary>An unknown registration throws BaseAPICallerException whose message holds "NotFound".</summary>
         public VehicleDetails LookupVehicle(bool pTestSystem, string pDataSource, string pCountry, string pVRN)
         {
-            if (pDataSource != "DVLA" || pCountry != "GBR") throw new NotSupportedException("No vehicle lookup for " + pDataSource + " " + pCountry);
+            if (pDataSource != "DVLA") throw new NotSupportedException("No vehicle lookup for " + pDataSource);
             baseApiCaller lCaller = new baseApiCaller(pTestSystem ? DVLATestURL : DVLAURL, null, new Dictionary<string, string> { { "x-api-key", DVLAApiKey } });
-            JObject lReply = lCaller.Post<JObject>("vehicles", new { registrationNumber = pVRN.Replace(" ", "").ToUpperInvariant() });
+            JObject lReply = lCaller.Post<JObject>("vehicles", new { registrationNumber = pVRN.Replace(" ", "").ToUpperInvariant(), country = pCountry });
             Dvla lDvla = new Dvla { Make = (string)lReply["make"] };
             MotVed lMotVed = new MotVed { MotDue = (string)lReply["motExpiryDate"], VedExpiryDate = (string)lReply["taxDueDate"] };
             string lVrn = (string)lReply["registrationNumber"];

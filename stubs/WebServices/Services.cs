@@ -19,7 +19,7 @@ public static class Services
 
     public static void Register()
     {
-        Route("POST", "/_admin/vehicles", (r, m) => r.Json() is JsonObject v && Reg(Str(v, "registration")) != "" ? Res.Json(201, (Vehicles[Reg(Str(v, "registration"))] = v).ToJsonString()) : Res.Json(400, new { message = "a vehicle with a registration is required" }));
+        Route("POST", "/_admin/vehicles", (r, m) => r.Json() is JsonObject v && Reg(Str(v, "registration")) != "" ? Res.Json(201, (Vehicles[VehicleKey(Str(v, "country"), Str(v, "registration"))] = v).ToJsonString()) : Res.Json(400, new { message = "a vehicle with a registration (and its country, GBR if none) is required" }));
         Route("GET", "/trade/vehicles/mot-tests", MotTests);
         Route("POST", "/vehicle-enquiry/v1/vehicles", VehicleEnquiry);
         Route("POST", "/_admin/sms/accounts", AddAccount);
@@ -36,22 +36,24 @@ public static class Services
 
     static T Add<T>(List<T> pList, T pItem) { pList.Add(pItem); return pItem; }
     static string Reg(string pText) => Regex.Replace(pText ?? "", @"\s", "").ToUpperInvariant();
+    static string VehicleKey(string pCountry, string pReg) => (string.IsNullOrEmpty(pCountry) ? "GBR" : pCountry.ToUpperInvariant()) + " " + Reg(pReg);
     static string Norm(string pText) => Regex.Replace(pText ?? "", "[^A-Za-z0-9]", "").ToUpperInvariant();
 
     static Res MotTests(Req r, Match m)
     {
         if (string.IsNullOrEmpty(r.Header("x-api-key"))) return Res.Json(403, new { message = "Forbidden" });
         string lReg = Reg(r.Query["registration"]);
-        return Vehicles.TryGetValue(lReg, out var v) ? Res.Json(200, new JsonArray(v.DeepClone()).ToJsonString()) : Res.Json(404, new { httpStatus = "404", errorMessage = "No MOT Tests found with vehicle registration : " + lReg });
+        return Vehicles.TryGetValue(VehicleKey("GBR", lReg), out var v) ? Res.Json(200, new JsonArray(v.DeepClone()).ToJsonString()) : Res.Json(404, new { httpStatus = "404", errorMessage = "No MOT Tests found with vehicle registration : " + lReg });
     }
 
     /// <summary>The MOT expiry is that of the latest passed test the vehicle holds.</summary>
     static Res VehicleEnquiry(Req r, Match m)
     {
         if (string.IsNullOrEmpty(r.Header("x-api-key"))) return Res.Json(403, new { message = "Forbidden" });
-        string lReg = Reg(Str(r.Json(), "registrationNumber"));
+        JsonNode lBody = r.Json();
+        string lReg = Reg(Str(lBody, "registrationNumber"));
         if (!Regex.IsMatch(lReg, "^[A-Z0-9]{1,7}$")) return Res.Json(400, new { errors = new[] { new { status = "400", code = "ENQ103", title = "Bad Request", detail = "Invalid format for field - vehicle registration number" } } });
-        if (!Vehicles.TryGetValue(lReg, out var v)) return Res.Json(404, new { errors = new[] { new { status = "404", code = "404", title = "Vehicle Not Found", detail = "Record for vehicle not found" } } });
+        if (!Vehicles.TryGetValue(VehicleKey(Str(lBody, "country"), lReg), out var v)) return Res.Json(404, new { errors = new[] { new { status = "404", code = "404", title = "Vehicle Not Found", detail = "Record for vehicle not found" } } });
         DateTime? lExpiry = (v["motTests"] as JsonArray ?? new()).Where(t => Str(t, "testResult") == "PASSED" && Str(t, "expiryDate") != null)
             .Select(t => (DateTime?)DateTime.ParseExact(Str(t, "expiryDate"), "yyyy.MM.dd", Inv)).Max();
         var o = new JsonObject { ["registrationNumber"] = lReg, ["make"] = Str(v, "make"), ["colour"] = Str(v, "primaryColour"), ["fuelType"] = Str(v, "fuelType"), ["motStatus"] = lExpiry == null ? "No details held by DVLA" : lExpiry >= DateTime.Today ? "Valid" : "Not valid" };

@@ -50,7 +50,17 @@ namespace CSharp.Tests.WebServices
         public void UnknownVehicleIsReportedAsNotFoundForTheBatchToArchive()
         {
             Assert.Contains("NotFound", Assert.ThrowsAny<Exception>(() => new VehicleAPI().LookupVehicle(false, "DVLA", "GBR", mVrn)).Message);
-            Assert.DoesNotContain("NotFound", Assert.Throws<NotSupportedException>(() => new VehicleAPI().LookupVehicle(false, "DVLA", "IRL", "12D345")).Message);
+        }
+
+        [Fact]
+        public void LookupFindsAVehicleUnderItsOwnCountryOnly()
+        {
+            HoldVehicle();
+            string lIrish = "12D" + WebStub.Digits(4);
+            WebStub.Post("_admin/vehicles", "{\"registration\":\"" + lIrish + "\",\"country\":\"IRL\",\"make\":\"SEAT\"}");
+            Assert.Equal("SEAT", new VehicleAPI().LookupVehicle(false, "DVLA", "IRL", lIrish).make);
+            Assert.Contains("NotFound", Assert.ThrowsAny<Exception>(() => new VehicleAPI().LookupVehicle(false, "DVLA", "GBR", lIrish)).Message);
+            Assert.Contains("NotFound", Assert.ThrowsAny<Exception>(() => new VehicleAPI().LookupVehicle(false, "DVLA", "IRL", mVrn)).Message);
         }
     }
 }

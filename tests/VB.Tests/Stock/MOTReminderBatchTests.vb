@@ -60,11 +60,14 @@ Namespace StockArea
 
         <Fact>
         Public Sub B6_DueReminderIsTexted_AndExpiredOnesAreRecheckedThroughDVLA()
-            Dim client = Key("C"), vrn = Key("MD", 4), kept = Key("MX", 4), gone = Key("MG", 4)
+            Dim client = Key("C"), vrn = Key("MD", 4), kept = Key("MX", 4), gone = Key("MG", 4), irish = Key("12D", 4)
             Dim expiry = Today.AddDays(200)
-            Post("_admin/vehicles", "{""registration"":""" & kept & """,""make"":""FORD"",""model"":""FIESTA"",""motTests"":[{""testResult"":""PASSED"",""expiryDate"":""" & expiry.ToString("yyyy.MM.dd") & """}]}")
+            For Each v In {(kept, "GBR"), (irish, "IRL")}
+                Post("_admin/vehicles", "{""registration"":""" & v.Item1 & """,""country"":""" & v.Item2 & """,""make"":""FORD"",""model"":""FIESTA"",""motTests"":[{""testResult"":""PASSED"",""expiryDate"":""" & expiry.ToString("yyyy.MM.dd") & """}]}")
+            Next
             Dim due = Reminder(vrn, Today.AddDays(10), "07700 900123", client)
             Dim expired = Reminder(kept, Today.AddDays(-5), "07700900124"), archived = Reminder(gone, Today.AddDays(-20), "447700900125")
+            Dim expiredIrish = Reminder(irish, Today.AddDays(-5), "07700900127")
             Try
                 Dim result = RunWith(Key("dm"), 5)
                 Assert.Contains(" SMS Messages Sent: " & due & " " & vrn, result.Item1)
@@ -75,6 +78,7 @@ Namespace StockArea
                 Dim history = CStr(Sql("SELECT CONCAT(TypeofEntry, '|', Narrative) FROM tblHistory WHERE OrgID = @p0", client))
                 Assert.Matches("^S\|SMS Sent to 447700900123 Message ID: DY_\d+\r?\nMessage: " & System.Text.RegularExpressions.Regex.Escape(text) & "$", history)
                 Assert.Equal("Active/" & expiry.ToString("yyyy-MM-dd") & "/FORD/0", Row(expired))
+                Assert.Equal("Active/" & expiry.ToString("yyyy-MM-dd") & "/FORD/0", Row(expiredIrish))
                 Assert.Equal("Archived/" & Today.AddDays(-20).ToString("yyyy-MM-dd") & "/0", Row(archived))
                 Assert.Contains(result.Item2, Function(m) m.Contains("Subject: Insight SMS Confirmation - ") AndAlso m.Contains("SMS Messages Sent"))
             Finally
