@@ -83,15 +83,15 @@ Namespace PropertyArea
         End Sub
 
         <Fact>
-        Public Sub SaveAppointmentTask_KeepsOneTaskPerReference_AndDeleteByReferenceRemovesIt()
+        Public Sub SaveAppointmentTask_KeepsOneTaskPerReferenceAndText_AndDeleteByReferenceRemovesIt()
             Dim reference = Key("R")
             Try
                 CommonFormsubs.SaveAppointmentTask(reference, "Inspection", Today.AddDays(20))
-                CommonFormsubs.SaveAppointmentTask(reference, "Inspection moved", Today.AddDays(40))
+                CommonFormsubs.SaveAppointmentTask(reference, "Inspection", Today.AddDays(40))
                 Dim found = CommonFormsubs.GetTasks(reference, Nothing, vbNullChar, False, Nothing)
-                Assert.Equal({("Inspection moved", Today.AddDays(40), Today.AddDays(10), "I"c, "SYSTEM")},
+                Assert.Equal({("Inspection", Today.AddDays(40), Today.AddDays(10), "I"c, "SYSTEM")},
                              found.Select(Function(x) (x.TaskDetails, x.DueDate, x.ReminderDate, x.Type, x.UserID)).ToArray)
-                Dim t As New InsightCommon.Task With {.LinkedReference = reference, .TaskDetails = "Inspection moved"}
+                Dim t As New InsightCommon.Task With {.LinkedReference = reference, .TaskDetails = "Inspection"}
                 t.DeleteTaskByLinkedReference()
                 Assert.Empty(CommonFormsubs.GetTasks(reference, Nothing, vbNullChar, False, Nothing))
             Finally
