@@ -7,7 +7,7 @@ using Xunit;
 
 namespace CSharp.Tests.Claims
 {
-    // S6: LAA billing stages claim recorded work under the claim code's limit, batches take stages, CRM7 claims, RVG fees.
+    // S6: LAA billing stages claim recorded work under the claim code's limit (the fee schedules of db/seed/LAA.sql), batches take stages, CRM7 claims, RVG fees.
     public class LAABillingTests
     {
         private static readonly string Conn = TestDb.Conn;
@@ -41,9 +41,7 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void BillingStageClaimsTheCasesChargeableWorkCappedAtTheClaimCodeLimit()
         {
-            int caseID = TestDb.NewID(), dateRange = TestDb.NewID();
-            string area = "T" + dateRange % 100000;
-            TestDb.Exec("INSERT INTO LAAClaimCodeLimits (ClaimCodeRule, Area, DateRange, Type, ClaimLimit) VALUES ('INV', @p0, @p1, 'FixedFee', 350)", area, dateRange);
+            int caseID = TestDb.NewID();
             try
             {
                 Work(caseID, "Attendance", 200m); Work(caseID, "Preparation", 150m); Work(caseID, "Travel", 50m); Work(caseID, "Attendance", 99m, true);
@@ -52,7 +50,7 @@ namespace CSharp.Tests.Claims
                 Assert.Equal(new object[] { 0, "Current", 350m, 50m }, new[] { current["ID"], current["BillingStage"], current["CostsValueNET"], current["TravelNet"] });
 
                 LAACaseBillingStage stage = new LAACaseBillingStage { CaseID = caseID, ClaimCode = "INVC", BillingStage = "Final", FeeEarner = "FE1" };
-                stage.AddCaseBillingStage(Conn, "U1", ToClaim(caseID), null, area, null, dateRange, "INV", Vat, default(PoliceStationSchemeFees));
+                stage.AddCaseBillingStage(Conn, "U1", ToClaim(caseID), null, "LON", null, 1, "FIXED", Vat, default(PoliceStationSchemeFees));
 
                 LAACaseBillingStage read = new LAACaseBillingStage { ID = stage.ID };
                 read.Read(Conn);
@@ -67,7 +65,30 @@ namespace CSharp.Tests.Claims
             }
             finally
             {
-                TestDb.Exec("DELETE FROM LAAClaimCodeLimits WHERE Area = @p0", area);
+                CleanUp(caseID);
+            }
+        }
+
+        [Theory]
+        [InlineData(300, false, 250)]
+        [InlineData(500, false, 450)]
+        [InlineData(900, true, 900)]
+        public void MagistratesCourtStageClaimsTheSeededStandardFeeUntilTheCostsPassTheHigherLimit(decimal pCosts, bool pExceeded, decimal pClaimed)
+        {
+            int caseID = TestDb.NewID();
+            try
+            {
+                Work(caseID, "Attendance", pCosts);
+                List<DateRange> ranges = new List<DateRange> { new DateRange { ID = 1, Type = MyEnums.Parm_DateRanges_LAAFeeSetsAndLimits, StartDate = new DateTime(2020, 1, 1), EndDate = new DateTime(2030, 12, 31) } };
+                LAACaseBillingStage stage = new LAACaseBillingStage { CaseID = caseID, ClaimCode = "PROM", BillingStage = "Final", FeeEarner = "FE1", RepresentationOrderDate = new DateTime(2024, 3, 1), StandardFeeCategory = "1A" };
+                stage.AddCaseBillingStage(Conn, "U1", ToClaim(caseID), null, "LON", ranges, 1, "MAGCOURT", Vat, default(PoliceStationSchemeFees));
+
+                LAACaseBillingStage read = new LAACaseBillingStage { ID = stage.ID };
+                read.Read(Conn);
+                Assert.Equal(new object[] { pExceeded, pClaimed, pClaimed / 5 }, new object[] { read.ThresholdExceeded, read.ClaimedValueNet, read.ClaimedValueVAT });
+            }
+            finally
+            {
                 CleanUp(caseID);
             }
         }
@@ -145,20 +166,11 @@ namespace CSharp.Tests.Claims
         [Fact]
         public void RVGFeeIsTheFirstValueStepHoldingTheAmountAtTheRate()
         {
-            int dateRange = TestDb.NewID();
-            TestDb.Exec("INSERT INTO tblRVGFees (DateRange, ValueLimit, Fee) VALUES (@p0, 500, 49), (@p0, 1000, 88), (@p0, 1500, 127)", dateRange);
-            try
-            {
-                List<DateRange> ranges = new List<DateRange> { new DateRange { ID = dateRange, Type = MyEnums.Parm_DateRanges_RVGFees, StartDate = new DateTime(2021, 1, 1), EndDate = new DateTime(2030, 12, 31) } };
-                (List<RVGFee> cache, decimal fee) = new RVGFee().GetRVGFee(ranges, null, Conn, 700m, 1.3m, new DateTime(2024, 1, 10));
-                Assert.Equal(114.40m, fee);
-                Assert.Equal(new[] { 500m, 1000m, 1500m }, cache.Select(c => c.Limit));
-                Assert.Equal(165.10m, new RVGFee().GetRVGFee(ranges, cache, Conn, 1500m, 1.3m, new DateTime(2024, 1, 10)).Item2);
-            }
-            finally
-            {
-                TestDb.Exec("DELETE FROM tblRVGFees WHERE DateRange = @p0", dateRange);
-            }
+            List<DateRange> ranges = new List<DateRange> { new DateRange { ID = 1, Type = MyEnums.Parm_DateRanges_RVGFees, StartDate = new DateTime(2021, 1, 1), EndDate = new DateTime(2030, 12, 31) } };
+            (List<RVGFee> cache, decimal fee) = new RVGFee().GetRVGFee(ranges, null, Conn, 700m, 1.3m, new DateTime(2024, 1, 10));
+            Assert.Equal(114.40m, fee);
+            Assert.Equal(new[] { 500m, 1000m, 1500m, 2000m, 3000m, 4000m, 5000m }, cache.Select(c => c.Limit));
+            Assert.Equal(165.10m, new RVGFee().GetRVGFee(ranges, cache, Conn, 1500m, 1.3m, new DateTime(2024, 1, 10)).Item2);
         }
     }
 }
