@@ -1,4 +1,4 @@
-// Stand-in for DevExpress.XtraGrid.Views.Grid (DevExpress WinForms): the grid view over its grid's rows (a DataTable in sort order): focus, new row, cells, deletes, in-place editor, hit tests on fixed-height rows.
+// Stand-in for DevExpress.XtraGrid.Views.Grid (DevExpress WinForms): the grid view over its grid's rows (a DataTable in sort order): focus, new row, cells, deletes, in-place editor, hit tests on and drawing of fixed-height rows under a header.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -88,7 +88,7 @@ namespace DevExpress.XtraGrid.Views.Grid
                 int i = Rows.IndexOf(focused);
                 return focused == null ? GridControl.InvalidRowHandle : focused == newRow ? GridControl.NewItemRowHandle : i < 0 ? GridControl.InvalidRowHandle : i;
             }
-            set { CloseEditor(); focused = Row(value); }
+            set { CloseEditor(); focused = Row(value); GridControl?.Invalidate(); }
         }
 
         public int SelectedRowsCount => FocusedRowHandle == GridControl.InvalidRowHandle ? 0 : 1;
@@ -105,6 +105,7 @@ namespace DevExpress.XtraGrid.Views.Grid
         {
             object row = Row(rowHandle);
             if (row != null) TypeDescriptor.GetProperties(row)[column.FieldName].SetValue(row, value);
+            GridControl?.Invalidate();
         }
 
         public int LocateByValue(string fieldName, object value)
@@ -118,6 +119,7 @@ namespace DevExpress.XtraGrid.Views.Grid
             CloseEditor();
             focused = newRow = ((IBindingList)Rows).AddNew();
             InitNewRow?.Invoke(this, new InitNewRowEventArgs(GridControl.NewItemRowHandle));
+            GridControl.Invalidate();
         }
 
         public void UpdateCurrentRow()
@@ -135,6 +137,7 @@ namespace DevExpress.XtraGrid.Views.Grid
             rows.RemoveAt(i);
             if (row == newRow) newRow = null;
             if (row == focused) focused = rows.Count == 0 ? null : rows[Math.Min(i, rows.Count - 1)];
+            GridControl.Invalidate();
         }
 
         public void CloseEditor()
@@ -178,6 +181,26 @@ namespace DevExpress.XtraGrid.Views.Grid
             editor = new TextBox { Bounds = new Rectangle(Left(c), (hit.RowHandle + 1) * RowHeight, c.Width, RowHeight), Text = Convert.ToString(GetRowCellValue(hit.RowHandle, c)),
                 CharacterCasing = (c.ColumnEdit as RepositoryItemTextEdit)?.CharacterCasing ?? CharacterCasing.Normal };
             GridControl.Controls.Add(editor);
+        }
+
+        internal void Draw(Graphics g)
+        {
+            TextFormatFlags flags = TextFormatFlags.VerticalCenter | TextFormatFlags.SingleLine | TextFormatFlags.EndEllipsis;
+            g.FillRectangle(SystemBrushes.Control, 0, 0, GridControl.Width, RowHeight);
+            foreach (GridColumn c in VisibleColumns)
+            {
+                TextRenderer.DrawText(g, c.Caption ?? c.FieldName, GridControl.Font, new Rectangle(Left(c), 0, c.Width, RowHeight), SystemColors.ControlText, flags);
+                g.DrawLine(SystemPens.ControlDark, Left(c) + c.Width - 1, 0, Left(c) + c.Width - 1, RowHeight - 1);
+            }
+            g.DrawLine(SystemPens.ControlDark, 0, RowHeight - 1, GridControl.Width, RowHeight - 1);
+            for (int i = 0; i < Rows.Count && (i + 1) * RowHeight < GridControl.Height; i++)
+            {
+                bool isFocused = rows[i] == focused;
+                if (isFocused) g.FillRectangle(SystemBrushes.Highlight, 0, (i + 1) * RowHeight, GridControl.Width, RowHeight);
+                foreach (GridColumn c in VisibleColumns)
+                    TextRenderer.DrawText(g, c.FieldName == null ? "" : Convert.ToString(GetRowCellValue(i, c)), GridControl.Font, new Rectangle(Left(c), (i + 1) * RowHeight, c.Width, RowHeight),
+                        isFocused ? SystemColors.HighlightText : SystemColors.WindowText, flags);
+            }
         }
 
         internal void MouseDoubleClick(MouseEventArgs e) => DoubleClick?.Invoke(this, new DXMouseEventArgs(e.Button, e.Clicks, e.X, e.Y, e.Delta));

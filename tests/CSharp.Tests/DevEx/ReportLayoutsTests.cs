@@ -64,6 +64,22 @@ namespace CSharp.Tests.DevEx
         }
 
         [Fact]
+        public void Select_TheGridDrawsTheLayoutsInRowsWithTheFocusedRowMarked()
+        {
+            Saved("A layout");
+            Open("Select", new SavedReport { ReportID = reportID });
+            GridControl grid = Find<GridControl>("gcSavedReports");
+            using (Bitmap shot = new Bitmap(grid.Width, grid.Height))
+            {
+                grid.DrawToBitmap(shot, new Rectangle(Point.Empty, shot.Size));
+                Func<int, int, int> pixel = (x, y) => shot.GetPixel(x, y).ToArgb();
+                Assert.Equal(SystemColors.Highlight.ToArgb(), pixel(grid.Width - 2, 30));
+                Assert.Equal(SystemColors.Window.ToArgb(), pixel(grid.Width - 2, 50));
+                Assert.Contains(Enumerable.Range(50, 100), x => pixel(x, 30) != SystemColors.Highlight.ToArgb());
+            }
+        }
+
+        [Fact]
         public void Select_AddNewClosesTheListForANewLayout()
         {
             Saved("A layout");
