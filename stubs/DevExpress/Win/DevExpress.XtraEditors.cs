@@ -20,7 +20,7 @@ namespace DevExpress.XtraEditors
 
     public class LabelControl : Label
     {
-        public LabelControl() { Appearance = new AppearanceObject(this); }
+        public LabelControl() { AutoSize = true; Appearance = new AppearanceObject(this); }
         public AppearanceObject Appearance { get; }
         public new BorderStyles BorderStyle { get; set; }
     }
