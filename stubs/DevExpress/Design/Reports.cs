@@ -124,7 +124,18 @@ namespace DevExpress.XtraReports.UI {
         public void ValidateScripts(string[] references, Diagnostics.IErrorContainer errorContainer) { }
         public XElement SaveLayoutToXElement() => new XElement("XtraReportsLayoutSerializer",
             new XAttribute("ControlType", ControlType), new XAttribute("Name", Name ?? string.Empty), new XAttribute("ScriptLanguage", ScriptLanguage),
-            new XElement("Controls", AllControls().Select(c => new XElement("Item", new XAttribute("ControlType", c.ControlType), new XAttribute("Name", c.Name ?? string.Empty)))));
+            ControlsElement(this));
+        static XElement ControlsElement(XRControl parent) => new XElement("Controls", parent.Controls.Select(c => new XElement("Item", new XAttribute("ControlType", c.ControlType), new XAttribute("Name", c.Name ?? string.Empty), ControlsElement(c))));
+        static void LoadControls(XRControl parent, XElement element, bool ignoreErrors) {
+            foreach(var item in element.Elements("Controls").Elements("Item")) {
+                var type = typeof(XRControl).Assembly.GetType((string)item.Attribute("ControlType"), !ignoreErrors);
+                if(type == null) continue;
+                var control = (XRControl)Activator.CreateInstance(type);
+                control.Name = (string)item.Attribute("Name");
+                parent.Controls.Add(control);
+                LoadControls(control, item, ignoreErrors);
+            }
+        }
         public void SaveLayoutToXml(string fileName) => SaveLayoutToXElement().Save(fileName);
         public void SaveLayoutToXml(Stream stream) => SaveLayoutToXElement().Save(stream);
         public void LoadLayoutInternal(Stream stream, bool ignoreErrors) {
@@ -133,6 +144,7 @@ namespace DevExpress.XtraReports.UI {
                 var root = XElement.Load(stream);
                 Name = (string)root.Attribute("Name");
                 if(Enum.TryParse((string)root.Attribute("ScriptLanguage"), out ScriptLanguage language)) ScriptLanguage = language;
+                LoadControls(this, root, ignoreErrors);
             } finally { Loading = false; }
         }
         public static XtraReport FromStreamInternal(Stream stream, bool loadState, bool ignoreErrors) { var report = new XtraReport(); report.LoadLayoutInternal(stream, ignoreErrors); return report; }
