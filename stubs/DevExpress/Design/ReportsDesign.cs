@@ -97,7 +97,7 @@ namespace DevExpress.XtraReports.Design {
             this.reportDesigner = reportDesigner;
             host = reportDesigner?.DesignerHost;
             report = host?.RootComponent as XtraReport;
-            Pages.AddRange(new[] { new TabPageInfo { Text = "Designer" }, new TabPageInfo { Text = "Preview" }, new TabPageInfo { Text = "Scripts" } });
+            Pages.AddRange(new[] { new TabPageInfo { Text = "Designer" }, new TabPageInfo { Text = "Preview" } });
         }
         public List<TabPageInfo> Pages { get; } = new List<TabPageInfo>();
         public int SelectedIndex { get; set; }
@@ -114,7 +114,7 @@ namespace DevExpress.XtraReports.Design {
         protected virtual void AddScriptsPage() => Pages.Add(new TabPageInfo { Text = "Scripts" });
     }
     public abstract class RemoteReportTabControlBase : ReportTabControlBase {
-        protected RemoteReportTabControlBase(ReportDesignerBase reportDesigner) : base(reportDesigner) { PrintingSystem = new ReportServer.Printing.RemotePrintingSystem(); }
+        protected RemoteReportTabControlBase(ReportDesignerBase reportDesigner) : base(reportDesigner) { PrintingSystem = new ReportServer.Printing.RemotePrintingSystem(); Pages.Add(new TabPageInfo { Text = "Scripts" }); }
         public IReport PreviewReport { get; protected set; }
         protected virtual void OnReportServiceClientDemanded(object sender, ReportServer.Printing.ReportServiceClientDemandedEventArgs e) { }
         protected virtual DocumentServices.ServiceModel.DataContracts.InstanceIdentity CreateReportIdentity() => null;
@@ -155,7 +155,14 @@ namespace DevExpress.XtraReports.Design {
         public override void Initialize(IComponent component) {
             base.Initialize(component);
             InitializeServiceHelper();
-            if(servHelper != null) InitializeWizardServices(servHelper);
+            if(servHelper != null) {
+                InitializeWizardServices(servHelper);
+                var propertyFilter = CreatePropertyFilterService();
+                if(propertyFilter != null) servHelper.ReplaceService(typeof(IPropertyFilterService), propertyFilter);
+                servHelper.ReplaceService(typeof(InheritanceHelperService), GetInheritanceHelperService());
+                servHelper.ReplaceService(typeof(TypePickerBase), (container, type) => CreateReportSourcePicker());
+            }
+            ActivateMenuCommands();
             if(DesignerHost != null) {
                 DesignerHost.LoadComplete += OnLoadComplete;
                 if(DesignerHost.GetService(typeof(IComponentChangeService)) is IComponentChangeService changes) changes.ComponentAdding += OnComponentAdding;
