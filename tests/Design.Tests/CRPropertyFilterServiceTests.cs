@@ -1,6 +1,9 @@
 using System;
 using System.Collections;
 using System.ComponentModel;
+using System.ComponentModel.Design;
+using System.IO;
+using DevExpress.XtraReports.Design.NetCore;
 using DevExpress.XtraReports.Design.NetCore.Services;
 using DevExpress.XtraReports.UI;
 using Xunit;
@@ -36,6 +39,18 @@ namespace Design.Tests {
 
             Assert.False(((PropertyDescriptor)properties[nameof(XRControl.Name)]).IsBrowsable);
             Assert.False(((PropertyDescriptor)properties[nameof(XtraReport.ScriptsSource)]).IsBrowsable);
+        }
+        [Fact]
+        public void AHostedReportDesignerHidesWhatItsFilterFilters() {
+            using(var surface = new DesignSurface()) {
+                surface.BeginLoad(new CRDesignerLoader(null, Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".repx")));
+                var report = ((IDesignerHost)surface.GetService(typeof(IDesignerHost))).RootComponent;
+                var properties = TypeDescriptor.GetProperties(report);
+
+                Assert.False(properties[nameof(XtraReport.ScriptLanguage)].IsBrowsable);
+                Assert.False(properties[nameof(XtraReport.ScriptReferences)].IsBrowsable);
+                Assert.True(properties[nameof(XtraReport.ScriptsSource)].IsBrowsable);
+            }
         }
     }
 }
