@@ -1114,6 +1114,9 @@ Public Class Org
                 MsgBox("Record Not Deleted - Response Code " & CStr(lRecordAffected))
             End If
 
+            ' remove the org from gOrganisations
+            gOrganisations.RemoveAll(Function(o) o.ID = cID)
+
         Catch ex As SqlException
             lMessage = ex.Message
             ' Only this foreign key conflict gets the linked-records message. The match is on SQL
@@ -1142,9 +1145,6 @@ Public Class Org
 
                 End If
             End If
-
-            ' remove the org from gOrganisations
-            gOrganisations.RemoveAll(Function(o) o.ID = cID)
         Catch ex As Exception
             ' record not updated...?
             Throw

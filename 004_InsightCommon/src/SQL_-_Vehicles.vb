@@ -598,6 +598,7 @@ Public Structure ProductLinks
                 If Not rst.IsDBNull(6) Then ProductCode = rst.GetString(6)
                 If Not rst.IsDBNull(7) Then LastUpdatedUser = rst.GetString(7)
                 If Not rst.IsDBNull(8) Then LastUpdatedTime = rst.GetDateTime(8)
+                If Not rst.IsDBNull(9) Then LinkedProductCode = rst.GetString(9)
 
             End While
 

@@ -7,7 +7,7 @@ using NorteVo.Vehicle;
 
 namespace NorteVo
 {
-    /// <summary>Vehicle lookup through the DVLA Vehicle Enquiry Service (British registrations only).</summary>
+    /// <summary>Vehicle lookup through the DVLA Vehicle Enquiry Service (the registration is looked up in the country given).</summary>
     public class VehicleAPI
     {
         public static string DVLAURL = ConfigurationSettings.AppSettings["DVLAURL"] ?? "https://driver-vehicle-licensing.api.gov.uk/vehicle-enquiry/v1";

@@ -61,6 +61,7 @@ Namespace People
                 Assert.Equal(1, org.Delete("SYSTEM"))
                 RemovePeople(contact)
             End Try
+            Assert.DoesNotContain(gOrganisations, Function(o) o.ID = org.ID)
             Assert.Equal(0L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM tblOrganisation WHERE ID = @p0", org.ID)))
         End Sub
 

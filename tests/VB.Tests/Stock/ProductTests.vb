@@ -160,7 +160,7 @@ Namespace StockArea
 
                 Dim links As New ProductLinks With {.ProductCategoryID = cat, .ProductSubCategoryID = "SUB", .ProductCode = main.ProductCode}
                 links.Read(True)
-                Assert.Equal((toA, "C"c, "Active", 2, cat), (links.ID, links.Type, links.Status, links.Sequence, links.ProductCategoryID))
+                Assert.Equal((toA, "C"c, "Active", 2, cat, a.ProductCode), (links.ID, links.Type, links.Status, links.Sequence, links.ProductCategoryID, links.LinkedProductCode))
             Finally
                 For Each p In {main, a, b, c}
                     p.Delete()
