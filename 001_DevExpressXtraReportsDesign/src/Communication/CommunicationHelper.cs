@@ -66,7 +66,7 @@ namespace DevExpress.XtraReports.Design.Communication {
             ErrorSource errorSource;
             Enum.TryParse(errorInfo.ErrorSource, out errorSource);
             ErrorType errorType;
-            Enum.TryParse(errorInfo.ErrorSource, out errorType);
+            Enum.TryParse(errorInfo.ErrorType, out errorType);
             return new DevExpress.XtraReports.Diagnostics.ErrorData() {
                 Code = errorInfo.Code,
                 Data = new ScriptData() {
@@ -86,7 +86,7 @@ namespace DevExpress.XtraReports.Design.Communication {
             ErrorSource errorSource;
             Enum.TryParse(errorInfo.ErrorSource, out errorSource);
             ErrorType errorType;
-            Enum.TryParse(errorInfo.ErrorSource, out errorType);
+            Enum.TryParse(errorInfo.ErrorType, out errorType);
             return new ControlErrorData(control) {
                 Code = errorInfo.Code,
                 Description = errorInfo.Description,
@@ -99,7 +99,7 @@ namespace DevExpress.XtraReports.Design.Communication {
             ErrorSource errorSource;
             Enum.TryParse(errorInfo.ErrorSource, out errorSource);
             ErrorType errorType;
-            Enum.TryParse(errorInfo.ErrorSource, out errorType);
+            Enum.TryParse(errorInfo.ErrorType, out errorType);
             return new DevExpress.XtraReports.Diagnostics.ErrorData() {
                 Code = errorInfo.Code,
                 Description = errorInfo.Description,

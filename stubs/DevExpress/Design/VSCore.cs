@@ -80,7 +80,7 @@ namespace DevExpress.XtraReports.Design.VSCore.DataContracts {
         public object Image { get; set; }
     }
     public class ConnectionStringInformation { public string Name { get; set; } public string ProviderName { get; set; } public string ConnectionString { get; set; } }
-    public class ErrorDataInfo { public string Code { get; set; } public string Description { get; set; } public string ErrorSource { get; set; } public string Message { get; set; } }
+    public class ErrorDataInfo { public string Code { get; set; } public string Description { get; set; } public string ErrorSource { get; set; } public string ErrorType { get; set; } public string Message { get; set; } }
     public class ControlErrorDataInfo : ErrorDataInfo { public string ControlName { get; set; } }
     public class ScriptErrorDataInfo : ErrorDataInfo { public int Line { get; set; } public int Column { get; set; } public string Error { get; set; } }
     public class XtraSerializableInfo {
