@@ -129,7 +129,7 @@ namespace DevExpress.XtraReports.Design.NetCore {
 			return null;
 		}
 		static CodeStatement GenerateXPObjectSourceAssignment(string name, XPObjectSource component) {
-			var typeString = component?.EntityType.ClassType.AssemblyQualifiedName;
+			var typeString = component?.EntityType?.ClassType?.AssemblyQualifiedName;
 			if (!string.IsNullOrEmpty(typeString)) {
 				return GenerateXPObjectSourceTypeAssignment(name, typeString);
 			}
