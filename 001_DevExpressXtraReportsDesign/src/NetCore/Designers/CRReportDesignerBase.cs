@@ -352,8 +352,8 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
 			var connectionStringService = GetService<IConnectionStringsService>();
 			base.OnLoadComplete(sender, e);
 
-			var projectFullName = GetService<ProjectItem>().ContainingProject.FullName;
-			var baseDirectory = Path.GetDirectoryName(projectFullName);
+			var projectFullName = GetService<ProjectItem>()?.ContainingProject?.FullName;
+			var baseDirectory = string.IsNullOrEmpty(projectFullName) ? null : Path.GetDirectoryName(projectFullName);
 
 			ConfigureRemoteDesigerProcess(externalDesignerTool, connectionStringService, baseDirectory);
 		}
