@@ -433,7 +433,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Helpers
                 outputService.OutputString(packageName + " successfully installed\r\n");
 
             } catch(Exception ex) {
-                outputService.OutputString(ex.InnerException.Message + "\r\n");
+                outputService.OutputString((ex.InnerException ?? ex).Message + "\r\n");
                 return false;
             } finally {
                 Cursor.Current = Cursors.Default;
@@ -447,6 +447,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Helpers
                 if(componentModel == null || project == null || exportProvider == null) return false;
                 var packageUninstaller = new VsPackageUninstallerInterfaceAccessor(exportProvider);
                 packageUninstaller.UninstallPackage(project, packageName, false);
+                return true;
             } catch { }
             return false;
         }
