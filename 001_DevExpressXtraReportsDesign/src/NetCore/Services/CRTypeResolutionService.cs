@@ -186,14 +186,14 @@ namespace DevExpress.XtraReports.Design.NetCore.Services
                     assemblies =  new Assembly[] { typeof(int).Assembly, typeof(System.Data.DataSet).Assembly, typeof(IComponent).Assembly };
                 }
                 bool isNullableType = false;                
-                name = GetShortTypeName(name, out assemblyName, out isNullableType);
+                string shortName = GetShortTypeName(name, out assemblyName, out isNullableType);
                 if(!string.IsNullOrEmpty(assemblyName)) {
                     type = assemblies.Where(a => a.FullName.StartsWith(assemblyName + ",")).
-                        Select(a => SafeTypeResolver.GetKnownType(a, name)).
+                        Select(a => SafeTypeResolver.GetKnownType(a, shortName)).
                         FirstOrDefault();
                 } else {
                     type = assemblies.
-                        Select(a => SafeTypeResolver.GetKnownType(a, name)).
+                        Select(a => SafeTypeResolver.GetKnownType(a, shortName)).
                         Where(x => x != null).FirstOrDefault();
                 }
                 if(type != null && isNullableType) {
