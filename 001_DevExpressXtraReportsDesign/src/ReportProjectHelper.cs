@@ -90,6 +90,8 @@ namespace DevExpress.XtraReports.Design {
 
         public static bool IsNetStandardOrAspNetCoreSupported(EnvDTE.Project project) {
             var tName = GetTargetFramework(project);
+            if(tName == null)
+                return false;
             return IsNetStandardOrNetCoreAppSupported(tName) ||
                    (tName.Identifier == NETFramework && tName.Version >= fullframeworkNetstandard2CompatibleVersion &&
                    IsAspNetCoreProject(project));
@@ -103,7 +105,7 @@ namespace DevExpress.XtraReports.Design {
             return IsNetStandardOrNetCoreAppSupported(tName);
         }
         static bool IsNetStandardOrNetCoreAppSupported(FrameworkName targetFramework) {
-            return (targetFramework.Identifier == NETStandard || targetFramework.Identifier == NETCoreApp) && 
+            return targetFramework != null && (targetFramework.Identifier == NETStandard || targetFramework.Identifier == NETCoreApp) && 
                   targetFramework.Version >= new Version(2, 0);
         }
         public static bool IsNetCoreAppSupported(EnvDTE.Project project) {
@@ -119,7 +121,7 @@ namespace DevExpress.XtraReports.Design {
             return IsNet5AppSupported(tName);
         }
         static bool IsNet5AppSupported(FrameworkName targetFramework) {
-            return (targetFramework.Identifier == NETCoreApp) && targetFramework.Version >= new Version(5, 0);
+            return targetFramework != null && (targetFramework.Identifier == NETCoreApp) && targetFramework.Version >= new Version(5, 0);
         }
         static bool IsDesktopProject(EnvDTE.Project project) {
             if(project.FileName == null || !File.Exists(project.FileName))
