@@ -13,7 +13,7 @@ namespace DevExpress.XtraReports.Design.Wizard {
 		public string AssemblyLocation { get; set; }
 		public System.Reflection.Assembly Assembly { get; set; }
 		public TypeInfo Clone() {
-			return new TypeInfo(FullName);
+			return new TypeInfo(FullName) { AssemblyName = AssemblyName, AssemblyLocation = AssemblyLocation, Assembly = Assembly };
 		}
 	}
 }
