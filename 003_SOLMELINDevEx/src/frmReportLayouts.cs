@@ -203,6 +203,7 @@ namespace SOLMELIN.DevEx
                 }
                 else
                 {
+                    gvSavedReports.FocusedRowHandle = gvSavedReports.LocateByValue(colID.FieldName, thisSavedReport.ID);
                     gvSavedReports.SetRowCellValue(gvSavedReports.FocusedRowHandle, colReportID, txtReportID.Text);
                     gvSavedReports.SetRowCellValue(gvSavedReports.FocusedRowHandle, colReportName, txtReportName.Text.Trim());
                     gvSavedReports.SetRowCellValue(gvSavedReports.FocusedRowHandle, colUserGroup, txtUserGroup.Text.Trim());
