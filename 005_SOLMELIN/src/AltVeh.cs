@@ -66,6 +66,7 @@ namespace SOLMELIN
             AltVehProvided = '\0';
             HireOngoing = '\0';
             ProviderID = null;
+            ProviderContactID = null;
             ProviderRef = null;
             StartDate = new DateTime();
             EndDate = new DateTime();
