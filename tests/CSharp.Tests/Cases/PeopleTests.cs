@@ -38,7 +38,7 @@ namespace CSharp.Tests.Cases
                 Assert.StartsWith("ACMEIN", org.ID);
                 Assert.Equal(new object[] { "Insurer", "Acme Insurance", "York", org.AlternativeID }, new object[] { read.Entity, read.Name, read.Town, read.AlternativeID });
                 Assert.Equal(new[] { contact.ID }, read.ContactIDs.ToArray());
-                Assert.Equal("1 " + Environment.NewLine + "Main Road" + Environment.NewLine + "York" + Environment.NewLine + "YO1 1AA" + Environment.NewLine +
+                Assert.Equal("1 Main Road" + Environment.NewLine + "York" + Environment.NewLine + "YO1 1AA" + Environment.NewLine +
                     "Tel: 01904 1" + Environment.NewLine, details.AddressBlock());
                 Assert.Equal(contact.Surname, Assert.Single(read.GetOrgContacts(Conn)).Surname);
                 Assert.True(new Org().GetOrgIDByAlternativeID(Conn, org.AlternativeID, null, "Insurer"));
