@@ -38,7 +38,7 @@ namespace SOLMELIN
             {
 
                 if (HouseID != "") mReturn = mReturn + HouseID + " ";
-                if (int.TryParse(HouseID, out _)) mReturn += Environment.NewLine;
+                if (!string.IsNullOrEmpty(HouseID) && !int.TryParse(HouseID, out _)) mReturn += Environment.NewLine;
                 if (Street1 != "") mReturn = mReturn + Street1 + Environment.NewLine;
                 if (Street2 != "") mReturn = mReturn + Street2 + Environment.NewLine;
                 if (District != "") mReturn = mReturn + District + Environment.NewLine;
