@@ -45,7 +45,7 @@ namespace SOLMELIN
             cmd.Parameters.Add("@PackType", SqlDbType.Char, 1).Value = this.PackType;
             cmd.Parameters.Add("@ClaimIndex", SqlDbType.Int).Value = this.ClaimIndex;
             cmd.Parameters.Add("@CaseID", SqlDbType.Int).Value = this.CaseID;
-            cmd.Parameters.Add("@Comments", SqlDbType.NVarChar, 500).Value = this.Comments;
+            cmd.Parameters.Add("@Comments", SqlDbType.NVarChar, 500).Value = (object)this.Comments ?? DBNull.Value;
             cmd.Parameters.Add("@UserID", SqlDbType.NVarChar, 50).Value = pUser.ID;
             SqlParameter prm = cmd.Parameters.Add("@OutID", SqlDbType.Int);
             prm.Direction = System.Data.ParameterDirection.Output;
@@ -240,7 +240,7 @@ namespace SOLMELIN
                                 cmd.Parameters.Add("@EvidenceFileName", SqlDbType.NVarChar, 100).Value = DBNull.Value;
                             else
                                 cmd.Parameters.Add("@EvidenceFileName", SqlDbType.NVarChar, 100).Value = item.EvidenceFilename;
-                            cmd.Parameters.Add("@Comments", SqlDbType.NVarChar, 500).Value = item.Comments;
+                            cmd.Parameters.Add("@Comments", SqlDbType.NVarChar, 500).Value = (object)item.Comments ?? DBNull.Value;
                             cmd.Parameters.Add("@GrossValue", SqlDbType.Money).Value = item.GrossValue;
                             cmd.Parameters.Add("@VATValue", SqlDbType.Money).Value = item.VATValue;
                             cmd.Parameters.Add("@NetValue", SqlDbType.Money).Value = item.NetValue;
