@@ -43,7 +43,7 @@ namespace SOLMELIN.HMRC.VAT
                 }
                 else return DateTime.MinValue;
             }
-            set { dueDate = value; }
+            set { due = value == DateTime.MinValue ? null : value.ToString( "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture ); }
         }
 
     }
