@@ -54,8 +54,8 @@ namespace SOLMELIN
 
             cmd.Parameters.Add("@CaseID", System.Data.SqlDbType.Int).Value = this.CaseID;
             cmd.Parameters.Add("@PackID", System.Data.SqlDbType.Int).Value = this.PackID;
-            cmd.Parameters.Add("@ReasonsForInterimPaymentRequest", System.Data.SqlDbType.VarChar, 500).Value = this.ReasonsForInterimPaymentRequest;
-            cmd.Parameters.Add("@ResponseToInterimPaymentRequest", System.Data.SqlDbType.VarChar, 500).Value = this.ResponseToInterimPaymentRequest;
+            cmd.Parameters.Add("@ReasonsForInterimPaymentRequest", System.Data.SqlDbType.VarChar, 500).Value = (object)this.ReasonsForInterimPaymentRequest ?? DBNull.Value;
+            cmd.Parameters.Add("@ResponseToInterimPaymentRequest", System.Data.SqlDbType.VarChar, 500).Value = (object)this.ResponseToInterimPaymentRequest ?? DBNull.Value;
             if (this.DateOfRequest == new DateTime())
             {
                 cmd.Parameters.Add("@DateOfRequest", System.Data.SqlDbType.DateTime).Value = DBNull.Value;
@@ -65,7 +65,7 @@ namespace SOLMELIN
                 cmd.Parameters.Add("@DateOfRequest", System.Data.SqlDbType.DateTime).Value = this.DateOfRequest;
             }
             cmd.Parameters.Add("@ValueOfInterimRequest", System.Data.SqlDbType.Money).Value = this.ValueOfInterimRequest;
-            cmd.Parameters.Add("@PaymentDecision", System.Data.SqlDbType.VarChar, 10).Value = this.PaymentDecision;
+            cmd.Parameters.Add("@PaymentDecision", System.Data.SqlDbType.VarChar, 10).Value = (object)this.PaymentDecision ?? DBNull.Value;
             if (this.DateOfResponse == new DateTime())
             {
                 cmd.Parameters.Add("@DateOfResponse", System.Data.SqlDbType.DateTime).Value = DBNull.Value;
@@ -79,8 +79,8 @@ namespace SOLMELIN
             cmd.Parameters.Add("@LossesOfferedToDate", System.Data.SqlDbType.Money).Value = this.LossesOfferedToDate;
             cmd.Parameters.Add("@NetValueOfOfferToDate", System.Data.SqlDbType.Money).Value = this.NetValueOfOfferToDate;
             cmd.Parameters.Add("@TotalHeadsOfNetDamages", System.Data.SqlDbType.Money).Value = this.TotalHeadsOfNetDamages;
-            cmd.Parameters.Add("@CRUReference", System.Data.SqlDbType.VarChar, 20).Value = this.CRUReference;
-            cmd.Parameters.Add("@CRUComments", System.Data.SqlDbType.VarChar, 500).Value = this.CRUComments;
+            cmd.Parameters.Add("@CRUReference", System.Data.SqlDbType.VarChar, 20).Value = (object)this.CRUReference ?? DBNull.Value;
+            cmd.Parameters.Add("@CRUComments", System.Data.SqlDbType.VarChar, 500).Value = (object)this.CRUComments ?? DBNull.Value;
 
           
             try
