@@ -39,17 +39,17 @@ namespace SOLMELIN
             else
                 myCommand.Parameters.Add("@TransactionDate", SqlDbType.DateTime).Value = TransactionDate;
 
-            myCommand.Parameters.Add("@Description1", SqlDbType.NVarChar, 255).Value = Description1;
-            myCommand.Parameters.Add("@Description2", SqlDbType.NVarChar, 255).Value = Description2;
+            myCommand.Parameters.Add("@Description1", SqlDbType.NVarChar, 255).Value = (object)Description1 ?? DBNull.Value;
+            myCommand.Parameters.Add("@Description2", SqlDbType.NVarChar, 255).Value = (object)Description2 ?? DBNull.Value;
             myCommand.Parameters.Add("@UnitPrice", SqlDbType.Money).Value = UnitPrice;
             myCommand.Parameters.Add("@Quantity", SqlDbType.Decimal).Value = Quantity;
             myCommand.Parameters.Add("@VATRate", SqlDbType.Decimal).Value = VATRate;
-            myCommand.Parameters.Add("@ValueNet", SqlDbType.Money).Value = ValueNet;
-            myCommand.Parameters.Add("@ValueVAT", SqlDbType.Money).Value = ValueVAT;
-            myCommand.Parameters.Add("@ValueGross", SqlDbType.Money).Value = ValueGross;
-            myCommand.Parameters.Add("@BaseCurrencyValueNet", SqlDbType.Money).Value = BaseCurrencyValueNet;
-            myCommand.Parameters.Add("@BaseCurrencyValueVAT", SqlDbType.Money).Value = BaseCurrencyValueVAT;
-            myCommand.Parameters.Add("@BaseCurrencyValueGross", SqlDbType.Money).Value = BaseCurrencyValueGross;
+            myCommand.Parameters.Add("@ValueNet", SqlDbType.Money).Value = (object)ValueNet ?? DBNull.Value;
+            myCommand.Parameters.Add("@ValueVAT", SqlDbType.Money).Value = (object)ValueVAT ?? DBNull.Value;
+            myCommand.Parameters.Add("@ValueGross", SqlDbType.Money).Value = (object)ValueGross ?? DBNull.Value;
+            myCommand.Parameters.Add("@BaseCurrencyValueNet", SqlDbType.Money).Value = (object)BaseCurrencyValueNet ?? DBNull.Value;
+            myCommand.Parameters.Add("@BaseCurrencyValueVAT", SqlDbType.Money).Value = (object)BaseCurrencyValueVAT ?? DBNull.Value;
+            myCommand.Parameters.Add("@BaseCurrencyValueGross", SqlDbType.Money).Value = (object)BaseCurrencyValueGross ?? DBNull.Value;
             myCommand.Parameters.Add("@ISOCurrencyCode", SqlDbType.NChar, 3).Value = pISOCurrencyCode;
             myCommand.Parameters.Add("@BaseISOCurrencyCode", SqlDbType.NChar, 3).Value = pBaseISOCurrencyCode;
             myCommand.Parameters.Add("@TaxIncludedInUnitPrice", SqlDbType.Bit).Value = TaxIncludedInUnitPrice;
