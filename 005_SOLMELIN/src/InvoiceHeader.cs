@@ -64,7 +64,7 @@ namespace SOLMELIN
             oCmd.Parameters.Add("@ClientRef", SqlDbType.NVarChar, 1024).Value = this.ClientRef;
             oCmd.Parameters.Add("@CaseID", SqlDbType.Int).Value = this.CaseID;
             oCmd.Parameters.Add("@BillingContactID", SqlDbType.VarChar, 10).Value = this.BillingContactID;
-            if (this.InvoiceDate != default(DateTime))
+            if (this.InvoiceDate.HasValue && this.InvoiceDate != default(DateTime))
                 oCmd.Parameters.Add("@InvoiceDate", SqlDbType.DateTime).Value = this.InvoiceDate;
             else
                 oCmd.Parameters.Add("@InvoiceDate", SqlDbType.DateTime).Value = DBNull.Value;
