@@ -45,7 +45,7 @@ namespace SOLMELIN
                 oCmd.Parameters.Add("@TransactionID", SqlDbType.Int).Value = DBNull.Value;
             else
                 oCmd.Parameters.Add("@TransactionID", SqlDbType.Int).Value = this.TransactionID;
-            if (this.PaymentDate != default(DateTime))
+            if (this.PaymentDate.HasValue && this.PaymentDate.Value != default(DateTime))
                 oCmd.Parameters.Add("@PaymentDate", SqlDbType.DateTime).Value = this.PaymentDate;
             else
                 oCmd.Parameters.Add("@PaymentDate", SqlDbType.DateTime).Value = DBNull.Value;
