@@ -156,10 +156,10 @@ namespace SOLMELIN
             cmd.Parameters.Add("@LinkedDate", SqlDbType.NVarChar, 50).Value = this.LinkedDate;
             cmd.Parameters.Add("@StatusPred", SqlDbType.NVarChar, 50).Value = this.StatusPred;
             cmd.Parameters.Add("@StatusSucc", SqlDbType.NVarChar, 50).Value = this.StatusSucc;
-            cmd.Parameters.Add("@AutoPrint", SqlDbType.Char, 1).Value = this.AutoPrint;
+            cmd.Parameters.Add("@AutoPrint", SqlDbType.Char, 1).Value = this.AutoPrint ? "Y" : "N";
             cmd.Parameters.Add("@NoOfCopies", SqlDbType.Int).Value = this.NoOfCopies;
             cmd.Parameters.Add("@NoOfUnits", SqlDbType.Int).Value = this.NoOfUnits;
-            cmd.Parameters.Add("@ShowPrintDialog", SqlDbType.Char, 1).Value = this.ShowPrintDialog;
+            cmd.Parameters.Add("@ShowPrintDialog", SqlDbType.Char, 1).Value = this.ShowPrintDialog ? "Y" : "N";
             cmd.Parameters.Add("@GenerateEvent", SqlDbType.Bit).Value = this.GenerateEvent;
             cmd.Parameters.Add("@CustomEventText", SqlDbType.NVarChar, 150).Value = this.CustomEventText;
             cmd.Parameters.Add("@ExpireOnOpen", SqlDbType.Bit).Value = this.ExpireOnOpen;

@@ -42,16 +42,16 @@ BEGIN
   DELETE d FROM CaseDocument d WHERE d.ID = ID;
 END //
 
--- Letter/email template by code (added when new); the print flags arrive as Y/N or as a bool's text (True/False) and are kept as Y/N.
+-- Letter/email template by code (added when new); the print flags are Y/N.
 CREATE OR REPLACE PROCEDURE uspUpdateLetters(IN Code VARCHAR(50), IN Name VARCHAR(100), IN Filename VARCHAR(100), IN Recipient VARCHAR(100), IN ActionDays INT,
-  IN RemindDays INT, IN LinkedDate VARCHAR(50), IN StatusPred VARCHAR(50), IN StatusSucc VARCHAR(50), IN AutoPrint VARCHAR(5), IN NoOfCopies INT, IN NoOfUnits INT,
-  IN ShowPrintDialog VARCHAR(5), IN GenerateEvent TINYINT(1), IN CustomEventText VARCHAR(150), IN ExpireOnOpen TINYINT(1), IN BaseFolder VARCHAR(100),
+  IN RemindDays INT, IN LinkedDate VARCHAR(50), IN StatusPred VARCHAR(50), IN StatusSucc VARCHAR(50), IN AutoPrint CHAR(1), IN NoOfCopies INT, IN NoOfUnits INT,
+  IN ShowPrintDialog CHAR(1), IN GenerateEvent TINYINT(1), IN CustomEventText VARCHAR(150), IN ExpireOnOpen TINYINT(1), IN BaseFolder VARCHAR(100),
   IN IsLetterTemplate TINYINT(1), IN IsEmailTemplate TINYINT(1), IN CaseSubTypeFolder VARCHAR(100))
 BEGIN
   INSERT INTO tblLetter (Code, Name, Filename, Recipient, ActionDays, RemindDays, LinkedDate, StatusPred, StatusSucc, AutoPrint, NoOfCopies, NoOfUnits,
     ShowPrintDialog, GenerateEvent, CustomEventText, ExpireOnOpen, BaseFolder, IsLetterTemplate, IsEmailTemplate, CaseSubTypeFolder, LastUpdatedTime)
-  VALUES (Code, Name, Filename, Recipient, ActionDays, RemindDays, LinkedDate, StatusPred, StatusSucc, IF(LEFT(AutoPrint, 1) IN ('Y', 'T', '1'), 'Y', 'N'),
-    NoOfCopies, NoOfUnits, IF(LEFT(ShowPrintDialog, 1) IN ('Y', 'T', '1'), 'Y', 'N'), IFNULL(GenerateEvent, 0), CustomEventText, IFNULL(ExpireOnOpen, 0),
+  VALUES (Code, Name, Filename, Recipient, ActionDays, RemindDays, LinkedDate, StatusPred, StatusSucc, AutoPrint,
+    NoOfCopies, NoOfUnits, ShowPrintDialog, IFNULL(GenerateEvent, 0), CustomEventText, IFNULL(ExpireOnOpen, 0),
     BaseFolder, IFNULL(IsLetterTemplate, 0), IFNULL(IsEmailTemplate, 0), CaseSubTypeFolder, NOW())
   ON DUPLICATE KEY UPDATE Name = VALUES(Name), Filename = VALUES(Filename), Recipient = VALUES(Recipient), ActionDays = VALUES(ActionDays),
     RemindDays = VALUES(RemindDays), LinkedDate = VALUES(LinkedDate), StatusPred = VALUES(StatusPred), StatusSucc = VALUES(StatusSucc),
