@@ -24,7 +24,7 @@ namespace SOLMELIN.MOTHistory
                 }
                 else return DateTime.MinValue;
             }
-            set { dateCompletedDate = value; }
+            set { completedDate = value == DateTime.MinValue ? null : value.ToString( "yyyy.MM.dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture ); }
         }
         public string testResult { get; set; }
         public string expiryDate { get; set; }
@@ -39,7 +39,7 @@ namespace SOLMELIN.MOTHistory
                 }
                 else return DateTime.MinValue;
             }
-            set { dateExpiryDate = value; }
+            set { expiryDate = value == DateTime.MinValue ? null : value.ToString( "yyyy.MM.dd", System.Globalization.CultureInfo.InvariantCulture ); }
         }
         public string odometerValue { get; set; }
         public string odometerUnit { get; set; }
@@ -65,7 +65,7 @@ namespace SOLMELIN.MOTHistory
                 }
                 else return DateTime.MinValue;
             }
-            set { dateFirstUsedDate = value; }
+            set { firstUsedDate = value == DateTime.MinValue ? null : value.ToString( "yyyy.MM.dd", System.Globalization.CultureInfo.InvariantCulture ); }
         }
         public string fuelType { get; set; }
         public string primaryColour { get; set; }
