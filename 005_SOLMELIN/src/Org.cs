@@ -167,7 +167,7 @@ namespace SOLMELIN
             SqlDataReader sqlReader;
             BasicOrgDetails org = new BasicOrgDetails();
 
-            if (ID == null)
+            if ((pBySecureID ? SecureID : ID) == null)
                 return org;
 
             using (SqlConnection conn = new SqlConnection(pConn))
@@ -655,7 +655,10 @@ namespace SOLMELIN
         public void UpdateRapidHospital(string pConn, string pUserID)
         {
 
-            ID = GetNewOrgId(pConn);
+            if (String.IsNullOrEmpty(ID))
+            {
+                ID = GetNewOrgId(pConn);
+            }
 
             SqlConnection conn = new SqlConnection(pConn);
             SqlCommand comm = conn.CreateCommand();

@@ -42,7 +42,7 @@ namespace CSharp.Tests.Cases
                     "Tel: 01904 1" + Environment.NewLine, details.AddressBlock());
                 Assert.Equal(contact.Surname, Assert.Single(read.GetOrgContacts(Conn)).Surname);
                 Assert.True(new Org().GetOrgIDByAlternativeID(Conn, org.AlternativeID, null, "Insurer"));
-                Assert.Equal(org.ID, new Org { ID = "", SecureID = org.SecureID }.GetOrgDetails(Conn, true).ID);
+                Assert.Equal(org.ID, new Org { SecureID = org.SecureID }.GetOrgDetails(Conn, true).ID);
 
                 read.Town = "Selby";
                 read.Update(Conn, "tester");
