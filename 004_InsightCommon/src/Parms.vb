@@ -16,15 +16,16 @@ Public Structure Parms
     Dim LastUpdatedUser As String
 
     ''' <summary>
-    ''' Search keys for FindParameterByCodeAndID. They are fields because the List predicate takes
+    ''' Search keys for FindParameterByCodeIDAndSubID. They are fields because the List predicate takes
     ''' only the element.
     ''' </summary>
     Private CodeToFind As Integer
     Private IDToFind As String
+    Private SubIDToFind As String
 
     ''' <summary>
-    ''' Resets every public field to its default so that unset keys act as wildcards. CodeToFind and
-    ''' IDToFind are left as they are.
+    ''' Resets every public field to its default so that unset keys act as wildcards. CodeToFind,
+    ''' IDToFind and SubIDToFind are left as they are.
     ''' </summary>
     Public Sub Initialise()
 
@@ -399,11 +400,10 @@ Public Structure Parms
             ' of Me made at that moment, so later changes would not be seen.
             Me.CodeToFind = Me.Code
             Me.IDToFind = Me.ID
+            Me.SubIDToFind = Me.SubID
 
             Dim lIndex As Integer
-            ' The match uses Code and ID only. Records differing only by SubID therefore replace
-            ' or remove the first record with the same Code and ID.
-            lIndex = gParameters.FindIndex(AddressOf FindParameterByCodeAndID)
+            lIndex = gParameters.FindIndex(AddressOf FindParameterByCodeIDAndSubID)
             If lIndex = (-1) Then
                 ' Adds a copy of this instance. LastUpdated fields are whatever this instance
                 ' already held.
@@ -415,10 +415,10 @@ Public Structure Parms
 
     End Sub
 
-    Private Function FindParameterByCodeAndID(ByVal pParm As Parms) As Boolean
+    Private Function FindParameterByCodeIDAndSubID(ByVal pParm As Parms) As Boolean
 
         ' String = treats Nothing and an empty string as equal.
-        If (pParm.Code = Me.CodeToFind) And (pParm.ID = Me.IDToFind) Then
+        If (pParm.Code = Me.CodeToFind) And (pParm.ID = Me.IDToFind) And (pParm.SubID = Me.SubIDToFind) Then
             Return True
         Else
             Return False
@@ -492,8 +492,9 @@ Public Structure Parms
 
             Me.CodeToFind = Me.Code
             Me.IDToFind = Me.ID
+            Me.SubIDToFind = Me.SubID
 
-            lIndex = gParameters.FindIndex(AddressOf FindParameterByCodeAndID)
+            lIndex = gParameters.FindIndex(AddressOf FindParameterByCodeIDAndSubID)
             ' A record missing from the cache is not an error.
             If lIndex <> (-1) Then
                 gParameters.RemoveAt(lIndex)

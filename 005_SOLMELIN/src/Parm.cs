@@ -337,7 +337,8 @@ namespace SOLMELIN
             {
                 int CodeToFind = Code;
                 string IDToFind = ID;
-                int idx = pParameterList.FindIndex(p => p.Code == CodeToFind && p.ID == IDToFind);
+                string SubIDToFind = SubID;
+                int idx = pParameterList.FindIndex(p => p.Code == CodeToFind && p.ID == IDToFind && p.SubID == SubIDToFind);
 
                 if (idx == -1)
                     pParameterList.Add(this);
@@ -382,7 +383,8 @@ namespace SOLMELIN
             {
                 int CodeToFind = Code;
                 string IDToFind = ID;
-                int idx = pParameterList.FindIndex(p => p.Code == CodeToFind && p.ID == IDToFind);
+                string SubIDToFind = SubID;
+                int idx = pParameterList.FindIndex(p => p.Code == CodeToFind && p.ID == IDToFind && p.SubID == SubIDToFind);
 
                 if (idx != -1)
                     pParameterList.RemoveAt(idx);
