@@ -138,8 +138,8 @@ namespace SOLMELIN
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 while (myReader.Read())
                 {
-                    Populate(myReader);
-                    PrePayAccrual objItem = (PrePayAccrual)this.MemberwiseClone();
+                    PrePayAccrual objItem = new PrePayAccrual();
+                    objItem.Populate(myReader);
                     recordList.Add(objItem);
                 }
                 myReader.Close();
