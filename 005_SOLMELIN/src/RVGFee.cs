@@ -22,7 +22,7 @@ namespace SOLMELIN
 
             if (pRVGFeeCachedList == null) pRVGFeeCachedList = new List<RVGFee>();
 
-            var DateRange = pDateRanges.Where(p => p.Type == 7 && p.StartDate <= pDate && p.EndDate >= pDate).FirstOrDefault().ID;
+            var DateRange = pDateRanges.Where(p => p.Type == 7 && p.StartDate <= pDate && p.EndDate >= pDate).FirstOrDefault()?.ID ?? 0;
 
             if (pRVGFeeCachedList.Where(r => r.DateRange == DateRange && r.Rate == pRate).Count() == 0)
             {
@@ -71,7 +71,7 @@ namespace SOLMELIN
                 }
             }
 
-            var f = pRVGFeeCachedList.Where(r => r.DateRange == DateRange && r.Rate == pRate && r.Limit >= pAmount).FirstOrDefault();
+            var f = pRVGFeeCachedList.Where(r => r.DateRange == DateRange && r.Rate == pRate && r.Limit >= pAmount).FirstOrDefault() ?? pRVGFeeCachedList.LastOrDefault(r => r.DateRange == DateRange && r.Rate == pRate);
             if (f != null && f.ID > 0)
             {
                 fee = f.Fee;

@@ -171,6 +171,7 @@ namespace CSharp.Tests.Claims
             Assert.Equal(114.40m, fee);
             Assert.Equal(new[] { 500m, 1000m, 1500m, 2000m, 3000m, 4000m, 5000m }, cache.Select(c => c.Limit));
             Assert.Equal(165.10m, new RVGFee().GetRVGFee(ranges, cache, Conn, 1500m, 1.3m, new DateTime(2024, 1, 10)).Item2);
+            Assert.Equal(434.20m, new RVGFee().GetRVGFee(ranges, cache, Conn, 9000m, 1.3m, new DateTime(2024, 1, 10)).Item2);
         }
     }
 }
