@@ -128,8 +128,8 @@ namespace SOLMELIN
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 while (myReader.Read())
                 {
-                    Populate(myReader);
-                    SavedReport objItem = (SavedReport)this.MemberwiseClone();
+                    SavedReport objItem = new SavedReport();
+                    objItem.Populate(myReader);
                     recordList.Add(objItem);
                 }
                 myReader.Close();
