@@ -280,7 +280,7 @@ namespace SOLMELIN
                     GetAuthorisedCaseTypes(pConn);
                 }
 
-                lChargingRate = (AuthorisedCaseTypes.Where(ct => ct.Code == pCaseType).FirstOrDefault()).Rate;
+                lChargingRate = (AuthorisedCaseTypes.Where(ct => ct.Code == pCaseType).FirstOrDefault())?.Rate ?? ChargingRate;
 
                 if (pCaseChargingRateCount > 0)
                 {
@@ -314,7 +314,9 @@ namespace SOLMELIN
                 }
             }
             catch (Exception)
-            { }
+            {
+                throw;
+            }
 
             return lChargingRate;
         }                
