@@ -28,11 +28,11 @@ namespace SOLMELIN
             // Add Parameters to SPROC
             myCommand.Parameters.Add("@ID", SqlDbType.Int).Value = ID;
             myCommand.Parameters.Add("@Type", SqlDbType.Char, 1).Value = Type;
-            if (StartTime == default(DateTime))
+            if (StartTime.GetValueOrDefault() == default(DateTime))
                 myCommand.Parameters.Add("@StartTime", SqlDbType.DateTime).Value = System.DBNull.Value;
             else
                 myCommand.Parameters.Add("@StartTime", SqlDbType.DateTime).Value = StartTime;
-            if (EndTime == default(DateTime))
+            if (EndTime.GetValueOrDefault() == default(DateTime))
                 myCommand.Parameters.Add("@EndTime", SqlDbType.DateTime).Value = System.DBNull.Value;
             else
                 myCommand.Parameters.Add("@EndTime", SqlDbType.DateTime).Value = EndTime;
