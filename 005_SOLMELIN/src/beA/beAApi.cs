@@ -336,12 +336,12 @@ namespace SOLMELIN.beA
                             .Replace(">", "&gt;");
 
                 (byte[], byte[], byte[]) _encAttachment = CryptoUtil.EncryptWithBouncyCastle(attachment.data, encKey);
+                attachment.hash = Convert.ToBase64String(CryptoUtil.sha256_hash_bytes(System.Text.Encoding.GetEncoding(28591).GetBytes(attachment.data)));
                 attachment.iv = Convert.ToBase64String(_encAttachment.Item2);
                 attachment.tag = Convert.ToBase64String(_encAttachment.Item3);
                 attachment.key = Convert.ToBase64String(encKey);
                 attachment.data = Convert.ToBase64String(_encAttachment.Item1);
-                attachment.hash = CryptoUtil.ByteToAsciiUTF8(CryptoUtil.getHashSha256(attachment.data));
-                attachment.sizeKB = attachment.data.Length / 1024;
+                attachment.sizeKB = _encAttachment.Item1.Length / 1024;
                 data.attachments.Add(attachment);
             }
             string json = JsonConvert.SerializeObject(new { messageToken = response.messageToken, encryptedData = data });
@@ -625,7 +625,7 @@ namespace SOLMELIN.beA
                     if (response.attachments != null)
                         foreach (var att in response.attachments)
                         {
-                            strDecObjEx = _attachmentCipherDatas.First(cipherData => cipherData.name == att.reference).key;
+                            strDecObjEx = _attachmentCipherDatas.FirstOrDefault(cipherData => cipherData.name == att.reference)?.key ?? "";
 
                             if (att.symEncAlgorithm == "http://www.w3.org/2001/04/xmlenc#aes256-cbc" || (att.iv == "" && att.tag == ""))
                             {
@@ -658,7 +658,7 @@ namespace SOLMELIN.beA
                                 xMLdataStr_dec = recovered.Item1;
                                 plainText = recovered.Item2;
 
-                                Console.WriteLine("decAttachment: {0}", xMLdataStr_dec);
+                                Console.WriteLine("decAttachment: {0}", att.reference);
                             }
                             else
                             {
