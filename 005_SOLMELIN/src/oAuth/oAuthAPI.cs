@@ -99,6 +99,7 @@ namespace SOLMELIN.oAuth
                 reqparm["client_id"] = TokenRequest.client_id;
                 reqparm["client_secret"] = TokenRequest.client_secret;
                 reqparm["grant_type"] = TokenRequest.grant_type;
+                if ( !String.IsNullOrEmpty( TokenRequest.scope ) ) reqparm["scope"] = TokenRequest.scope;
                 if ( !String.IsNullOrEmpty( TokenRequest.redirect_uri ) ) reqparm["redirect_uri"] = TokenRequest.redirect_uri;
 
                 if ( !String.IsNullOrEmpty( TokenRequest.refresh_token ) ) reqparm["refresh_token"] = TokenRequest.refresh_token;
