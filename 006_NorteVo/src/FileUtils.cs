@@ -29,6 +29,10 @@ namespace NorteVo
                 {
                     Directory.Delete(sourcePath, true);
                 }
+                else
+                {
+                    throw;
+                }
             }
         }
 
