@@ -2,7 +2,7 @@ namespace DevExpress.XtraReports.Design.NetCore {
     using System;
     using System.ComponentModel.Design;
 
-    static class ServiceContainerExtensions2 {
+    static class ServiceContainerCallbackExtensions {
         internal static void AddService<T>(this IServiceContainer container, Func<T> callback) {
             container.AddService(typeof(T), (c, t) => callback());
         }
