@@ -394,10 +394,10 @@ namespace DevExpress.XtraReports.Design.Communication {
 
         public ExternalDesignerToolWrapper(IBackgroundService backgroundService, IDesignerServer designerServer, Func<IServiceProvider> getProviderFunc, Action<LogMessageType, string> logMessage)
             : base(backgroundService, designerServer, getProviderFunc, logMessage) {
-            var xpp = new DesignerSettingsManager();
-            xpp.LoadSettings();
+            var settingsManager = new DesignerSettingsManager();
+            settingsManager.LoadSettings();
 
-            dataSourceRequestTimeout = xpp.Settings.DataSourceRequestTimeout * 1000;
+            dataSourceRequestTimeout = settingsManager.Settings.DataSourceRequestTimeout * 1000;
         }
 
         public IDataSourceWizardService GetDataSourceWizardService() {

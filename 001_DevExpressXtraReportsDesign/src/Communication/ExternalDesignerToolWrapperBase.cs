@@ -127,7 +127,7 @@ namespace DevExpress.XtraReports.Design.Communication {
     }
 
     class DesignerClientImplementation : IDesignerClientWrapper {
-        public Action<LogMessageType, string> LogMessage = (x, logType) => { };
+        public Action<LogMessageType, string> LogMessage = (messageType, message) => { };
         public Func<Type, object> GetServiceFunc { get; set; } = type => { return null; };
 
         public string ProjectOutputDirectory { get; set; }

@@ -117,8 +117,8 @@ namespace DevExpress.XtraReports.Design.Editors {
 			}
 			Parameter p = instance as Parameter;
 			if(p != null) {
-				var propertyPath = PropertyGridExpressionHelper.GetParameterData(p, propertyName);
-				var expressionBinding = propertyPath.Item1.ExpressionBindings.FirstOrDefault(eb => eb.PropertyName == propertyPath.Item2);
+				var parameterData = PropertyGridExpressionHelper.GetParameterData(p, propertyName);
+				var expressionBinding = parameterData.Item1.ExpressionBindings.FirstOrDefault(eb => eb.PropertyName == parameterData.Item2);
 				return expressionBinding == null ? null : expressionBinding.Expression;
 			}
 			return null;

@@ -34,9 +34,9 @@ namespace DevExpress.XtraReports.Design.Wizard {
 			View.AddItems(CreateTypeInfos());
 		}
 		protected virtual IList<TypeInfo> CreateTypeInfos() {
-			var projectItemsType = ReportTypesProvider.GetTypeNames(project.ProjectItems);
-			var items = new List<TypeInfo>(projectItemsType.Count);
-			foreach(var item in projectItemsType) {
+			var typeNames = ReportTypesProvider.GetTypeNames(project.ProjectItems);
+			var items = new List<TypeInfo>(typeNames.Count);
+			foreach(var item in typeNames) {
 				items.Add(new TypeInfo(item) { AssemblyLocation = ProjectOutputLocation });
 			}
 			return items;

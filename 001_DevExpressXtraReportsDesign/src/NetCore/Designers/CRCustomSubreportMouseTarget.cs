@@ -13,9 +13,9 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
         public override void HandleDoubleClick(object sender, BandMouseEventArgs e) {
             if (XRControl == null)
                 return;
-            PropertyDescriptor qName =
+            PropertyDescriptor reportSourceTypeNameProperty =
             Accessor.GetPropertyDescriptor(XRControl, "ReportSourceTypeName");
-            object name = qName == null ? null : qName.GetValue(XRControl);
+            object name = reportSourceTypeNameProperty == null ? null : reportSourceTypeNameProperty.GetValue(XRControl);
             if (name != null) {
                 CRSubreportDesignerHelper.ShowReportSourceDesigner((string)name, Host);
             }

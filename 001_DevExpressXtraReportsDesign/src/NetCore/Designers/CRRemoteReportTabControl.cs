@@ -176,19 +176,18 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
 				var _ = DoAsyncCore(task, onCompleteEvent, asyncState, callerName);
 			}
 			async Task DoAsyncCore<T>(Task<T> task, EventHandler<ScalarOperationCompletedEventArgs<T>> onCompleteEvent, object asyncState, string callerName) {
-				T resultResult = default(T);
+				T result = default(T);
 				Exception exception = null;
 				try {
 					log.Info($"On {callerName}.");
-					var result = await task;
-					resultResult = result;
+					result = await task;
 				}
 				catch(Exception e) {
 					log.Error($"{callerName}. Exception: {e}");
 					exception = RemoteExceptionHelper.UnwrapRemoteException(e);
 				}
 				finally {
-					invoke(() => { onCompleteEvent?.Invoke(this, new ScalarOperationCompletedEventArgs<T>(resultResult, exception, false, asyncState)); });
+					invoke(() => { onCompleteEvent?.Invoke(this, new ScalarOperationCompletedEventArgs<T>(result, exception, false, asyncState)); });
 				}
 			}
 

@@ -288,8 +288,8 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
 			var helper = new FileGeneratorHelper(containingProject, projectItemPath);
 			var repxRootClassNameProvider = host.GetService(typeof(IRootClassNameProvider)) as IRootClassNameProvider;
 			string projectNamespace = repxRootClassNameProvider?.Namespace ?? ProjectHelper.GetDefaultNamespace(containingProject.GetProject());
-			string dataContext = repxRootClassNameProvider?.ClassName ?? helper.ReportClassName;
-			return projectNamespace + "." + dataContext;
+			string className = repxRootClassNameProvider?.ClassName ?? helper.ReportClassName;
+			return projectNamespace + "." + className;
 		}
 		internal static string GetAssebmlyQualifiedReportTypeName(IDesignerHost host) {
 			var reportClassName = GetReportClassName(host);

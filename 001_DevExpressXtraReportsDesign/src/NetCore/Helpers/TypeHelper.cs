@@ -341,9 +341,9 @@ namespace DevExpress.XtraReports.Design.NetCore.Helpers
             DirectoryInfo libFolder = new DirectoryInfo(packagePath);
             Regex dirNet4xPattern = new Regex(@"net4\d+", RegexOptions.Compiled | RegexOptions.IgnoreCase);
             Regex dirNetstandardPattern = new Regex(@"netstandard2\.0", RegexOptions.Compiled | RegexOptions.IgnoreCase);
-            var listNuspecFolder = Directory.EnumerateDirectories(packagePath).Where(x => dirNet4xPattern.IsMatch(x));
+            var net4xFolders = Directory.EnumerateDirectories(packagePath).Where(x => dirNet4xPattern.IsMatch(x));
             var listNetstandardFolder = Directory.EnumerateDirectories(packagePath).Where(x => dirNetstandardPattern.IsMatch(x));
-            string net40FolderPath = listNuspecFolder.FirstOrDefault();
+            string net40FolderPath = net4xFolders.FirstOrDefault();
             string netstandardFolderPath = listNetstandardFolder.FirstOrDefault();
             string packageFullName = Path.Combine(net40FolderPath ?? "", packageName + ".dll");
             string netstandardFullName = Path.Combine(netstandardFolderPath ?? "", packageName + ".dll");

@@ -38,8 +38,8 @@ namespace DevExpress.XtraReports.Design.NetCore.Wizard {
 		}
 
 		static Image GetWarningImage(UserLookAndFeel lookAndFeel) {
-			var assembly = typeof(CRDesignerLoader);
-			using(var stream = assembly.Assembly.GetManifestResourceStream(assembly, $"Resources.{"Warning.svg"}")) {
+			var resourceAnchorType = typeof(CRDesignerLoader);
+			using(var stream = resourceAnchorType.Assembly.GetManifestResourceStream(resourceAnchorType, $"Resources.{"Warning.svg"}")) {
 				DevExpress.Utils.Svg.SvgImage svgImage = DevExpress.Utils.Svg.SvgImage.FromStream(stream);
 				return ImageHelper.CreateImageFromSvgImage(svgImage,
 					new Size((int)svgImage.Width, (int)svgImage.Height), lookAndFeel);

@@ -33,7 +33,6 @@ using DevExpress.XtraReports.Design.ReportExtensions;
 using DevExpress.XtraReports.Design.NetCore.Services;
 using System.ComponentModel.Composition.Hosting;
 using DevExpress.DataAccess.Design.NuGet;
-using CrProjectHelper = DevExpress.XtraReports.Design.ReportProjectHelper;
 
 namespace DevExpress.XtraReports.Design.NetCore.Wizard {
     public class RepxTemplateWizard : ReportTemplateWizardBase {
@@ -123,7 +122,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Wizard {
             CRReportDesignerBase.InitializeWizardServicesInternal(new ServiceHelper(container), container);
             var designerSettings = new DevExpress.XtraReports.Design.Native.DesignerSettingsManager();
             designerSettings.LoadSettings();
-            bool useExternalProcessDesigner = ExternalProcessHelper.UseDesignerWithExternalProcess(CrProjectHelper.GetActiveProject(ServiceProvider)?.DTE as DTE2, designerSettings?.Settings);
+            bool useExternalProcessDesigner = ExternalProcessHelper.UseDesignerWithExternalProcess(ReportProjectHelper.GetActiveProject(ServiceProvider)?.DTE as DTE2, designerSettings?.Settings);
             if(useExternalProcessDesigner) {
                 externalToolLauncher = CreateAndStartExternalDesignerTool(type => container.GetService(type));
                 if(externalToolLauncher != null) {
