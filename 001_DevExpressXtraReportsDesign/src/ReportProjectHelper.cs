@@ -52,7 +52,7 @@ namespace DevExpress.XtraReports.Design {
         public static Project GetContainingProject(IServiceProvider serviceProvider) {
             if(serviceProvider != null) {
                 ProjectItem service = serviceProvider.GetService<ProjectItem>();
-                return service == null ? (Project)null : service.ContainingProject;
+                return service == null ? null : service.ContainingProject;
             }
             return null;
         }

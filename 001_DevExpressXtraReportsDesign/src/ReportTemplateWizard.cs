@@ -30,7 +30,7 @@ namespace DevExpress.XtraReports.Design
             string customVersion = null;
             bool emptyOption = false;
             if(DevExpress.Utils.Design.ProjectHelper.IsAnotherDxVersionReferenced(Project, ref customVersion, emptyOption)) {
-                var formattedString = string.Format(ReportTemplateWizardBase.WrongDXVersionReferenceFormat, "23.2.3.0", customVersion);
+                var formattedString = string.Format(ReportTemplateWizardBase.WrongDXVersionReferenceFormat, DXVersion, customVersion);
                 this.ShowMessage(formattedString, MessageBoxIcon.Warning, ReportTemplateWizardBase.WrongDXVersionReferenceHelpUrlCaption, ReportTemplateWizardBase.WrongDXVersionReferenceHelpUrl);
                 throw new WizardCancelledException();
             }

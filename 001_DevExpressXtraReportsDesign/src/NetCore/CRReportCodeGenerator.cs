@@ -82,8 +82,7 @@ namespace DevExpress.XtraReports.Design.NetCore {
 			result.Add(new CodeSnippetStatement());
 			result.Add(new CodeCommentStatement(regionName));
 			foreach(System.Collections.Generic.KeyValuePair<string, T> item in list) {
-				var expression = expressionFunc(item.Key, item.Value);
-				result.AddRange(expression);
+				result.AddRange(expressionFunc(item.Key, item.Value));
 			}
 			return result;
 		}
@@ -241,7 +240,7 @@ namespace DevExpress.XtraReports.Design.NetCore {
 		}
 		CodeStatement GenerateNewReportInitializerStatement() {
 			return
-				new CodeVariableDeclarationStatement(typeof(global::DevExpress.XtraReports.ReportInitializer), "reportInitializer",
+				new CodeVariableDeclarationStatement(typeof(global::DevExpress.XtraReports.ReportInitializer), initializerName,
 					new CodeObjectCreateExpression(typeof(global::DevExpress.XtraReports.ReportInitializer),
 						new CodeThisReferenceExpression(), new CodePrimitiveExpression(resourceName)
 					)

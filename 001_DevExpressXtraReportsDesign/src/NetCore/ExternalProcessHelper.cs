@@ -385,7 +385,7 @@ namespace DevExpress.XtraReports.Design.NetCore
             var reportingPackageGuid = new Guid("88125B50-3359-46F5-89D4-76EAAFA1F7BF");
             var result = shell.LoadPackage(ref reportingPackageGuid, out var package);
 
-            if (result == 0)
+            if (result == Microsoft.VisualStudio.VSConstants.S_OK)
             {
                 var config = p.ConfigurationManager.ActiveConfiguration;
 

@@ -51,8 +51,7 @@ namespace DevExpress.XtraReports.Design.Wizard {
 			DataSourceTypes = ProjectHelper.IsWebProject(serviceProvider)
 					? new DataSourceTypes(new[] { DataSourceType.Xpo, DataSourceType.Excel, XRDataSourceType.NoData }) 
 					: XRDataSourceType.AllEx;
-			var repositoryItemsProvider = serviceProvider.GetService<IRepositoryItemsProvider>() ?? DefaultRepositoryItemsProvider.Instance;
-			RepositoryItemsProvider = repositoryItemsProvider;
+			RepositoryItemsProvider = serviceProvider.GetService<IRepositoryItemsProvider>() ?? DefaultRepositoryItemsProvider.Instance;
 			VSSqliteConnectionProvider.Register(serviceProvider);
 		}
 		public override void RegisterDependencies(IntegrityContainer container) {

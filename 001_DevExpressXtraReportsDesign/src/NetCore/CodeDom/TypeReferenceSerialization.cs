@@ -51,7 +51,7 @@ namespace DevExpress.XtraReports.Design.NetCore.CodeDom {
         public override object Deserialize(IDesignerSerializationManager manager, object codeObject) {
             var codeStatements = (CodeStatementCollection)codeObject;
             var resolutionService = manager.GetService<ITypeResolutionService>();
-            var entityTypeAssignment = FindEntityTypeAssignment((CodeStatementCollection)codeObject);
+            var entityTypeAssignment = FindEntityTypeAssignment(codeStatements);
             if(entityTypeAssignment != null && resolutionService != null) {
                 string serializedTypeName = DeserializeExpression(manager, null, entityTypeAssignment.Right) as string;
                 codeStatements.Remove(entityTypeAssignment);

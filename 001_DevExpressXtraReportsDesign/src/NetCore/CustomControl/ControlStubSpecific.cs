@@ -163,7 +163,7 @@ namespace DevExpress.XtraReports.Design.NetCore.CustomControl {
 		public SelectionRules GetSelectionRules(Func<SelectionRules> getDefaultRules) {
 			if(Specific.ForceUpdateState || selectionRules == null) {
 				var externalDesignerToolLauncher = GetService<ExternalDesignerToolLauncher>();
-				var externalDesignerToolWrapper = (ICustomControlService)externalDesignerToolLauncher?.ExternalDesignerToolWrapper;
+				ICustomControlService externalDesignerToolWrapper = externalDesignerToolLauncher?.ExternalDesignerToolWrapper;
 				if(externalDesignerToolWrapper == null) {
 					selectionRules = getDefaultRules();
 				} else {

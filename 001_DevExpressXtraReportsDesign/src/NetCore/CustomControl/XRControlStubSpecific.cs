@@ -233,8 +233,8 @@ namespace DevExpress.XtraReports.Design.NetCore.CustomControl {
         }
         public T GetService<T>() where T : class {
             if(typeof(T) == typeof(IServiceProvider))
-                return (T)((IComponent)this.stub).Site;
-            return ((IComponent)this.stub).Site?.GetService<T>() ?? null;
+                return (T)this.stub.Site;
+            return this.stub.Site?.GetService<T>();
         }
         
         public IXRControlStub GetComponent() {

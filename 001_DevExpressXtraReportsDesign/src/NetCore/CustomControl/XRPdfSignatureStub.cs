@@ -25,11 +25,11 @@ namespace DevExpress.XtraReports.Design.NetCore.CustomControl {
 			Specific = new XRControlStubSpecific(this);
 		}
 		StubTypeProxy IObjectStub.TypeProxy { get; set; }
-		public override string ControlType { get { return ((Type)((IObjectStub)this).TypeProxy).AssemblyQualifiedName; } }
+		public override string ControlType { get { return ((IObjectStub)this).TypeProxy.AssemblyQualifiedName; } }
 		[Browsable(false)]
 		public XRControlStubSpecific Specific { get; }
 		protected override VisualBrick CreateBrick(VisualBrick[] childrenBricks) {
-			return new ImageBrick(((IBrickOwner)this), null);
+			return new ImageBrick(this, null);
 		}
 		protected override void PutStateToBrick(VisualBrick brick, PrintingSystemBase ps) {
 			base.PutStateToBrick(brick, ps);

@@ -276,7 +276,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
 			var project = ReportProjectHelper.GetContainingProject(serviceProvider);
 			if(project == null) return false;
 			var targetframework = ReportProjectHelper.GetTargetFramework(project);
-			return (targetframework.Identifier == ".NETStandard" || targetframework.Identifier == ".NETCoreApp") && targetframework.Version >= new Version(2, 0);
+			return (targetframework.Identifier == ReportProjectHelper.NETStandard || targetframework.Identifier == ReportProjectHelper.NETCoreApp) && targetframework.Version >= new Version(2, 0);
 		}
 
 		internal static string GetReportClassName(IDesignerHost host) {

@@ -38,7 +38,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Designers {
 		protected override IReport CloneReport() {
 			var clone = (XtraReport)base.CloneReport();
 			if(report == null || serviceProvider == null) return clone;
-			var subreports = clone.AllControls<XRSubreport>().Cast<XRSubreport>().ToArray();
+			var subreports = clone.AllControls<XRSubreport>().ToArray();
 			var pairs = new System.Collections.Generic.List<SubreportInfo>(subreports.Length);
 			foreach(var subreport in report.AllControls<XRSubreport>()) {
 				string reportSourceType = string.Empty;

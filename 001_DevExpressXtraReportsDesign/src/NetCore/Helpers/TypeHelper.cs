@@ -97,7 +97,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Helpers
         }
 
         public static Assembly LoadSystemAssembly(AssemblyName name) {
-            if (name.Version != null && name.Version.Major == 4 && name.GetPublicKeyToken().SequenceEqual(new byte[] { 0xB0, 0x3F, 0x5F, (byte)0x7F, 0x11, 0xD5, 0x0A, 0x3A }) && name.Name.StartsWith("System")) {
+            if (name.Version != null && name.Version.Major == 4 && name.GetPublicKeyToken().SequenceEqual(new byte[] { 0xB0, 0x3F, 0x5F, 0x7F, 0x11, 0xD5, 0x0A, 0x3A }) && name.Name.StartsWith("System")) {
                 AssemblyName system40Name = (AssemblyName)name.Clone();
                 system40Name.Version = new Version(4, 0, 0, 0);
                 return SafeTypeResolver.GetOrLoadAssembly(system40Name, throwOnError: false);
@@ -263,8 +263,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Helpers
         }
 
         private static Assembly GetAssembly(Project project) {
-            Assembly assembly = null;
-            return TryLoadIfNull(assembly, project);
+            return TryLoadIfNull(null, project);
         }
 
         static Assembly TryLoadIfNull(Assembly assembly, Project project) {

@@ -79,7 +79,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Services {
 				.AddText(" ", isBold: false, isHyperLink: false, addSpaceAfter: false)
 				.AddHyperLink(text: "More info", url: userNotificationMoreInfoUrl)
 				.AddText(" ", isBold: false, isHyperLink: false, addSpaceAfter: false)
-				.AddButtonLink("Open the Logs folder", Path.Combine(VSCore.ExternalDesignerToolHelper.GetLogRootDirectory(), designerId.ToString()))
+				.AddButtonLink("Open the Logs folder", Path.Combine(VSCore.ExternalDesignerToolHelper.GetLogRootDirectory(), designerId))
 				.Build();
 			VSInfoBarService.ShowInfoBar(model, InfoBarLocation.Document);
 		}
@@ -90,7 +90,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Services {
 				.AddText(" ", isBold: false, isHyperLink: false, addSpaceAfter: false)
 				.AddHyperLink(text: "More info", url: userNotificationMoreInfoUrl)
 				.AddText(" ", isBold: false, isHyperLink: false, addSpaceAfter: false)
-				.AddButtonLink("Open the Logs folder", Path.Combine(VSCore.ExternalDesignerToolHelper.GetLogRootDirectory(), designerId.ToString()))
+				.AddButtonLink("Open the Logs folder", Path.Combine(VSCore.ExternalDesignerToolHelper.GetLogRootDirectory(), designerId))
 				.Build();
 			VSInfoBarService.ShowInfoBar(model, InfoBarLocation.Document);
 		}
@@ -101,7 +101,7 @@ namespace DevExpress.XtraReports.Design.NetCore.Services {
 				.AddText(" ", isBold: false, isHyperLink: false, addSpaceAfter: false)
 				.AddHyperLink(text: "More info", url: userNotificationMoreInfoUrl)
 				.AddText(" ", isBold: false, isHyperLink: false, addSpaceAfter: false)
-				.AddButtonLink("Open the Logs folder", Path.Combine(VSCore.ExternalDesignerToolHelper.GetLogRootDirectory(), designerId.ToString()))
+				.AddButtonLink("Open the Logs folder", Path.Combine(VSCore.ExternalDesignerToolHelper.GetLogRootDirectory(), designerId))
 				.Build();
 			VSInfoBarService.ShowInfoBar(model, InfoBarLocation.Document);
 		}
