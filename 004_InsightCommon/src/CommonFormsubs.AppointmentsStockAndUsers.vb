@@ -291,21 +291,21 @@ Partial Public Module CommonFormsubs
         If thisJob.TypeOfJob = "X" Or thisJob.TypeOfJob = "Q" Or thisJob.TypeOfJob = "B" Or (pNoOfUnits = 0.00 And pVoidNoReturn = False) Then
             Return pNoOfUnits
         End If
-        Dim pIn_Stock As Decimal = 0
-        Dim pOutdatedStock As Decimal = 0
+        Dim pUnitsMoved As Decimal = 0
+        Dim pNewStockBalance As Decimal = 0
         Try
             ' The sign of pNoOfUnits picks the movement. Negative units undo a voided sale through
             ' AllocateStock with the quantity made positive. Positive units undo a voided return,
             ' and zero with pVoidNoReturn records a void with nothing returned.
             If pNoOfUnits < 0.0 Then
                 'TRANSACTION is a Voided SaleStockMovement, need to re-add the subtracted stock by entering a negative stock transaction
-                pOutdatedStock = AllocateStock(Nothing, Nothing, "Sale", thisJob.OrgId, pBranchID, pProductCode, pNoOfUnits * -1, gUser.ID, pStockItem, thisJob.ISOCurrencyCode, pIn_Stock, pComments, pValueNET, pValueVAT, pValueGross, Nothing, thisJob.Id, 0, pUnitPrice, pVATRate)
+                pNewStockBalance = AllocateStock(Nothing, Nothing, "Sale", thisJob.OrgId, pBranchID, pProductCode, pNoOfUnits * -1, gUser.ID, pStockItem, thisJob.ISOCurrencyCode, pUnitsMoved, pComments, pValueNET, pValueVAT, pValueGross, Nothing, thisJob.Id, 0, pUnitPrice, pVATRate)
             ElseIf pNoOfUnits > 0.0 Then
                 'TRANSACTION is a Voided ReturnStockMovement, need to re-subtract the added back stock by entering a positive stock transaction (undo the voided stock)
-                pOutdatedStock = ReturnStock(Nothing, Nothing, "Void", thisJob.OrgId, pBranchID, pProductCode, pNoOfUnits, Nothing, gUser.ID, pStockItem, pIn_Stock, pComments, pValueNET, pValueVAT, pValueGross, thisJob.Id, 0, pUnitPrice, pVATRate)
+                pNewStockBalance = ReturnStock(Nothing, Nothing, "Void", thisJob.OrgId, pBranchID, pProductCode, pNoOfUnits, Nothing, gUser.ID, pStockItem, pUnitsMoved, pComments, pValueNET, pValueVAT, pValueGross, thisJob.Id, 0, pUnitPrice, pVATRate)
             ElseIf pNoOfUnits = 0.0 And pVoidNoReturn Then
                 'No units returned
-                pOutdatedStock = ReturnStock(Nothing, Nothing, "Void-NR", thisJob.OrgId, pBranchID, pProductCode, pNoOfUnits, Nothing, gUser.ID, pStockItem, pIn_Stock, pComments, pValueNET, pValueVAT, pValueGross, thisJob.Id, 0, pUnitPrice, pVATRate)
+                pNewStockBalance = ReturnStock(Nothing, Nothing, "Void-NR", thisJob.OrgId, pBranchID, pProductCode, pNoOfUnits, Nothing, gUser.ID, pStockItem, pUnitsMoved, pComments, pValueNET, pValueVAT, pValueGross, thisJob.Id, 0, pUnitPrice, pVATRate)
             End If
             ' Grid rows are refreshed only for stock items. A grid passed as Nothing is skipped.
             If pStockItem = True Then
@@ -316,7 +316,7 @@ Partial Public Module CommonFormsubs
                             ' A row matches on product code and branch, both compared as text.
                             ' Only the first matching row in each grid is updated.
                             If gvAllProducts.GetRowCellValue(i, gvAllProducts.Columns("ProductCode")).ToString = pProductCode And gvAllProducts.GetRowCellValue(i, gvAllProducts.Columns("BranchID")).ToString = pBranchID.ToString Then
-                                gvAllProducts.SetRowCellValue(i, gvAllProducts.Columns("StockLevel"), pOutdatedStock)
+                                gvAllProducts.SetRowCellValue(i, gvAllProducts.Columns("StockLevel"), pNewStockBalance)
                                 Exit For
                             End If
                         Next
@@ -326,7 +326,7 @@ Partial Public Module CommonFormsubs
                     If gvAllProductsSingleCurrency.DataRowCount > 0 Then
                         For i As Integer = 0 To gvAllProductsSingleCurrency.DataRowCount - 1
                             If gvAllProductsSingleCurrency.GetRowCellValue(i, gvAllProductsSingleCurrency.Columns("ProductCode")).ToString = pProductCode And gvAllProductsSingleCurrency.GetRowCellValue(i, gvAllProductsSingleCurrency.Columns("BranchID")).ToString = pBranchID.ToString Then
-                                gvAllProductsSingleCurrency.SetRowCellValue(i, gvAllProductsSingleCurrency.Columns("StockLevel"), pOutdatedStock)
+                                gvAllProductsSingleCurrency.SetRowCellValue(i, gvAllProductsSingleCurrency.Columns("StockLevel"), pNewStockBalance)
                                 Exit For
                             End If
                         Next
@@ -338,7 +338,7 @@ Partial Public Module CommonFormsubs
                             If gvFavourites.GetRowCellValue(i, gvFavourites.Columns("ProductCode")).ToString = pProductCode And gvFavourites.GetRowCellValue(i, gvFavourites.Columns("BranchID")).ToString = pBranchID.ToString Then
                                 ' The column is left editable after this call.
                                 gvFavourites.Columns("StockLevel").OptionsColumn.AllowEdit = True
-                                gvFavourites.SetRowCellValue(i, gvFavourites.Columns("StockLevel"), pOutdatedStock)
+                                gvFavourites.SetRowCellValue(i, gvFavourites.Columns("StockLevel"), pNewStockBalance)
                                 Exit For
                             End If
                         Next
@@ -346,7 +346,7 @@ Partial Public Module CommonFormsubs
                 End If
             End If
         Catch ex As Exception
-            ' After an error is reported the function still returns pIn_Stock below.
+            ' After an error is reported the function still returns pUnitsMoved below.
             ErrorHandler.UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing, gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
         End Try
 
@@ -354,9 +354,9 @@ Partial Public Module CommonFormsubs
         If pNoOfUnits < 0.0 Then
             ' For a voided sale the returned value is negated so it carries the same sign as
             ' pNoOfUnits.
-            pIn_Stock *= -1
+            pUnitsMoved *= -1
         End If
-        Return pIn_Stock
+        Return pUnitsMoved
     End Function
 
     Public Function ConvertToMetres(ByVal pFeetInches As String) As Decimal

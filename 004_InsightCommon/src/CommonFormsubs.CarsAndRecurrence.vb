@@ -253,13 +253,13 @@ Partial Public Module CommonFormsubs
         Dim pStreamReader As New StreamReader(pStream)
         ' Writing left the position at the end; rewinding lets ReadToEnd see the whole document.
         pStream.Seek(0, SeekOrigin.Begin)
-        Dim Descript As String = pStreamReader.ReadToEnd()
+        Dim RecurrenceXml As String = pStreamReader.ReadToEnd()
 
         pWriter.Close()
 
         ' Drops the XML declaration written by WriteStartDocument, leaving only the RecurrenceInfo
         ' element.
-        Return Descript.Substring(Descript.IndexOf("<RecurrenceInfo"))
+        Return RecurrenceXml.Substring(RecurrenceXml.IndexOf("<RecurrenceInfo"))
 
     End Function
 
@@ -421,11 +421,11 @@ Partial Public Module CommonFormsubs
         End With
         Dim pStreamReader As New StreamReader(pStream)
         pStream.Seek(0, SeekOrigin.Begin)
-        Dim Descript As String = pStreamReader.ReadToEnd()
+        Dim RecurrenceXml As String = pStreamReader.ReadToEnd()
 
         pWriter.Close()
 
-        Return Descript.Substring(Descript.IndexOf("<RecurrenceInfo"))
+        Return RecurrenceXml.Substring(RecurrenceXml.IndexOf("<RecurrenceInfo"))
 
     End Function
 

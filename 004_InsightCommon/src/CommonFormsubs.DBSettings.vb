@@ -25,7 +25,7 @@ Partial Public Module CommonFormsubs
         tsql.CommandText = "uspGetSettings"
         tsql.CommandType = CommandType.StoredProcedure
         Dim strSetting As String
-        Dim strEncrypted As String
+        Dim strSecondaryValue As String
         Dim strStringValue As String
         Dim intIntValue As Integer
         Dim decDecValue As Decimal
@@ -40,7 +40,7 @@ Partial Public Module CommonFormsubs
                 ' string calls never see Nothing from the reader.
                 If Not rs.IsDBNull(0) Then strSetting = rs.GetString(0) Else strSetting = ""
                 If Not rs.IsDBNull(1) Then strDirectoryFromDB = rs.GetString(1) Else strDirectoryFromDB = ""
-                If Not rs.IsDBNull(2) Then strEncrypted = rs.GetString(2) Else strEncrypted = ""
+                If Not rs.IsDBNull(2) Then strSecondaryValue = rs.GetString(2) Else strSecondaryValue = ""
                 If Not rs.IsDBNull(3) Then intIntValue = rs.GetInt32(3) Else intIntValue = 0
                 ' GetValue returns Object, converted to Decimal at run time. A non-numeric column
                 ' value would throw here and end the load in the outer handler.
@@ -93,7 +93,7 @@ Partial Public Module CommonFormsubs
                             gImportTillData = True
                             ' The till system name comes from column 2 and is trimmed. When till
                             ' import is off it is set to Nothing rather than "".
-                            gImportEPOSSystem = strEncrypted.Trim
+                            gImportEPOSSystem = strSecondaryValue.Trim
                         Else
                             gImportTillData = False
                             gImportEPOSSystem = Nothing

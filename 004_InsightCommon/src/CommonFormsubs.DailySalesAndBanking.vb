@@ -206,12 +206,12 @@ Partial Public Module CommonFormsubs
     ''' <summary>
     ''' Person overload. pPhone is stored as Mobile, and Add also receives the staff path.
     ''' </summary>
-    Public Function AddEntityNameOnly(ByVal pOrgType As String, ByVal pTitle As String, ByVal pForename As String, ByVal pSurname As String, ByVal pPhone As String, ByVal pEmailAddress As String, ByVal pPersonAddressLines As AddressLines) As String
+    Public Function AddEntityNameOnly(ByVal pPersonType As String, ByVal pTitle As String, ByVal pForename As String, ByVal pSurname As String, ByVal pPhone As String, ByVal pEmailAddress As String, ByVal pPersonAddressLines As AddressLines) As String
 
         Dim lPerson As ThirdParty
         lPerson = New ThirdParty
         With lPerson
-            .TypeOfPerson = pOrgType
+            .TypeOfPerson = pPersonType
             .Title = pTitle
             .Forename = pForename
             .Surname = pSurname

@@ -27,7 +27,7 @@ Partial Public Module CommonFormsubs
                                     ByVal pTypeOfJob As String,
                                     ByVal pSectionID As Integer,
                                     ByVal pISOCurrencyCode As String,
-                                    ByVal pBaseCostISOCurrencyCode As String) As JobDetail
+                                    ByVal pBaseISOCurrencyCode As String) As JobDetail
 
         ' True only when this call created the connection. That makes it responsible for opening,
         ' the transaction, commit or rollback, and cleanup.
@@ -121,7 +121,7 @@ Partial Public Module CommonFormsubs
         lSQLComm.Parameters.Add("@ISOCurrencyCode", SqlDbType.NChar, 3).Value = pISOCurrencyCode
         lSQLComm.Parameters.Add("@CostISOCurrencyCode", SqlDbType.NChar, 3).Value = pJobDetail.CostISOCurrencyCode
 
-        lSQLComm.Parameters.Add("@BaseISOCurrencyCode", SqlDbType.NChar, 3).Value = pBaseCostISOCurrencyCode
+        lSQLComm.Parameters.Add("@BaseISOCurrencyCode", SqlDbType.NChar, 3).Value = pBaseISOCurrencyCode
         lSQLComm.Parameters.Add("@CategoryID", SqlDbType.NVarChar, 10).Value = pJobDetail.CategoryID
 
         lSQLComm.Parameters.Add("@StockBranchID", SqlDbType.Int).Value = pJobDetail.StockBranchID

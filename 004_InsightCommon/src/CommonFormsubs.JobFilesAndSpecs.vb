@@ -10,9 +10,9 @@ Partial Public Module CommonFormsubs
     ''' committing is left to the caller. Errors are rethrown.
     ''' </summary>
     Public Function AddJobDetail(pSQLConn As SqlConnection, ByVal pSqlTrans As SqlTransaction, ByVal pJobDetail As JobDetail, ByVal pType As String, ByVal pJobSectionID As Integer, ByVal pISOCurrencyCode As String, pBaseISOCurrencyCode As String) As JobDetail
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
         Dim mComm As SqlCommand = pSQLConn.CreateCommand
@@ -97,7 +97,7 @@ Partial Public Module CommonFormsubs
         mComm.Parameters.Add("@TaxIncludedInSellingPrice", SqlDbType.Bit).Value = pJobDetail.TaxIncludedInSellingPrice
         Dim nResp As Integer
         Try
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Open()
                 pSqlTrans = pSQLConn.BeginTransaction
             End If
@@ -120,16 +120,16 @@ Partial Public Module CommonFormsubs
             ' @Identity is read.
             AddJobFiles(pSQLConn, pSqlTrans, "Out", 0, pJobDetail.ID, pJobDetail.FilesOut, pType)
 
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSqlTrans.Commit()
             End If
         Catch ex As Exception
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSqlTrans.Rollback()
             End If
             Throw
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
@@ -145,9 +145,9 @@ Partial Public Module CommonFormsubs
     ''' Lists the files attached to a job header or a job detail.
     ''' </summary>
     Public Function ReadJobFiles(pSQLConn As SqlConnection, pJobHeaderID As Integer, pJobDetailID As Integer) As List(Of JobFiles)
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
         Dim mComm As SqlCommand = pSQLConn.CreateCommand
@@ -167,7 +167,7 @@ Partial Public Module CommonFormsubs
         mComm.CommandType = CommandType.StoredProcedure
         Dim mlist As New List(Of JobFiles)
         Try
-            If bOpenBankCoreDBConn Then pSQLConn.Open()
+            If bOwnsConnection Then pSQLConn.Open()
             ' No transaction is set on this command. If the passed connection has an open
             ' transaction, SqlClient refuses to run it, so pass a connection with no transaction
             ' in progress.
@@ -196,7 +196,7 @@ Partial Public Module CommonFormsubs
             ' instead of an exception.
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName, InsightSettings.gAppVersionMajor & "." & InsightSettings.gAppVersionMinor, InsightSettings.gCompanyName, Nothing, InsightSettings.gSMTPServer, InsightSettings.gSMTPServerPort, InsightSettings.gSMTPServerUseSSL, InsightSettings.gEmailUserName, InsightSettings.gEmailPassword)
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
@@ -211,9 +211,9 @@ Partial Public Module CommonFormsubs
     ''' check the result.
     ''' </summary>
     Public Function DeleteJobFiles(pSQLConn As SqlConnection, pSqlTrans As SqlTransaction, pjobHeaderId As Integer, ByVal pJobDetailID As Integer) As Integer
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
         Dim mComm As SqlCommand = pSQLConn.CreateCommand
@@ -230,21 +230,21 @@ Partial Public Module CommonFormsubs
         mComm.CommandText = "uspDeleteJobFiles"
         mComm.CommandType = CommandType.StoredProcedure
         Try
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Open()
                 pSqlTrans = pSQLConn.BeginTransaction
             End If
             mComm.Transaction = pSqlTrans
             mComm.ExecuteNonQuery()
-            If bOpenBankCoreDBConn Then pSqlTrans.Commit()
+            If bOwnsConnection Then pSqlTrans.Commit()
         Catch ex As Exception
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSqlTrans.Rollback()
             End If
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName, InsightSettings.gAppVersionMajor & "." & InsightSettings.gAppVersionMinor, InsightSettings.gCompanyName, Nothing, InsightSettings.gSMTPServer, InsightSettings.gSMTPServerPort, InsightSettings.gSMTPServerUseSSL, InsightSettings.gEmailUserName, InsightSettings.gEmailPassword)
             Return -1
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
@@ -261,16 +261,16 @@ Partial Public Module CommonFormsubs
     ''' writes nothing. On its own connection it commits the whole list or none of it.
     ''' </summary>
     Public Sub AddJobFiles(ByVal pSQLConn As SQLConnection, ByVal pSQlTrans As SQLTransaction, ByVal pFileType As String, ByVal pJobHeaderID As Integer, ByVal pJobDetailID As Integer, ByVal pFiles As List(Of JobFiles), ByVal pTypeofJob As String)
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
         Dim mComm As SqlCommand = pSQLConn.CreateCommand
         mComm.CommandText = "uspInsertJobFile"
         mComm.CommandType = CommandType.StoredProcedure
         Try
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Open()
                 pSQlTrans = pSQLConn.BeginTransaction
             End If
@@ -298,16 +298,16 @@ Partial Public Module CommonFormsubs
                     Next
                 End If
             End If
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQlTrans.Commit()
             End If
         Catch ex As Exception
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQlTrans.Rollback()
             End If
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName, InsightSettings.gAppVersionMajor & "." & InsightSettings.gAppVersionMinor, InsightSettings.gCompanyName, Nothing, InsightSettings.gSMTPServer, InsightSettings.gSMTPServerPort, InsightSettings.gSMTPServerUseSSL, InsightSettings.gEmailUserName, InsightSettings.gEmailPassword)
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
@@ -324,9 +324,9 @@ Partial Public Module CommonFormsubs
     ''' asked for.
     ''' </summary>
     Public Function ReadJobSectionSpecHeaders(pSQLConn As SqlConnection, ByVal pJobSectionID As Integer) As List(Of JobSectionSpecHeader)
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
         Dim mComm As SqlCommand = pSQLConn.CreateCommand
@@ -335,7 +335,7 @@ Partial Public Module CommonFormsubs
         mComm.CommandType = CommandType.StoredProcedure
         Dim mlist As New List(Of JobSectionSpecHeader)
         Try
-            If bOpenBankCoreDBConn Then pSQLConn.Open()
+            If bOwnsConnection Then pSQLConn.Open()
             Dim reader As SqlDataReader = mComm.ExecuteReader()
             While reader.Read()
                 Dim mjob As New JobSectionSpecHeader
@@ -362,7 +362,7 @@ Partial Public Module CommonFormsubs
             ' Unlike the other readers here, errors are rethrown to the caller.
             Throw
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
@@ -377,9 +377,9 @@ Partial Public Module CommonFormsubs
     ''' may get an empty list.
     ''' </summary>
     Public Function ReadJobSectionSpecDetail(pSQLConn As SqlConnection, ByVal pSpecHeaderID As Integer) As List(Of JobSectionSpecDetail)
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
         Dim mComm As SqlCommand = pSQLConn.CreateCommand
@@ -388,7 +388,7 @@ Partial Public Module CommonFormsubs
         mComm.CommandType = CommandType.StoredProcedure
         Dim mlist As New List(Of JobSectionSpecDetail)
         Try
-            If bOpenBankCoreDBConn Then pSQLConn.Open()
+            If bOwnsConnection Then pSQLConn.Open()
             Dim reader As SqlDataReader = mComm.ExecuteReader()
             While reader.Read()
                 Dim mjob As New JobSectionSpecDetail
@@ -432,7 +432,7 @@ Partial Public Module CommonFormsubs
         Catch ex As Exception
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName, InsightSettings.gAppVersionMajor & "." & InsightSettings.gAppVersionMinor, InsightSettings.gCompanyName, Nothing, InsightSettings.gSMTPServer, InsightSettings.gSMTPServerPort, InsightSettings.gSMTPServerUseSSL, InsightSettings.gEmailUserName, InsightSettings.gEmailPassword)
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
@@ -447,12 +447,12 @@ Partial Public Module CommonFormsubs
     ''' this call owns the transaction.
     ''' </summary>
     Public Sub UpdateJobSectionSpecDetails(ByVal pUserID As String, pSQLConn As SqlConnection, pSqlTrans As SqlTransaction, ByVal pSpecHeaderID As Integer, ByVal pJobSectionSpecList As List(Of JobSectionSpecDetail))
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
-        If bOpenBankCoreDBConn Then
+        If bOwnsConnection Then
             pSQLConn.Open()
             pSqlTrans = pSQLConn.BeginTransaction
         End If
@@ -508,16 +508,16 @@ Partial Public Module CommonFormsubs
                     Next
                 End If
             End If
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSqlTrans.Commit()
             End If
         Catch ex As Exception
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSqlTrans.Rollback()
             End If
             Throw
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
@@ -534,14 +534,14 @@ Partial Public Module CommonFormsubs
     ''' error.
     ''' </summary>
     Public Function DeleteJobSectionSpecDetail(pSQLConn As SqlConnection, pSqlTrans As SqlTransaction, pID As Integer, ByVal pSpecHeaderID As Integer) As Integer
-        Dim bOpenBankCoreDBConn As Boolean
+        Dim bOwnsConnection As Boolean
         If pSQLConn Is Nothing Then
-            bOpenBankCoreDBConn = True
+            bOwnsConnection = True
             pSQLConn = New SqlConnection(InsightSettings.gConn)
         End If
         ' The connection is opened before the command is built so the command can be bound to the
         ' new transaction.
-        If bOpenBankCoreDBConn Then
+        If bOwnsConnection Then
             pSQLConn.Open()
             pSqlTrans = pSQLConn.BeginTransaction
         End If
@@ -561,15 +561,15 @@ Partial Public Module CommonFormsubs
         mComm.Transaction = pSqlTrans
         Try
             mComm.ExecuteNonQuery()
-            If bOpenBankCoreDBConn Then pSqlTrans.Commit()
+            If bOwnsConnection Then pSqlTrans.Commit()
         Catch ex As Exception
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSqlTrans.Rollback()
             End If
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName, InsightSettings.gAppVersionMajor & "." & InsightSettings.gAppVersionMinor, InsightSettings.gCompanyName, Nothing, InsightSettings.gSMTPServer, InsightSettings.gSMTPServerPort, InsightSettings.gSMTPServerUseSSL, InsightSettings.gEmailUserName, InsightSettings.gEmailPassword)
             Return -1
         Finally
-            If bOpenBankCoreDBConn Then
+            If bOwnsConnection Then
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing

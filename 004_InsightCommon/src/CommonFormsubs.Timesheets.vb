@@ -274,7 +274,7 @@ Partial Public Module CommonFormsubs
         pDailyLockedStatus.Add(False)
         pDailyLockedStatus.Add(False)
         Dim intLockedstatus As Integer
-        Dim strDateString As String = ""
+        Dim strDayPrefix As String = ""
         Dim intDay As Integer
         Dim tblTimesheets As DataTable = New DataTable
         Dim tblRow As DataRow
@@ -408,25 +408,25 @@ Partial Public Module CommonFormsubs
                 ' offset from pWeekStarting.
                 Select Case dtePaymentDate.Date.DayOfWeek
                     Case DayOfWeek.Sunday
-                        strDateString = "Sun"
+                        strDayPrefix = "Sun"
                         intDay = 6
                     Case DayOfWeek.Monday
-                        strDateString = "Mon"
+                        strDayPrefix = "Mon"
                         intDay = 0
                     Case DayOfWeek.Tuesday
-                        strDateString = "Tue"
+                        strDayPrefix = "Tue"
                         intDay = 1
                     Case DayOfWeek.Wednesday
-                        strDateString = "Wed"
+                        strDayPrefix = "Wed"
                         intDay = 2
                     Case DayOfWeek.Thursday
-                        strDateString = "Thu"
+                        strDayPrefix = "Thu"
                         intDay = 3
                     Case DayOfWeek.Friday
-                        strDateString = "Fri"
+                        strDayPrefix = "Fri"
                         intDay = 4
                     Case DayOfWeek.Saturday
-                        strDateString = "Sat"
+                        strDayPrefix = "Sat"
                         intDay = 5
                 End Select
 
@@ -460,20 +460,20 @@ Partial Public Module CommonFormsubs
                 ' Fixed ordinals: 0 is the timesheet ID, 12 the hours as a time, 13 the status as
                 ' a smallint, and 16 the row version as binary. A second record for the same
                 ' weekday within one group overwrites the first one's cells.
-                tblRow(strDateString & "ID") = sqlRdr.GetInt32(0)
-                tblRow(strDateString & "Hours") = sqlRdr.GetTimeSpan(12)
-                tblRow(strDateString & "Status") = sqlRdr.GetInt16(13)
+                tblRow(strDayPrefix & "ID") = sqlRdr.GetInt32(0)
+                tblRow(strDayPrefix & "Hours") = sqlRdr.GetTimeSpan(12)
+                tblRow(strDayPrefix & "Status") = sqlRdr.GetInt16(13)
                 ' The binary row version is held as Base64 text because the column is typed
                 ' String.
-                tblRow(strDateString & "RowVersion") = Convert.ToBase64String(sqlRdr.GetSqlBinary(16).Value)
+                tblRow(strDayPrefix & "RowVersion") = Convert.ToBase64String(sqlRdr.GetSqlBinary(16).Value)
 
 
                 ' A status of 5 or more marks the whole weekday as locked. That flag applies to
                 ' the week, not to the row that carried it.
                 intLockedstatus = 0
-                If Not tblRow(strDateString & "Status") Is Nothing AndAlso
-                Not TypeOf tblRow(strDateString & "Status") Is DBNull Then
-                    Integer.TryParse(tblRow(strDateString & "Status").ToString, intLockedstatus)
+                If Not tblRow(strDayPrefix & "Status") Is Nothing AndAlso
+                Not TypeOf tblRow(strDayPrefix & "Status") Is DBNull Then
+                    Integer.TryParse(tblRow(strDayPrefix & "Status").ToString, intLockedstatus)
                     If intLockedstatus >= 5 Then
                         pDailyLockedStatus(intDay) = True
                     End If

@@ -130,8 +130,8 @@ Partial Public Module CommonFormsubs
         '********************************************************************************************************************************
         'Update VAT Return HMRC Submission Response
         '********************************************************************************************************************************
-        Dim vConnectSignature As New SqlClient.SqlConnection(gConn)
-        Dim vCommand As SqlClient.SqlCommand = vConnectSignature.CreateCommand
+        Dim vConnect As New SqlClient.SqlConnection(gConn)
+        Dim vCommand As SqlClient.SqlCommand = vConnect.CreateCommand
 
         vCommand.CommandText = "uspUpdateVATReturnHMRCSubmission"
         vCommand.CommandType = CommandType.StoredProcedure
@@ -150,15 +150,15 @@ Partial Public Module CommonFormsubs
         ' Errors are passed to UnhandledExceptionHandler and not rethrown. The caller continues as
         ' if the response had been recorded.
         Try
-            vConnectSignature.Open()
+            vConnect.Open()
             vCommand.ExecuteNonQuery()
         Catch ex As Exception
             UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing,
                                       gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
         Finally
-            vConnectSignature.Close()
-            vConnectSignature.Dispose()
-            vConnectSignature = Nothing
+            vConnect.Close()
+            vConnect.Dispose()
+            vConnect = Nothing
             vCommand.Dispose()
             vCommand = Nothing
         End Try
@@ -169,8 +169,8 @@ Partial Public Module CommonFormsubs
         '********************************************************************************************************************************
         'Update VAT Return Notes
         '********************************************************************************************************************************
-        Dim vConnectSignature As New SqlClient.SqlConnection(gConn)
-        Dim vCommand As SqlClient.SqlCommand = vConnectSignature.CreateCommand
+        Dim vConnect As New SqlClient.SqlConnection(gConn)
+        Dim vCommand As SqlClient.SqlCommand = vConnect.CreateCommand
 
         vCommand.CommandText = "uspUpdateVATReturnNotes"
         vCommand.CommandType = CommandType.StoredProcedure
@@ -179,15 +179,15 @@ Partial Public Module CommonFormsubs
         vCommand.Parameters.Add("@Notes", SqlDbType.NVarChar, 2000).Value = pNotes
         vCommand.Parameters.Add("@UserID", SqlDbType.NVarChar, 10).Value = pUserID
         Try
-            vConnectSignature.Open()
+            vConnect.Open()
             vCommand.ExecuteNonQuery()
         Catch ex As Exception
             UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing,
                                       gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
         Finally
-            vConnectSignature.Close()
-            vConnectSignature.Dispose()
-            vConnectSignature = Nothing
+            vConnect.Close()
+            vConnect.Dispose()
+            vConnect = Nothing
             vCommand.Dispose()
             vCommand = Nothing
         End Try
@@ -198,8 +198,8 @@ Partial Public Module CommonFormsubs
         '********************************************************************************************************************************
         'Update VAT Return with HMRC Obligation Response
         '********************************************************************************************************************************
-        Dim vConnectSignature As New SqlClient.SqlConnection(gConn)
-        Dim vCommand As SqlClient.SqlCommand = vConnectSignature.CreateCommand
+        Dim vConnect As New SqlClient.SqlConnection(gConn)
+        Dim vCommand As SqlClient.SqlCommand = vConnect.CreateCommand
 
         vCommand.CommandText = "uspUpdateVATReturnHMRCObligation"
         vCommand.CommandType = CommandType.StoredProcedure
@@ -218,15 +218,15 @@ Partial Public Module CommonFormsubs
         vCommand.Parameters.Add("@PeriodKey", SqlDbType.NChar, 4).Value = pObligation.periodKey
         vCommand.Parameters.Add("@UserID", SqlDbType.NVarChar, 10).Value = pUserID
         Try
-            vConnectSignature.Open()
+            vConnect.Open()
             vCommand.ExecuteNonQuery()
         Catch ex As Exception
             UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing,
                                       gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
         Finally
-            vConnectSignature.Close()
-            vConnectSignature.Dispose()
-            vConnectSignature = Nothing
+            vConnect.Close()
+            vConnect.Dispose()
+            vConnect = Nothing
             vCommand.Dispose()
             vCommand = Nothing
         End Try
@@ -237,8 +237,8 @@ Partial Public Module CommonFormsubs
         '********************************************************************************************************************************
         'Lock the VAT Return 
         '********************************************************************************************************************************
-        Dim vConnectSignature As New SqlClient.SqlConnection(gConn)
-        Dim vCommand As SqlClient.SqlCommand = vConnectSignature.CreateCommand
+        Dim vConnect As New SqlClient.SqlConnection(gConn)
+        Dim vCommand As SqlClient.SqlCommand = vConnect.CreateCommand
 
         vCommand.CommandText = "uspLockVATReturn"
         vCommand.CommandType = CommandType.StoredProcedure
@@ -248,15 +248,15 @@ Partial Public Module CommonFormsubs
         ' A failure is reported through the handler only, so the caller cannot tell whether the
         ' return was locked.
         Try
-            vConnectSignature.Open()
+            vConnect.Open()
             vCommand.ExecuteNonQuery()
         Catch ex As Exception
             UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing,
                                       gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
         Finally
-            vConnectSignature.Close()
-            vConnectSignature.Dispose()
-            vConnectSignature = Nothing
+            vConnect.Close()
+            vConnect.Dispose()
+            vConnect = Nothing
             vCommand.Dispose()
             vCommand = Nothing
         End Try
@@ -268,8 +268,8 @@ Partial Public Module CommonFormsubs
         'UnLock the VAT Return 
         '********************************************************************************************************************************
 
-        Dim vConnectSignature As New SqlClient.SqlConnection(gConn)
-        Dim vCommand As SqlClient.SqlCommand = vConnectSignature.CreateCommand
+        Dim vConnect As New SqlClient.SqlConnection(gConn)
+        Dim vCommand As SqlClient.SqlCommand = vConnect.CreateCommand
 
         vCommand.CommandText = "uspUnLockVATReturn"
         vCommand.CommandType = CommandType.StoredProcedure
@@ -279,15 +279,15 @@ Partial Public Module CommonFormsubs
         ' A failure is reported through the handler only, so the caller cannot tell whether the
         ' return was unlocked.
         Try
-            vConnectSignature.Open()
+            vConnect.Open()
             vCommand.ExecuteNonQuery()
         Catch ex As Exception
             UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing,
                                       gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
         Finally
-            vConnectSignature.Close()
-            vConnectSignature.Dispose()
-            vConnectSignature = Nothing
+            vConnect.Close()
+            vConnect.Dispose()
+            vConnect = Nothing
             vCommand.Dispose()
             vCommand = Nothing
         End Try
@@ -299,8 +299,8 @@ Partial Public Module CommonFormsubs
         'Delete VAT Return 
         '********************************************************************************************************************************
 
-        Dim vConnectSignature As New SqlClient.SqlConnection(gConn)
-        Dim vCommand As SqlClient.SqlCommand = vConnectSignature.CreateCommand
+        Dim vConnect As New SqlClient.SqlConnection(gConn)
+        Dim vCommand As SqlClient.SqlCommand = vConnect.CreateCommand
 
         vCommand.CommandText = "uspDeleteVATReturn"
         vCommand.CommandType = CommandType.StoredProcedure
@@ -310,15 +310,15 @@ Partial Public Module CommonFormsubs
         vCommand.Parameters.Add("@VATStartDate", SqlDbType.DateTime).Value = pVATStartDate
         vCommand.Parameters.Add("@VATEndDate", SqlDbType.DateTime).Value = pVATEndDate
         Try
-            vConnectSignature.Open()
+            vConnect.Open()
             vCommand.ExecuteNonQuery()
         Catch ex As Exception
             UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing,
                                       gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
         Finally
-            vConnectSignature.Close()
-            vConnectSignature.Dispose()
-            vConnectSignature = Nothing
+            vConnect.Close()
+            vConnect.Dispose()
+            vConnect = Nothing
             vCommand.Dispose()
             vCommand = Nothing
         End Try
