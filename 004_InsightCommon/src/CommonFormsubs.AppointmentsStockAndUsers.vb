@@ -69,14 +69,14 @@ Partial Public Module CommonFormsubs
                     'Weekly
                     pgrpFrequency.SelectedIndex = 1
                     Try
-                        ptxtWeeklyRecur.Text = pRecurrenceXMLNode.Attributes("Periodicity").Value.ToString
+                        ptxtWeeklyRecur.Text = pRecurrenceXMLNode.Attributes("Periodicity").Value
                     Catch ex As Exception
                     End Try
                     ' A missing or non-numeric WeekDays stays 0, so all seven day boxes end up
                     ' cleared.
                     Dim pSelectedDays As Decimal = 0.00
                     Try
-                        pSelectedDays = CDec(pRecurrenceXMLNode.Attributes("WeekDays").Value.ToString)
+                        pSelectedDays = CDec(pRecurrenceXMLNode.Attributes("WeekDays").Value)
                     Catch ex As Exception
                     End Try
                     pchkMonday.Checked = False
@@ -118,7 +118,7 @@ Partial Public Module CommonFormsubs
                     pgrpFrequency.SelectedIndex = 2
                     Dim pWeekOfMonth As Decimal = 0.00
                     Try
-                        pWeekOfMonth = CDec(pRecurrenceXMLNode.Attributes("WeekOfMonth").Value.ToString)
+                        pWeekOfMonth = CDec(pRecurrenceXMLNode.Attributes("WeekOfMonth").Value)
                     Catch ex As Exception
                     End Try
                     ' A WeekOfMonth of 0, or one that is missing, means the day-number layout. Any
@@ -146,7 +146,7 @@ Partial Public Module CommonFormsubs
                             End Try
                             Dim pSelectedDays As Decimal = 0.00
                             Try
-                                pSelectedDays = CDec(pRecurrenceXMLNode.Attributes("WeekDays").Value.ToString)
+                                pSelectedDays = CDec(pRecurrenceXMLNode.Attributes("WeekDays").Value)
                             Catch ex As Exception
                             End Try
                             ' WeekDays uses the same bit values as the weekly branch. 127 is all
@@ -177,7 +177,7 @@ Partial Public Module CommonFormsubs
                             End Select
                             'select case of sun, mon, tue, wed, thu, fri, sat, day 8=D,W,E
                             Try
-                                ptxtMonthlyTheMonth.Text = pRecurrenceXMLNode.Attributes("Periodicity").Value.ToString
+                                ptxtMonthlyTheMonth.Text = pRecurrenceXMLNode.Attributes("Periodicity").Value
                             Catch ex As Exception
                             End Try
                     End Select
@@ -196,7 +196,7 @@ Partial Public Module CommonFormsubs
                             pgrpYearly.SelectedIndex = 0
                             '=Reccount if there is no week of month then is day of month
                             Try
-                                ptxtYearlyEveryXMonths.Text = pRecurrenceXMLNode.Attributes("DayNumber").Value.ToString
+                                ptxtYearlyEveryXMonths.Text = pRecurrenceXMLNode.Attributes("DayNumber").Value
                             Catch ex As Exception
                             End Try
                             Try
@@ -217,7 +217,7 @@ Partial Public Module CommonFormsubs
                             End Try
                             Dim pSelectedDays As Decimal = 0.00
                             Try
-                                pSelectedDays = CDec(pRecurrenceXMLNode.Attributes("WeekDays").Value.ToString)
+                                pSelectedDays = CDec(pRecurrenceXMLNode.Attributes("WeekDays").Value)
                             Catch ex As Exception
                             End Try
                             Select Case pSelectedDays

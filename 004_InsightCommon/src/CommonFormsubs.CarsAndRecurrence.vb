@@ -58,7 +58,6 @@ Partial Public Module CommonFormsubs
 
         Dim pConn As New SqlConnection(gConn), pComm As SqlCommand
         Dim pDR As SqlDataReader
-        Dim pCode As String
 
         pComm = pConn.CreateCommand
         ' Items are cleared before the query, so a failed load leaves the list empty and the
@@ -76,8 +75,7 @@ Partial Public Module CommonFormsubs
             Do While pDR.Read
                 ' Makes come from the second column of the result and models from the first;
                 ' GetString throws on a NULL value.
-                pCode = pDR.GetString(1)
-                pcboList.Properties.Items.Add(pCode)
+                pcboList.Properties.Items.Add(pDR.GetString(1))
             Loop
             pDR.Close()
             pDR = Nothing
@@ -100,7 +98,6 @@ Partial Public Module CommonFormsubs
         Dim pComm As SqlCommand
         Dim pDR As SqlDataReader
         Dim pParam As SqlParameter
-        Dim pCode As String
 
 
         ' Comparing a String to Nothing is also true for "", so an empty make exits before the
@@ -124,8 +121,7 @@ Partial Public Module CommonFormsubs
             'Add the rows from the database
             pDR = pComm.ExecuteReader()
             Do While pDR.Read
-                pCode = pDR.GetString(0)
-                pcboList.Properties.Items.Add(pCode)
+                pcboList.Properties.Items.Add(pDR.GetString(0))
             Loop
             pDR.Close()
             pDR = Nothing

@@ -26,11 +26,9 @@ Partial Public Module CommonFormsubs
         Try
             SQLconn.Open()
             Dim SDR As SqlClient.SqlDataReader = SQLcmd.ExecuteReader()
-            Dim Dt As String
             While SDR.Read
                 If Not SDR.IsDBNull(2) Then
-                    Dt = SDR.GetDateTime(2).ToShortDateString
-                    pcboList.Properties.Items.Add(Dt)
+                    pcboList.Properties.Items.Add(SDR.GetDateTime(2).ToShortDateString)
                 End If
             End While
             SDR.Close()
@@ -68,11 +66,9 @@ Partial Public Module CommonFormsubs
         Try
             SQLconn.Open()
             Dim SDR As SqlClient.SqlDataReader = SQLcmd.ExecuteReader()
-            Dim Dt As String
             While SDR.Read
                 If Not SDR.IsDBNull(0) Then
-                    Dt = SDR.GetDateTime(0).ToShortDateString
-                    pcboList.Properties.Items.Add(Dt)
+                    pcboList.Properties.Items.Add(SDR.GetDateTime(0).ToShortDateString)
                 End If
             End While
             SDR.Close()

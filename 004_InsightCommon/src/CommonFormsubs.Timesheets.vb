@@ -108,7 +108,6 @@ Partial Public Module CommonFormsubs
                     lineCreditNote.VATAmount = Math.Round(decAmt, 2, MidpointRounding.AwayFromZero)
                     lineCreditNote.GrossAmount = lineCreditNote.NetAmount + lineCreditNote.VATAmount
                     lineCreditNote.Rate = 0.0
-                    lineCreditNote.VATRate = lineCreditNote.VATRate
                     lineCreditNote.Quantity = 1
                     lineCreditNote.UnitPrice = lineCreditNote.NetAmount
                     lineCreditNote.Desc2 = ""

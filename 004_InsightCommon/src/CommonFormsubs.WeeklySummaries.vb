@@ -178,7 +178,7 @@ Partial Public Module CommonFormsubs
             ' keeps the value the structure was created with.
             Do While lDataReader.Read    ' cash invoices.
                 If Not lDataReader.IsDBNull(0) Then
-                    lWeeklySalesSummary2Data.CashInvoices = CDec(lDataReader.GetDecimal(0))
+                    lWeeklySalesSummary2Data.CashInvoices = lDataReader.GetDecimal(0)
                 End If
             Loop
             lDataReader.NextResult()
@@ -186,7 +186,7 @@ Partial Public Module CommonFormsubs
             ' procedure are ignored.
             Do While lDataReader.Read     ' cash PAYE
                 If Not lDataReader.IsDBNull(0) Then
-                    lWeeklySalesSummary2Data.CashPAYE = CDec(lDataReader.GetDecimal(0))
+                    lWeeklySalesSummary2Data.CashPAYE = lDataReader.GetDecimal(0)
                 End If
             Loop
 
