@@ -184,7 +184,7 @@ Partial Public Module CommonFormsubs
         Select Case pType
             Case "VAT"
                 'Does param already exist?
-                For Each parm As Parms In gParameters.Where(Function(p) p.Code = 10018).ToList
+                For Each parm As Parms In gParameters.Where(Function(p) p.Code = SOLMELIN.MyEnums.Parm_VATPeriodDates).ToList
                     If parm.ID = "FROM" Then
                         ' CharValue is text written with ToShortDateString. It is turned back into
                         ' a Date using the current culture, so the save and the read must run
@@ -229,7 +229,7 @@ Partial Public Module CommonFormsubs
     ''' </summary>
     Public Sub SaveVATDateRange(ByVal pDateFrom As Date, ByVal pDateTo As Date)
         Dim p As New Parms
-        p.Code = 10018
+        p.Code = SOLMELIN.MyEnums.Parm_VATPeriodDates
         p.ID = "FROM"
         p.CharValue = pDateFrom.ToShortDateString()
         p.UpdateParmRecord(gUser.ID, True)

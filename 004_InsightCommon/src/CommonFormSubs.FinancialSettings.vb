@@ -115,7 +115,7 @@ Partial Public Module CommonFormsubs
         Dim pParms As Parms
 
         pParms = New Parms
-        pParms.Code = 10046
+        pParms.Code = SOLMELIN.MyEnums.Parm_ISOCountryCodes
         pParms.SubID = "DEFAULT"
         pParms.GetParmRecord(False)
         ' For a String, comparing with Nothing is also True for "", so an empty stored value falls
@@ -128,7 +128,7 @@ Partial Public Module CommonFormsubs
         ' The same Parms object is reused, so it is reset before the next code is looked up.
         pParms.Initialise()
 
-        pParms.Code = 10047
+        pParms.Code = SOLMELIN.MyEnums.Parm_ISOCurrencyCodes
         pParms.SubID = "DEFAULT"
         pParms.GetParmRecord(False)
         If pParms.ID = Nothing Then
@@ -138,7 +138,7 @@ Partial Public Module CommonFormsubs
         End If
         pParms.Initialise()
 
-        pParms.Code = 10048
+        pParms.Code = SOLMELIN.MyEnums.Parm_ISOLanguageCodes
         pParms.SubID = "DEFAULT"
         pParms.GetParmRecord(False)
         If pParms.ID = Nothing Then
@@ -175,7 +175,7 @@ Partial Public Module CommonFormsubs
         'HMRC Authorisation Tokens
         Try
             pParms = (From p In gParameters
-                              Where p.Code = 10081 And p.ID = "TOKEN").FirstOrDefault
+                              Where p.Code = SOLMELIN.MyEnums.Parm_HMRCMTD And p.ID = "TOKEN").FirstOrDefault
             If pParms.ID IsNot Nothing Then
                 If pParms.TextValue IsNot Nothing Then
                     If pParms.TextValue.Contains("::") Then
@@ -190,7 +190,7 @@ Partial Public Module CommonFormsubs
             ' Continue - Set Next MTD Global Vars
         End Try
         pParms = (From p In gParameters
-                      Where p.Code = 10081 And p.ID = "URL").FirstOrDefault
+                      Where p.Code = SOLMELIN.MyEnums.Parm_HMRCMTD And p.ID = "URL").FirstOrDefault
         If pParms.ID IsNot Nothing Then
             If pParms.CharValue IsNot Nothing Then
                 ' The URL record carries the base URL in CharValue and the callback URL in
@@ -201,7 +201,7 @@ Partial Public Module CommonFormsubs
         End If
 
         pParms = (From p In gParameters
-                      Where p.Code = 10081 And p.ID = "SERVER").FirstOrDefault
+                      Where p.Code = SOLMELIN.MyEnums.Parm_HMRCMTD And p.ID = "SERVER").FirstOrDefault
         If pParms.ID IsNot Nothing Then
             If pParms.CharValue IsNot Nothing Then
                 gmtdSERVER_TOKEN = TDES.DecryptString(pParms.CharValue.Trim)
@@ -209,7 +209,7 @@ Partial Public Module CommonFormsubs
         End If
 
         pParms = (From p In gParameters
-                      Where p.Code = 10081 And p.ID = "CLIENT").FirstOrDefault
+                      Where p.Code = SOLMELIN.MyEnums.Parm_HMRCMTD And p.ID = "CLIENT").FirstOrDefault
         If pParms.ID IsNot Nothing Then
             If pParms.CharValue IsNot Nothing Then
                 ' The client record carries the id in CharValue and the secret in TextValue. Each

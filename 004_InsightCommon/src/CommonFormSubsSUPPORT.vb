@@ -304,7 +304,7 @@ Partial Public Module CommonFormsubs
         Try
             Dim parm As Parms = New Parms
             parm.Initialise()
-            parm.Code = 10081
+            parm.Code = SOLMELIN.MyEnums.Parm_HMRCMTD
             parm.ID = "TOKEN"
 
             ' An empty access token stores an empty text value, so both tokens are removed

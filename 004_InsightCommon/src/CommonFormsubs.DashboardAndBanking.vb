@@ -391,11 +391,11 @@ Partial Public Module CommonFormsubs
             ' These globals are set from the full list, before the filter at the end.
             gBranchListCount =
                 (From p In lParms
-                 Where p.Code = 50).Count
+                 Where p.Code = SOLMELIN.MyEnums.Parm_Branches).Count
 
             gBankAccountsCount =
                 (From p In lParms
-                 Where p.Code = 10084).Count
+                 Where p.Code = SOLMELIN.MyEnums.Parm_BankAccounts).Count
 
             'The default Bank Account ID
             Dim lBankAccount As Parms = Nothing
@@ -404,9 +404,9 @@ Partial Public Module CommonFormsubs
             ' FirstOrDefault gives when there is none. Without such a row the bank account ID
             ' falls back to 1.
             lBankAccount = (From p In lParms
-                            Where p.Code = 10084 And p.SubID = "DEFAULT").FirstOrDefault()
+                            Where p.Code = SOLMELIN.MyEnums.Parm_BankAccounts And p.SubID = "DEFAULT").FirstOrDefault()
 
-            If lBankAccount.Code = 10084 Then
+            If lBankAccount.Code = SOLMELIN.MyEnums.Parm_BankAccounts Then
                 gDefaultBankAccountID = lBankAccount.ID
             Else
                 gDefaultBankAccountID = 1
@@ -437,7 +437,7 @@ Partial Public Module CommonFormsubs
 
         'Remove System Level Parms
         Return (From p In lParms
-                Where p.Code <> 0 And p.Code <> 9000).ToList
+                Where p.Code <> 0 And p.Code <> SOLMELIN.MyEnums.Parm_SystemParameters).ToList
 
     End Function
 

@@ -129,7 +129,7 @@ Partial Public Module CommonFormsubs
         Dim BatchNumber As Integer = 0
         ' A batch number is drawn only in "Update" mode. Every other mode passes 0 and leaves the
         ' counter untouched.
-        If pMode = "Update" Then BatchNumber = CommonFormsubs.GetNextNumber(10078)
+        If pMode = "Update" Then BatchNumber = CommonFormsubs.GetNextNumber(SOLMELIN.MyEnums.Parm_LastPayratesUpdateBatchNumber)
         Dim cn As SqlConnection = New SqlConnection(gConn)
         Dim cmd As SqlCommand = cn.CreateCommand
         cmd.CommandType = CommandType.StoredProcedure

@@ -266,7 +266,7 @@ Partial Public Module CommonFormsubs
         Try
             Dim TmpParm As New Parms
             TmpParm.Initialise()
-            TmpParm.Code = 10020
+            TmpParm.Code = SOLMELIN.MyEnums.Parm_YourCompanyDetails
             TmpParm.ID = "YOURCOMP"
             TmpParm.GetParmRecord(False)
             ' Throws when the parameter record gives no value, so callers get a setup message

@@ -473,7 +473,7 @@ Partial Public Module CommonFormsubs
                 If Not tblRow(strDayPrefix & "Status") Is Nothing AndAlso
                 Not TypeOf tblRow(strDayPrefix & "Status") Is DBNull Then
                     Integer.TryParse(tblRow(strDayPrefix & "Status").ToString, intLockedstatus)
-                    If intLockedstatus >= 5 Then
+                    If intLockedstatus >= SOLMELIN.MyEnums.Timesheet_Status_Locked Then
                         pDailyLockedStatus(intDay) = True
                     End If
                 End If

@@ -494,7 +494,7 @@ Partial Public Module CommonFormsubs
         Try
             ' If several parameters share the code, the last one wins. Errors are swallowed, so a
             ' missing gParameters list also yields the single-space default.
-            For Each vParm As Parms In gParameters.Where(Function(p) p.Code = 10044).ToList
+            For Each vParm As Parms In gParameters.Where(Function(p) p.Code = SOLMELIN.MyEnums.Parm_ReclaimingFuel).ToList
                 ' A CharValue of Nothing would throw here. That is caught silently and leaves the
                 ' earlier value.
                 pParmReclaimingFuel = vParm.CharValue.Trim
@@ -516,7 +516,7 @@ Partial Public Module CommonFormsubs
         Try
             ' As with the fuel parameter, the last matching entry wins and any error leaves the
             ' default.
-            For Each vParm As Parms In gParameters.Where(Function(p) p.Code = 28).ToList '28 - VAT_SCHEME
+            For Each vParm As Parms In gParameters.Where(Function(p) p.Code = Parms.enumParameterType.VATScheme).ToList
                 pParmVATScheme = vParm.CharValue.Trim
             Next
         Catch ex As Exception
