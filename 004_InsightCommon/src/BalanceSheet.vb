@@ -45,7 +45,7 @@ Public Structure BalanceSheet
     Public Sub ReadOld(ByVal pIncludeAdjustments As Boolean)
 
         Dim lFlatRate As Boolean
-        Dim lBasicTurnover As Boolean
+        Dim lCashAccounting As Boolean
         Dim lVATScheme As String
 
         Dim lParms As New Parms
@@ -59,19 +59,19 @@ Public Structure BalanceSheet
         ' CashAccounting 1, and "FlatRateCashTurnover" gives 1 and 1.
         If lParms.CharValue.Trim = "Standard" Then
             lFlatRate = False
-            lBasicTurnover = False
+            lCashAccounting = False
         ElseIf lParms.CharValue.Trim = "Cash" Then
             lFlatRate = False
-            lBasicTurnover = True
+            lCashAccounting = True
         ElseIf lParms.CharValue.Trim = "FlatRateBasicTurnover" Then
             lFlatRate = True
-            lBasicTurnover = False
+            lCashAccounting = False
         ElseIf lParms.CharValue.Trim = "FlatRateCashTurnover" Then
             lFlatRate = True
-            lBasicTurnover = True
+            lCashAccounting = True
         Else
             lFlatRate = False
-            lBasicTurnover = False
+            lCashAccounting = False
         End If
 
         ' All ten lists are recreated on each call, so reading twice replaces the earlier figures
@@ -103,7 +103,7 @@ Public Structure BalanceSheet
         lComm.Parameters.Add("@EndDate", Data.SqlDbType.DateTime).Value = EndDate
         lComm.Parameters.Add("@FlatRate", Data.SqlDbType.Bit).Value = lFlatRate
         lComm.Parameters.Add("@VATScheme", Data.SqlDbType.VarChar, 50).Value = lVATScheme
-        lComm.Parameters.Add("@VATScheme_CashAccounting", Data.SqlDbType.Bit).Value = lBasicTurnover
+        lComm.Parameters.Add("@VATScheme_CashAccounting", Data.SqlDbType.Bit).Value = lCashAccounting
         ' Passed straight through to the procedure. This method does not filter adjustments
         ' itself.
         lComm.Parameters.Add("@IncludeAdjustments", Data.SqlDbType.Bit).Value = pIncludeAdjustments
@@ -453,7 +453,7 @@ Public Structure BalanceSheet
     Public Sub Read(ByVal pIncludeAdjustments As Boolean)
 
         Dim lFlatRate As Boolean
-        Dim lBasicTurnover As Boolean
+        Dim lCashAccounting As Boolean
         Dim lVATScheme As String
 
         Dim lParms As New Parms
@@ -465,19 +465,19 @@ Public Structure BalanceSheet
 
         If lParms.CharValue.Trim = "Standard" Then
             lFlatRate = False
-            lBasicTurnover = False
+            lCashAccounting = False
         ElseIf lParms.CharValue.Trim = "Cash" Then
             lFlatRate = False
-            lBasicTurnover = True
+            lCashAccounting = True
         ElseIf lParms.CharValue.Trim = "FlatRateBasicTurnover" Then
             lFlatRate = True
-            lBasicTurnover = False
+            lCashAccounting = False
         ElseIf lParms.CharValue.Trim = "FlatRateCashTurnover" Then
             lFlatRate = True
-            lBasicTurnover = True
+            lCashAccounting = True
         Else
             lFlatRate = False
-            lBasicTurnover = False
+            lCashAccounting = False
         End If
 
         ' All lists start empty on each call. UserUpdatedEntries is not set here and must be
@@ -505,7 +505,7 @@ Public Structure BalanceSheet
         lComm.Parameters.Add("@EndDate", Data.SqlDbType.DateTime).Value = EndDate
         lComm.Parameters.Add("@FlatRate", Data.SqlDbType.Bit).Value = lFlatRate
         lComm.Parameters.Add("@VATScheme", Data.SqlDbType.VarChar, 50).Value = lVATScheme
-        lComm.Parameters.Add("@VATScheme_CashAccounting", Data.SqlDbType.Bit).Value = lBasicTurnover
+        lComm.Parameters.Add("@VATScheme_CashAccounting", Data.SqlDbType.Bit).Value = lCashAccounting
         lComm.Parameters.Add("@IncludeAdjustments", Data.SqlDbType.Bit).Value = pIncludeAdjustments
 
         Try

@@ -464,7 +464,6 @@ Public Structure ClientSection
         Try
             cn.Open()
             Dim reply As Integer = cmd.ExecuteNonQuery
-            'Group - EA-01 & SD-31 - uspUpdateClientSection
             If reply < 1 Then
                 XtraMessageBox.Show("Routine:Delivery Address Record Not Updated - Response Code " & reply.ToString)
             End If
@@ -655,7 +654,6 @@ Public Structure ClientSection
         Try
             cn.Open()
 
-            'Group - EA-01 & SD-31 - RE ClientSection uspDeleteClientSection
             If cmd.ExecuteNonQuery < 1 Then
                 Return False
             Else

@@ -315,7 +315,7 @@ Public Class DynamicEntities
     End Sub
     'Function used by "Org Entity Viewer - user control
     Function ReadEntityFields(pType As String, pSubType As String, pEntityID As Integer, pEntityName As String, pFKID As Integer, pOrgID As String, pPersonID As String) As List(Of DynamicField)
-        Dim lCaseType As New List(Of DynamicField)
+        Dim lFieldList As New List(Of DynamicField)
         Dim lConnection As New SqlConnection(gConn)
         Dim lCommand As SqlCommand = lConnection.CreateCommand
         lCommand.CommandText = "uspGetDynamicEntityFields"
@@ -388,7 +388,7 @@ Public Class DynamicEntities
                 If Not lReader.IsDBNull(20) Then lCaseField.FieldMandatoryMessage = lReader.GetString(20)
                 If Not lReader.IsDBNull(21) Then lCaseField.FieldKeyField = lReader.GetBoolean(21)
 
-                lCaseType.Add(lCaseField)
+                lFieldList.Add(lCaseField)
             End While
             lReader.Close()
         Catch ex As Exception
@@ -398,7 +398,7 @@ Public Class DynamicEntities
             lCommand.Dispose()
             lCommand = Nothing
         End Try
-        Return lCaseType
+        Return lFieldList
     End Function
 
 End Class

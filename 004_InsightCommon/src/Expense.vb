@@ -258,16 +258,16 @@ Public Structure Expense
     End Function
 
     Public Function Delete(pSQlConn As SqlConnection, pSqlTrans As SqlTransaction) As Integer
-        Dim inttransLocId As Decimal
-        Dim storedConn As Boolean
+        Dim unitsAllocated As Decimal
+        Dim ownConnection As Boolean
         ' With no connection passed in, this method opens its own connection and transaction and
         ' owns the commit, rollback and disposal. Otherwise it runs inside the caller's
         ' transaction, and the caller decides whether to commit.
         If pSQlConn Is Nothing Then
-            storedConn = True
+            ownConnection = True
             pSQlConn = New SqlClient.SqlConnection(gConn)
         End If
-        If storedConn Then
+        If ownConnection Then
             pSQlConn.Open()
             pSqlTrans = pSQlConn.BeginTransaction
         End If
@@ -296,15 +296,15 @@ Public Structure Expense
             If ExpenseProductList IsNot Nothing Then
                 For Each product As ExpenseProduct In ExpenseProductList
                     ' Each line is voided for its full stored quantity.
-                    AllocateStock(pSQlConn, pSqlTrans, "Void", Nothing, BranchID, product.ProductCode, product.Quantity, gUser.ID, True, gDefault_ISOCurrencyCode, inttransLocId, "Expense Invoice Deleted", product.ValueNET, product.ValueVAT, product.ValueGross, product.Location, 0, ID, product.UnitPrice, product.VATRate)
+                    AllocateStock(pSQlConn, pSqlTrans, "Void", Nothing, BranchID, product.ProductCode, product.Quantity, gUser.ID, True, gDefault_ISOCurrencyCode, unitsAllocated, "Expense Invoice Deleted", product.ValueNET, product.ValueVAT, product.ValueGross, product.Location, 0, ID, product.UnitPrice, product.VATRate)
                 Next
             End If
-            If storedConn Then pSqlTrans.Commit()
+            If ownConnection Then pSqlTrans.Commit()
         Catch ex As Exception
-            If storedConn Then pSqlTrans.Rollback()
+            If ownConnection Then pSqlTrans.Rollback()
             Throw
         Finally
-            If storedConn Then
+            If ownConnection Then
                 pSQlConn.Close()
                 pSQlConn.Dispose()
                 pSQlConn = Nothing

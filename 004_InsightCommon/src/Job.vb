@@ -622,7 +622,7 @@ Public Class Job
         ' The ID is drawn first because the job folder name is built from it. If the insert fails,
         ' _ID is put back to 0 below. The folder made here is created outside the transaction, so
         ' the rollback does not remove it.
-        _ID = GetNextNumber(10010)
+        _ID = GetNextNumber(MyEnums.Parm_LastJobNumber)
         If Not String.IsNullOrEmpty(pInsightPath) Then
             Select Case _TypeOfJob
                 Case "Q"

@@ -32,7 +32,7 @@ Public Class MyNodeOperation_Search
         If search_fullMatch = True Then
             ' Cell text is not trimmed, so a value with leading or trailing spaces never fully
             ' matches.
-            If node(search_column).ToString.ToUpper = search_string.ToString.ToUpper Then
+            If node(search_column).ToString.ToUpper = search_string Then
                 search_count += 1
                 search_lst.Add(node)
             End If

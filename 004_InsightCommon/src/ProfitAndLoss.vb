@@ -50,7 +50,7 @@ Public Structure ProfitAndLoss
         Dim lParms As Parms
 
         lParms = Nothing
-        lParms.Code = 28
+        lParms.Code = Parms.enumParameterType.VATScheme
         lParms.GetParmRecord(False)
 
         ' The trimmed text goes to the procedure as @VATScheme whatever it says, and the two flags

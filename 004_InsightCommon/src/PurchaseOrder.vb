@@ -262,7 +262,7 @@ Public Class PurchaseOrder
         ' no connection or transaction passed, before the header row exists.
         If Me.ID = 0 Then
             isnewHeader = True
-            Me.ID = CommonFormsubs.GetNextNumber(10049)
+            Me.ID = CommonFormsubs.GetNextNumber(MyEnums.Parm_LastPurchaseOrderNumber)
             'Add History Entry
             Dim herec As New HistoryEvent
             herec.OrgId = Me.OrgID
@@ -1034,7 +1034,7 @@ Public Class PurchaseOrder
 
         ' Two history entries are written before anything else is saved: one on the source order
         ' and one on the new ID.
-        newID = CommonFormsubs.GetNextNumber(10049)
+        newID = CommonFormsubs.GetNextNumber(MyEnums.Parm_LastPurchaseOrderNumber)
         'Add History Entry
         Dim herec As New HistoryEvent
         herec.OrgId = Me.OrgID

@@ -461,16 +461,16 @@ Public Structure ProductStockLevel
     ''' </summary>
     Public Sub AddZeroProductStockLevel(ByVal pSQlConn As SqlConnection, ByVal pSqlTrans As SqlTransaction, ByVal pUserID As String)
 
-        Dim bConnSupplied As Boolean
+        Dim bOwnConnection As Boolean
         ' When pSQlConn is Nothing, this method opens its own connection and transaction, then
         ' commits, rolls back and disposes them itself. A connection and pSqlTrans passed in are
         ' left for the caller to commit and close.
         If pSQlConn Is Nothing Then
-            bConnSupplied = True
+            bOwnConnection = True
             pSQlConn = New SqlConnection(gConn)
         End If
 
-        If bConnSupplied Then
+        If bOwnConnection Then
             pSQlConn.Open()
             pSqlTrans = pSQlConn.BeginTransaction
         End If
@@ -493,15 +493,15 @@ Public Structure ProductStockLevel
         Try
             cm.ExecuteNonQuery()
 
-            If bConnSupplied Then pSqlTrans.Commit()
+            If bOwnConnection Then pSqlTrans.Commit()
 
         Catch ex As Exception
             ' The rollback applies only to the transaction opened here. A caller's transaction is
             ' left for the caller to roll back after the exception is raised again.
-            If bConnSupplied Then pSqlTrans.Rollback()
+            If bOwnConnection Then pSqlTrans.Rollback()
             Throw
         Finally
-            If bConnSupplied Then
+            If bOwnConnection Then
                 pSQlConn.Close()
                 pSQlConn.Dispose()
                 pSQlConn = Nothing

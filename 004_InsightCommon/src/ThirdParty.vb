@@ -208,8 +208,7 @@ Public Structure ThirdParty
                     ' Age is whole years plus the share of the current birthday year already
                     ' passed. For example, 23 full years, 301 days since the last birthday and 366
                     ' days between birthdays give 23 + 301/366 ≈ 23.82.
-                    Dim currAge As Double = numYears + daysSinceLastBirthdate / daysBetweenBirthdays
-                    Age = currAge
+                    Age = numYears + daysSinceLastBirthdate / daysBetweenBirthdays
                 End If
                 If Not myReader.IsDBNull(9) Then AddressLine1 = myReader.GetString(9)
                 If Not myReader.IsDBNull(10) Then AddressLine2 = myReader.GetString(10)
@@ -835,8 +834,8 @@ Public Structure ThirdParty
         Dim lSqlCommand As SqlCommand = lConnection.CreateCommand
         lSqlCommand.Parameters.Add("@Surname", SqlDbType.NVarChar, 25).Value = Surname
         lSqlCommand.Parameters.Add("@AddressLine1", SqlDbType.NVarChar, 25).Value = AddressLine1
-        Dim lPathParam As SqlParameter = lSqlCommand.Parameters.Add("@NewID", SqlDbType.VarChar, 10)
-        lPathParam.Direction = ParameterDirection.ReturnValue
+        Dim lNewIdParam As SqlParameter = lSqlCommand.Parameters.Add("@NewID", SqlDbType.VarChar, 10)
+        lNewIdParam.Direction = ParameterDirection.ReturnValue
 
         lSqlCommand.CommandText = "dbo.GetNewPersonID"
         lSqlCommand.CommandType = CommandType.StoredProcedure
@@ -844,7 +843,7 @@ Public Structure ThirdParty
         Try
             lConnection.Open()
             lSqlCommand.ExecuteNonQuery()
-            GetNewId = CStr(lPathParam.Value)
+            GetNewId = CStr(lNewIdParam.Value)
         Catch ex As Exception
             Throw
         Finally

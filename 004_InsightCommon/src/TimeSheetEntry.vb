@@ -370,7 +370,7 @@ Public Class TimeSheetEntry
                 ' A status of 0 goes to the database as 1. The Status property itself still holds
                 ' 0 afterwards.
                 If _Status = 0 Then
-                    mSqlCmd.Parameters.Add("@Status", SqlDbType.SmallInt).Value = 1
+                    mSqlCmd.Parameters.Add("@Status", SqlDbType.SmallInt).Value = SOLMELIN.MyEnums.Timesheet_Status_New
                 Else
                     mSqlCmd.Parameters.Add("@Status", SqlDbType.SmallInt).Value = _Status
                 End If

@@ -595,7 +595,7 @@ Public Class TimeSheetWeeklyClientSiteEntry
                 lcmd.Parameters.Add("@Total", SqlDbType.Time, 7).Value = pDayHours
                 ' An unset status of 0 is always saved as 1; any other value is sent unchanged.
                 If pDayStatus = 0 Then
-                    lcmd.Parameters.Add("@Status", SqlDbType.SmallInt).Value = 1
+                    lcmd.Parameters.Add("@Status", SqlDbType.SmallInt).Value = MyEnums.Timesheet_Status_New
                 Else
                     lcmd.Parameters.Add("@Status", SqlDbType.SmallInt).Value = pDayStatus
                 End If

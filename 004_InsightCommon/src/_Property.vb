@@ -352,9 +352,9 @@ Public Structure _Property
   ''' </summary>
   Private Sub CreateDirectory(ByVal pInsightPathCurrent As String)
     If Not String.IsNullOrEmpty(pInsightPathCurrent) Then
-      Dim lInsightClientPath As String = pInsightPathCurrent + "\Property " + ID.ToString
+      Dim lPropertyPath As String = pInsightPathCurrent + "\Property " + ID.ToString
       ' CHECK THAT THE PROPERTY DIRECTORY EXISTS IF NOT THEN CREATE IT
-      Dim lDir As New System.IO.DirectoryInfo(lInsightClientPath)
+      Dim lDir As New System.IO.DirectoryInfo(lPropertyPath)
       ' An existing folder is kept as it is.
       If Not lDir.Exists Then
         lDir.Create()
