@@ -79,30 +79,30 @@ Module InsightBatch
                 InsightBatch.CacheParameters()
 
                 If gUseUNCForBatch Then
-                    Dim cmsCrivePath As String = ""
+                    Dim cmsUNCRoot As String = ""
                     ' Each of the four code 19 parameters must exist. If one is missing,
                     ' FirstOrDefault gives Nothing, reading CharValue throws, and the outer Catch
                     ' ends the run.
-                    Dim cmsUNCPath As String = gParameters.FirstOrDefault(Function(p) p.Code = 19 And p.ID = "DRIVE").CharValue
-                    ' cmsCrivePath holds the parameter with ID UNC, and it is this value that
+                    Dim cmsDrive As String = gParameters.FirstOrDefault(Function(p) p.Code = SOLMELIN.MyEnums.Parm_NetworkDriveSettings And p.ID = "DRIVE").CharValue
+                    ' cmsUNCRoot holds the parameter with ID UNC, and it is this value that
                     ' replaces the drive letter in every path below.
-                    cmsCrivePath = gParameters.FirstOrDefault(Function(p) p.Code = 19 And p.ID = "UNC").CharValue
-                    Dim cmsUsername As String = gParameters.FirstOrDefault(Function(p) p.Code = 19 And p.ID = "USER").CharValue
-                    Dim cmsPassword As String = gParameters.FirstOrDefault(Function(p) p.Code = 19 And p.ID = "PASSWORD").CharValue
+                    cmsUNCRoot = gParameters.FirstOrDefault(Function(p) p.Code = SOLMELIN.MyEnums.Parm_NetworkDriveSettings And p.ID = "UNC").CharValue
+                    Dim cmsUsername As String = gParameters.FirstOrDefault(Function(p) p.Code = SOLMELIN.MyEnums.Parm_NetworkDriveSettings And p.ID = "USER").CharValue
+                    Dim cmsPassword As String = gParameters.FirstOrDefault(Function(p) p.Code = SOLMELIN.MyEnums.Parm_NetworkDriveSettings And p.ID = "PASSWORD").CharValue
                     ' The override applies only when the system path looks like a drive-letter
                     ' path, with ":" as the second character. Substring(2) drops the letter and
                     ' colon. For example, Z:\Insight\Jobs with \\host\share becomes
                     ' \\host\share\Insight\Jobs.
                     If gInsightSystemPath.Substring(1, 1) = ":" Then
-                        Console.Out.WriteLine(Now.ToString & " Overriding CMS paths from " & gInsightPathCurrent & " to " & cmsCrivePath & gInsightPathCurrent.Substring(2))
-                        gInsightPathCurrent = cmsCrivePath & gInsightPathCurrent.Substring(2)
-                        gInsightStaffPathCurrent = cmsCrivePath & gInsightStaffPathCurrent.Substring(2)
-                        gInsightPathArchived = cmsCrivePath & gInsightPathArchived.Substring(2)
-                        gInsightStaffPathArchived = cmsCrivePath & gInsightStaffPathArchived.Substring(2)
-                        gInsightSystemPath = cmsCrivePath & gInsightSystemPath.Substring(2)
-                        gInsightMailPath = cmsCrivePath & gInsightMailPath.Substring(2)
-                        gInsightPathReceipts = cmsCrivePath & gInsightPathReceipts.Substring(2)
-                        gInsightPathCompanyDocuments = cmsCrivePath & gInsightPathCompanyDocuments.Substring(2)
+                        Console.Out.WriteLine(Now.ToString & " Overriding CMS paths from " & gInsightPathCurrent & " to " & cmsUNCRoot & gInsightPathCurrent.Substring(2))
+                        gInsightPathCurrent = cmsUNCRoot & gInsightPathCurrent.Substring(2)
+                        gInsightStaffPathCurrent = cmsUNCRoot & gInsightStaffPathCurrent.Substring(2)
+                        gInsightPathArchived = cmsUNCRoot & gInsightPathArchived.Substring(2)
+                        gInsightStaffPathArchived = cmsUNCRoot & gInsightStaffPathArchived.Substring(2)
+                        gInsightSystemPath = cmsUNCRoot & gInsightSystemPath.Substring(2)
+                        gInsightMailPath = cmsUNCRoot & gInsightMailPath.Substring(2)
+                        gInsightPathReceipts = cmsUNCRoot & gInsightPathReceipts.Substring(2)
+                        gInsightPathCompanyDocuments = cmsUNCRoot & gInsightPathCompanyDocuments.Substring(2)
                     Else
                         Console.Out.WriteLine(Now.ToString & " Can't overide paths as not using a mapped drive. Current Path is " & gInsightPathCurrent)
                     End If
@@ -190,7 +190,7 @@ Module InsightBatch
                 ' LastRun is written only after every step above. It is not written if an
                 ' exception reaches the outer Catch.
                 Dim NewParm As New Parms
-                NewParm.Code = 10026
+                NewParm.Code = SOLMELIN.MyEnums.Parm_BatchLastRun
                 NewParm.ID = "LastRun"
                 NewParm.CharValue = Now.ToString("H:mm ddd dd MMM yyyy")
                 NewParm.UpdateParmRecord(gUser.ID, False)
@@ -512,16 +512,16 @@ Module InsightBatch
                     For Each Childpayment In _Payment.Childpayments
                         ' Find returns Nothing when the child's recurring payment created no
                         ' record in this run; that child is not linked.
-                        Dim parentpaymenttoLinkto = ProcessedPayments.Find(Function(p) p.RecurringPaymentID = Childpayment.ID)
-                        If parentpaymenttoLinkto Is Nothing Then Continue For
+                        Dim childProcessedPayment = ProcessedPayments.Find(Function(p) p.RecurringPaymentID = Childpayment.ID)
+                        If childProcessedPayment Is Nothing Then Continue For
                         Dim ChildExpense As New Expense
 
                         ' The child's created record gets AddChildExpense with the parent's
                         ' created record ID, for both Sale and Purchase types.
-                        ChildExpense.ID = parentpaymenttoLinkto.CreatedRecordID
+                        ChildExpense.ID = childProcessedPayment.CreatedRecordID
                         ChildExpense.AddChildExpense(_Payment.CreatedRecordID)
 
-                        Console.Out.WriteLine(Now.ToString & " Created Child Expenses for " & _Payment.RecurringPaymentID.ToString & " " & parentpaymenttoLinkto.RecurringPaymentID.ToString & " as " & _Payment.CreatedRecordID.ToString & " " & parentpaymenttoLinkto.CreatedRecordID.ToString)
+                        Console.Out.WriteLine(Now.ToString & " Created Child Expenses for " & _Payment.RecurringPaymentID.ToString & " " & childProcessedPayment.RecurringPaymentID.ToString & " as " & _Payment.CreatedRecordID.ToString & " " & childProcessedPayment.CreatedRecordID.ToString)
                     Next
                 End If
             Next
@@ -1263,7 +1263,7 @@ Module InsightBatch
 
             ' The currencies to fetch are the code 10047 parameters, excluding SubID DEFAULT and
             ' any with a null CharValue.
-            For Each _Parameter In gParameters.Where(Function(p) p.Code = 10047 And p.SubID <> "DEFAULT").ToList
+            For Each _Parameter In gParameters.Where(Function(p) p.Code = SOLMELIN.MyEnums.Parm_ISOCurrencyCodes And p.SubID <> "DEFAULT").ToList
                 If _Parameter.CharValue IsNot Nothing Then
                     CurrencyCode = _Parameter.ID
                     Try
@@ -1301,7 +1301,7 @@ Module InsightBatch
 
         ' Parameter 10082 / MOTReminder must exist. If it is missing, reading TextValue throws
         ' outside any Try here.
-        Dim SMSTemplate As String = gParameters.FirstOrDefault(Function(p) p.Code = 10082 And p.ID = "MOTReminder").TextValue
+        Dim SMSTemplate As String = gParameters.FirstOrDefault(Function(p) p.Code = SOLMELIN.MyEnums.Parm_SMSMessages And p.ID = "MOTReminder").TextValue
         If String.IsNullOrWhiteSpace(SMSTemplate) Then
             Console.Out.WriteLine(Now.ToString & " SMS MOT Reminder Notifications not processed as No SMS Template setup ")
             Return True
@@ -1684,43 +1684,43 @@ Module InsightBatch
 
             ' Before 16:00 the import is for yesterday; from 16:00 it is for today. For example, a
             ' 02:00 run imports the previous day.
-            Dim LastSaturdayDate As Date = Date.Today.Date
+            Dim ImportDate As Date = Date.Today.Date
             If Now.Hour < 16 Then
-                LastSaturdayDate = Date.Today.Date.AddDays(-1)
+                ImportDate = Date.Today.Date.AddDays(-1)
             End If
 
             Dim _EPOSData As New WeeklySalesSummaryData
             Dim _NEWEPOSData As New WeeklySalesSummaryData
 
-            _EPOSData = CommonFormsubs.GetWeeklySalesSummaryData(gDefaultBranchID, LastSaturdayDate, LastSaturdayDate, " ", "V"c)
+            _EPOSData = CommonFormsubs.GetWeeklySalesSummaryData(gDefaultBranchID, ImportDate, ImportDate, " ", "V"c)
 
             'Get Tills Data For Period
             If gImportEPOSSystem = "ITS" Then
-                _NEWEPOSData = CommonFormsubs.GetITSZReadsForWeek(gDefaultBranchID, LastSaturdayDate, LastSaturdayDate, gDefault_ISOCurrencyCode)
+                _NEWEPOSData = CommonFormsubs.GetITSZReadsForWeek(gDefaultBranchID, ImportDate, ImportDate, gDefault_ISOCurrencyCode)
             ElseIf gImportEPOSSystem = "3POS" Then
-                _NEWEPOSData = CommonFormsubs.Get3POSDataForWeek(gDefaultBranchID, LastSaturdayDate, LastSaturdayDate, gDefault_ISOCurrencyCode)
+                _NEWEPOSData = CommonFormsubs.Get3POSDataForWeek(gDefaultBranchID, ImportDate, ImportDate, gDefault_ISOCurrencyCode)
             Else
                 Console.Out.WriteLine(Now.ToString & " EPOS Import Type not supported. Please check and update the EPOS Import Type in System Parameters")
                 Exit Sub
             End If
 
-            ProcessMemoEntries(LastSaturdayDate, "Cheque", "Cheque Sales", _EPOSData.ChequeEntries, _NEWEPOSData.ChequeEntries)
-            ProcessMemoEntries(LastSaturdayDate, "Account", "Account Sales", _EPOSData.AccountEntries, _NEWEPOSData.AccountEntries)
-            ProcessMemoEntries(LastSaturdayDate, "Coupon", "Coupon Sales", _EPOSData.CouponEntries, _NEWEPOSData.CouponEntries)
-            ProcessMemoEntries(LastSaturdayDate, "CashSale", "Cash Sales", _EPOSData.CashSaleEntries, _NEWEPOSData.CashSaleEntries)
-            ProcessMemoEntries(LastSaturdayDate, "CardSale", "Card Sales", _EPOSData.CardSaleEntries, _NEWEPOSData.CardSaleEntries)
-            ProcessMemoEntries(LastSaturdayDate, "AccPymtRcd", "Account Payments Received", _EPOSData.AccountPaymentEntries, _NEWEPOSData.AccountPaymentEntries)
-            ProcessMemoEntries(LastSaturdayDate, "NetSales", "Net Sales", _EPOSData.NetSalesEntries, _NEWEPOSData.NetSalesEntries)
+            ProcessMemoEntries(ImportDate, "Cheque", "Cheque Sales", _EPOSData.ChequeEntries, _NEWEPOSData.ChequeEntries)
+            ProcessMemoEntries(ImportDate, "Account", "Account Sales", _EPOSData.AccountEntries, _NEWEPOSData.AccountEntries)
+            ProcessMemoEntries(ImportDate, "Coupon", "Coupon Sales", _EPOSData.CouponEntries, _NEWEPOSData.CouponEntries)
+            ProcessMemoEntries(ImportDate, "CashSale", "Cash Sales", _EPOSData.CashSaleEntries, _NEWEPOSData.CashSaleEntries)
+            ProcessMemoEntries(ImportDate, "CardSale", "Card Sales", _EPOSData.CardSaleEntries, _NEWEPOSData.CardSaleEntries)
+            ProcessMemoEntries(ImportDate, "AccPymtRcd", "Account Payments Received", _EPOSData.AccountPaymentEntries, _NEWEPOSData.AccountPaymentEntries)
+            ProcessMemoEntries(ImportDate, "NetSales", "Net Sales", _EPOSData.NetSalesEntries, _NEWEPOSData.NetSalesEntries)
 
-            Dim _ITSWeeklyData As New WeeklySalesSummaryData
+            Dim _DeptSalesData As New WeeklySalesSummaryData
             If gImportEPOSSystem = "ITS" Then
-                _ITSWeeklyData = CommonFormsubs.GetITSDailyDeptSalesWeek(gDefaultBranchID, gDefault_ISOCurrencyCode, LastSaturdayDate, LastSaturdayDate)
+                _DeptSalesData = CommonFormsubs.GetITSDailyDeptSalesWeek(gDefaultBranchID, gDefault_ISOCurrencyCode, ImportDate, ImportDate)
             ElseIf gImportEPOSSystem = "3POS" Then
                 ' For 3POS, the department sales come from the data already fetched above.
-                _ITSWeeklyData = _NEWEPOSData
+                _DeptSalesData = _NEWEPOSData
             End If
 
-            CommonFormsubs.ImportAndSaveEPOSSalesData(gDefaultBranchID, LastSaturdayDate, 7, _NEWEPOSData.NetSalesEntries, _ITSWeeklyData.DeptSaleEntries)
+            CommonFormsubs.ImportAndSaveEPOSSalesData(gDefaultBranchID, ImportDate, 7, _NEWEPOSData.NetSalesEntries, _DeptSalesData.DeptSaleEntries)
 
         Catch ex As Exception
             Console.Out.WriteLine(Now.ToString & " An Error has occurred " & ex.Message)
@@ -1736,17 +1736,17 @@ Module InsightBatch
     ''' </summary>
     Private Sub ProcessMemoEntries(pDate As Date, pTypeOfEntry As String, pDescription As String, pExistingData As List(Of MemoEntry), pImportedData As List(Of MemoEntry))
         Console.Out.WriteLine(Now.ToString & " Processing MemoEntries ")
-        Dim NetCreditCardAmount As Decimal = 0
+        Dim ExistingGrossAmount As Decimal = 0
         ' The first existing entry for the date decides. A gross of 0 counts as no entry, so the
         ' date is imported again.
         For Each _entry In pExistingData
             If _entry.EntryDate = pDate Then
-                NetCreditCardAmount = _entry.GrossAmount
+                ExistingGrossAmount = _entry.GrossAmount
                 Exit For
             End If
         Next
 
-        If NetCreditCardAmount = 0 Then
+        If ExistingGrossAmount = 0 Then
             ' Only the first imported entry for the date is saved before returning.
             For Each _entry In pImportedData
                 If _entry.EntryDate = pDate Then
