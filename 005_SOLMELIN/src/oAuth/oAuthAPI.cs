@@ -26,7 +26,7 @@ namespace SOLMELIN.oAuth
 
 
                 // Request/receive auth token (authentication_end-point response)
-                return GetRefreshToken( oTokenRequest );
+                return RequestToken( oTokenRequest );
             }
             catch ( Exception ex )
             {
@@ -51,7 +51,7 @@ namespace SOLMELIN.oAuth
 
 
                 // Request/receive auth token (authentication_end-point response)
-                return GetRefreshToken( oTokenRequest );
+                return RequestToken( oTokenRequest );
             }
             catch ( Exception ex )
             {
@@ -75,7 +75,7 @@ namespace SOLMELIN.oAuth
                 oTokenRequest.refresh_token = refreshtoken;
 
                 // Request/receive auth token (authentication_end-point response)
-                return GetRefreshToken( oTokenRequest );
+                return RequestToken( oTokenRequest );
             }
             catch ( Exception ex )
             {
@@ -83,7 +83,7 @@ namespace SOLMELIN.oAuth
             }
         }
 
-        private tokenResponse GetRefreshToken( tokenRequest TokenRequest )
+        private tokenResponse RequestToken( tokenRequest TokenRequest )
         {
             
             string responseString = string.Empty;
