@@ -137,9 +137,6 @@ namespace SOLMELIN.DevEx
                         txtReportName.Text = thisSavedReport.ReportName;
                         txtUserGroup.Text = thisSavedReport.UserGroup;
                         rchUserDescription.Text = thisSavedReport.UserDescription;
-                        thisSavedReport.ReportData = (byte[])thisSavedReport.ReportData;
-                        thisSavedReport.LinkedReportData = (byte[])thisSavedReport.LinkedReportData;
-                        thisSavedReport.LinkedReport2Data = (byte[])thisSavedReport.LinkedReport2Data;
                         EnableDisableEditFields(true);
                     }
                 }

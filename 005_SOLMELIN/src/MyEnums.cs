@@ -242,8 +242,8 @@ namespace SOLMELIN
         public const string DocStatus_Processed = "Processed";
         public const string DocStatus_Ignored = "Ignored";
         public const string DocStatus_Outbox = "Outbox";
-        public const string DocStatus_Failed = "Failed"; // Task 002505
-        public const string DocStatus_ReProcess = "ReProcess"; // Task 002505
+        public const string DocStatus_Failed = "Failed";
+        public const string DocStatus_ReProcess = "ReProcess";
         public const string DocStatus_Cancelled = "Cancelled";
 
         // DOCUMENT TYPES

@@ -108,7 +108,7 @@ namespace SOLMELIN
                     if (!reader.IsDBNull(3))
                         Subject = reader.GetString(3);
                     if (!reader.IsDBNull(4))
-                        Message = (string)reader.GetString(4);
+                        Message = reader.GetString(4);
                     if (!reader.IsDBNull(5))
                         ExpiryTime = reader.GetDateTime(5);
                     if (!reader.IsDBNull(6))

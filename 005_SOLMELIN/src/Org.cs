@@ -370,11 +370,9 @@ namespace SOLMELIN
 
             if (ContactIDs != null)
             {
-                string cid = null;
                 foreach (string contactID in ContactIDs)
                 {
-                    cid = contactID;
-                    AddOrgContact(pConn, ID, cid);
+                    AddOrgContact(pConn, ID, contactID);
                 }
             }
 
@@ -447,11 +445,9 @@ namespace SOLMELIN
 
             if (ContactIDs != null)
             {
-                string cid = null;
                 foreach (string contactID in ContactIDs)
                 {
-                    cid = contactID;
-                    AddOrgContact(pConn, ID, cid);
+                    AddOrgContact(pConn, ID, contactID);
                 }
             }
 

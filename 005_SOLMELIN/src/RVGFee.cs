@@ -22,7 +22,7 @@ namespace SOLMELIN
 
             if (pRVGFeeCachedList == null) pRVGFeeCachedList = new List<RVGFee>();
 
-            var DateRange = pDateRanges.Where(p => p.Type == 7 && p.StartDate <= pDate && p.EndDate >= pDate).FirstOrDefault()?.ID ?? 0;
+            var DateRange = pDateRanges.Where(p => p.Type == MyEnums.Parm_DateRanges_RVGFees && p.StartDate <= pDate && p.EndDate >= pDate).FirstOrDefault()?.ID ?? 0;
 
             if (pRVGFeeCachedList.Where(r => r.DateRange == DateRange && r.Rate == pRate).Count() == 0)
             {

@@ -108,10 +108,10 @@ namespace SOLMELIN
             }
 
             // now if there are any loss entries update these too
-            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, 'C', this.S2Losses);
-            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, 'O', this.S2Offer);
-            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, '1', this.CPLosses);
-            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, '2', this.CPOffer);
+            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, MyEnums.LossesRecType_S2_Claimed, this.S2Losses);
+            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, MyEnums.LossesRecType_S2_Offered, this.S2Offer);
+            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, MyEnums.LossesRecType_CP_Claimed, this.CPLosses);
+            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, 0, MyEnums.LossesRecType_CP_Offered, this.CPOffer);
 
             // finally any disbursements
             this.UpdateDisbursements(pConn);
@@ -234,18 +234,15 @@ namespace SOLMELIN
                     }
                     if (!rs.IsDBNull(5))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(5);
-                        this.LossesOfferedToDate = temp.Value;
+                        this.LossesOfferedToDate = rs.GetSqlMoney(5).Value;
                     }
                     if (!rs.IsDBNull(6))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(6);
-                        this.CRUDeductions = temp.Value;
+                        this.CRUDeductions = rs.GetSqlMoney(6).Value;
                     }
                     if (!rs.IsDBNull(7))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(7);
-                        this.NetValueOfferToDate = temp.Value;
+                        this.NetValueOfferToDate = rs.GetSqlMoney(7).Value;
                     }
                     if (!rs.IsDBNull(8))
                     {
@@ -261,13 +258,11 @@ namespace SOLMELIN
                     }
                     if (!rs.IsDBNull(10))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(10);
-                        this.AgreedGrossAmount = temp.Value;
+                        this.AgreedGrossAmount = rs.GetSqlMoney(10).Value;
                     }
                     if (!rs.IsDBNull(11))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(11);
-                        this.AgreedNetAmount = temp.Value;
+                        this.AgreedNetAmount = rs.GetSqlMoney(11).Value;
                     }
                     if (!rs.IsDBNull(12))
                     {
@@ -275,8 +270,7 @@ namespace SOLMELIN
                     }
                     if (!rs.IsDBNull(13))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(13);
-                        this.ClaimantFinalOffer = temp.Value;
+                        this.ClaimantFinalOffer = rs.GetSqlMoney(13).Value;
                     }
                     else
                     {
@@ -284,8 +278,7 @@ namespace SOLMELIN
                     }
                     if (!rs.IsDBNull(14))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(14);
-                        this.DefendantFinalOffer = temp.Value;
+                        this.DefendantFinalOffer = rs.GetSqlMoney(14).Value;
                     }
                     else
                     {
@@ -301,8 +294,7 @@ namespace SOLMELIN
                     }
                     if (!rs.IsDBNull(17))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(17);
-                        this.S2InterimPaymentAmount = temp.Value;
+                        this.S2InterimPaymentAmount = rs.GetSqlMoney(17).Value;
                     }
                     else
                     {
@@ -310,8 +302,7 @@ namespace SOLMELIN
                     }
                     if (!rs.IsDBNull(18))
                     {
-                        SqlMoney temp = rs.GetSqlMoney(18);
-                        this.CRUBenefitsReceived = temp.Value;
+                        this.CRUBenefitsReceived = rs.GetSqlMoney(18).Value;
                     }
                     else
                     {
@@ -357,12 +348,12 @@ namespace SOLMELIN
                 cmd = null;
             }
             // now read the general stage 2 losses and offers
-            this.S2Losses = Utilities.ReadLossDetails(pConn, this.CaseID, 0, 'C');
-            this.S2Offer = Utilities.ReadLossDetails(pConn, this.CaseID, 0, 'O');
+            this.S2Losses = Utilities.ReadLossDetails(pConn, this.CaseID, 0, MyEnums.LossesRecType_S2_Claimed);
+            this.S2Offer = Utilities.ReadLossDetails(pConn, this.CaseID, 0, MyEnums.LossesRecType_S2_Offered);
 
             // now read the claim pack losses and offers and any disbursement for the case
-            this.CPLosses = Utilities.ReadLossDetails(pConn, this.CaseID, 0, '1');
-            this.CPOffer = Utilities.ReadLossDetails(pConn, this.CaseID, 0, '2');
+            this.CPLosses = Utilities.ReadLossDetails(pConn, this.CaseID, 0, MyEnums.LossesRecType_CP_Claimed);
+            this.CPOffer = Utilities.ReadLossDetails(pConn, this.CaseID, 0, MyEnums.LossesRecType_CP_Offered);
             this.Disbursements = this.ReadDisbursements(pConn);
         }
 

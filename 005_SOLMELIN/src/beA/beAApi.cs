@@ -414,7 +414,7 @@ namespace SOLMELIN.beA
                 List<GetMessageResponse.AttachmentCipherData> _attachmentCipherDatas = new List<GetMessageResponse.AttachmentCipherData>();
 
                 string strDecObj = "";
-                string strDecObjEx = "";
+                string attachmentKey = "";
                 string xMLdataStr_dec = "";
                 byte[] pKey = null;
                 byte[] nonce = null;
@@ -506,8 +506,7 @@ namespace SOLMELIN.beA
                                             XmlNode nodeSubject = doc_helper_xmlDoc.SelectSingleNode("/Nachricht/Betreff");
                                             if (nodeSubject != null && !string.IsNullOrWhiteSpace(nodeSubject.InnerText))
                                             {
-                                                byte[] subject = System.Text.Encoding.UTF8.GetBytes(nodeSubject.InnerText.Trim());
-                                                response.decSubject = System.Text.Encoding.UTF8.GetString(subject);
+                                                response.decSubject = nodeSubject.InnerText.Trim();
                                             }
                                         }
 
@@ -517,8 +516,7 @@ namespace SOLMELIN.beA
                                             XmlNode nodeRefNumber = doc_helper_xmlDoc.SelectSingleNode("/Nachricht/Aktenzeichen_Empfaenger");
                                             if (nodeRefNumber != null && !string.IsNullOrWhiteSpace(nodeRefNumber.InnerText))
                                             {
-                                                byte[] refNumber = System.Text.Encoding.UTF8.GetBytes(nodeRefNumber.InnerText.Trim());
-                                                response.metaData.referenceNumber = System.Text.Encoding.UTF8.GetString(refNumber);
+                                                response.metaData.referenceNumber = nodeRefNumber.InnerText.Trim();
                                             }
                                         }
 
@@ -528,8 +526,7 @@ namespace SOLMELIN.beA
                                             XmlNode nodeRefNumberJustice = doc_helper_xmlDoc.SelectSingleNode("/Nachricht/Aktenzeichen_Absender");
                                             if (nodeRefNumberJustice != null && !string.IsNullOrWhiteSpace(nodeRefNumberJustice.InnerText))
                                             {
-                                                byte[] refNumberJustice = System.Text.Encoding.UTF8.GetBytes(nodeRefNumberJustice.InnerText.Trim());
-                                                response.metaData.referenceJustice = System.Text.Encoding.UTF8.GetString(refNumberJustice);
+                                                response.metaData.referenceJustice = nodeRefNumberJustice.InnerText.Trim();
                                             }
                                         }
                                     }
@@ -609,15 +606,15 @@ namespace SOLMELIN.beA
                                     enc_idx++;
                                 }
                             }
-                            GetMessageResponse.DecryptedObject dbj1 = new GetMessageResponse.DecryptedObject();
-                            dbj1.name = encobj.enc_name;
-                            dbj1.data = xMLdataStr_dec;
-                            dbj1.value = enc;
-                            response.decryptedObjects.Add(dbj1);
+                            GetMessageResponse.DecryptedObject decryptedObject = new GetMessageResponse.DecryptedObject();
+                            decryptedObject.name = encobj.enc_name;
+                            decryptedObject.data = xMLdataStr_dec;
+                            decryptedObject.value = enc;
+                            response.decryptedObjects.Add(decryptedObject);
                         }
                     }
 
-                    strDecObjEx = "";
+                    attachmentKey = "";
 
                     //this is a workaround since ej50 client does not reference the enryption key for attachments model v3-final-fix
                     //and its not existing in the v4 model, therefore we are taking from the message metadata as 100% hack....
@@ -625,7 +622,7 @@ namespace SOLMELIN.beA
                     if (response.attachments != null)
                         foreach (var att in response.attachments)
                         {
-                            strDecObjEx = _attachmentCipherDatas.FirstOrDefault(cipherData => cipherData.name == att.reference)?.key ?? "";
+                            attachmentKey = _attachmentCipherDatas.FirstOrDefault(cipherData => cipherData.name == att.reference)?.key ?? "";
 
                             if (att.symEncAlgorithm == "http://www.w3.org/2001/04/xmlenc#aes256-cbc" || (att.iv == "" && att.tag == ""))
                             {
@@ -649,10 +646,10 @@ namespace SOLMELIN.beA
                                     cipherText = Convert.FromBase64String(att.data);
                                 }
 
-                                if (string.IsNullOrWhiteSpace(strDecObjEx))
+                                if (string.IsNullOrWhiteSpace(attachmentKey))
                                     pKey = Convert.FromBase64String( att.key);
                                 else
-                                    pKey = Convert.FromBase64String(strDecObjEx);
+                                    pKey = Convert.FromBase64String(attachmentKey);
 
                                 (string, byte[]) recovered = CryptoUtil.DecryptCBC(pKey, cipherText, nonce);
                                 xMLdataStr_dec = recovered.Item1;
@@ -662,7 +659,7 @@ namespace SOLMELIN.beA
                             }
                             else
                             {
-                                pKey = Convert.FromBase64String(strDecObjEx);
+                                pKey = Convert.FromBase64String(attachmentKey);
 
                                 nonce = Convert.FromBase64String(att.iv);
                                 tag = Convert.FromBase64String(att.tag);

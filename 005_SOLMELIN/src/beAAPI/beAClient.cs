@@ -27,8 +27,7 @@ namespace SOLMELIN.beAAPI
 
                 request.AddHeader("content-type", "application/x-www-form-urlencoded");
                 request.AddHeader("bex-ident", bexIdent);
-                string as1 = NorteVo.CryptoUtil.ByteToAsciiUTF8(json);
-                request.AddParameter("j", as1, true);
+                request.AddParameter("j", NorteVo.CryptoUtil.ByteToAsciiUTF8(json), true);
                 RestResponse response = client.Execute(request);
                 if (response.StatusCode == HttpStatusCode.OK)
                 {
