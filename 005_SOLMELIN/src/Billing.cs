@@ -113,7 +113,7 @@ namespace SOLMELIN
 
             //here we calculate the cost of the unit
             if (Cost == default(decimal))
-                Cost = Math.Round(Convert.ToDecimal(pChargingRate * ((decimal)pMinutesPerUnit / 60)), 2) * (decimal)NoOfUnits;
+                Cost = Math.Round(pChargingRate * ((decimal)pMinutesPerUnit / 60), 2) * (decimal)NoOfUnits;
 
             aComm.Parameters.Add("@Cost", System.Data.SqlDbType.Money).Value = Cost;
 

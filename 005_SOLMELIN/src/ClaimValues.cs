@@ -81,11 +81,11 @@ namespace SOLMELIN
                 {
                     if (!Reader.IsDBNull(0)) ID = Reader.GetInt32(0);
                     if (!Reader.IsDBNull(1)) CaseID = Reader.GetInt32(1);
-                    if (!Reader.IsDBNull(2)) TransactionDate = (DateTime)Reader.GetDateTime(2);
+                    if (!Reader.IsDBNull(2)) TransactionDate = Reader.GetDateTime(2);
                     if (!Reader.IsDBNull(3)) Type = Reader.GetString(3);
                     if (!Reader.IsDBNull(4)) LastUpdatedTime = Reader.GetDateTime(4);
                     if (!Reader.IsDBNull(5)) LastUpdatedUser = Reader.GetString(5);
-                    if (!Reader.IsDBNull(6)) ClaimValueUsedForCalcs = (Decimal)Reader.GetSqlMoney(6).Value;
+                    if (!Reader.IsDBNull(6)) ClaimValueUsedForCalcs = Reader.GetSqlMoney(6).Value;
                     if (!Reader.IsDBNull(7)) AddedTime = Reader.GetDateTime(7);
                 }
                 Reader.Close();
@@ -128,9 +128,9 @@ namespace SOLMELIN
                         if (!Reader2.IsDBNull(3)) Trans.Description = Reader2.GetString(3);
                         if (!Reader2.IsDBNull(4)) Trans.Section = Reader2.GetInt32(4);
                         if (!Reader2.IsDBNull(5)) Trans.Rate = Reader2.GetDecimal(5);
-                        if (!Reader2.IsDBNull(6)) Trans.Fee = (Decimal)Reader2.GetSqlMoney(6).Value;
+                        if (!Reader2.IsDBNull(6)) Trans.Fee = Reader2.GetSqlMoney(6).Value;
                         if (!Reader2.IsDBNull(7)) Trans.Quantity = Reader2.GetDecimal(7);
-                        if (!Reader2.IsDBNull(8)) Trans.Total = (Decimal)Reader2.GetSqlMoney(8).Value;
+                        if (!Reader2.IsDBNull(8)) Trans.Total = Reader2.GetSqlMoney(8).Value;
 
                         ClaimValuesTransactions.Add(Trans);
 

@@ -781,11 +781,7 @@ namespace SOLMELIN
 
         public DataTable GetCourtDutyClients(string pConn)
         {
-            DataTable dt = new DataTable();
-
-            dt = Utilities.GetDataTable(pConn, "uspGetCourtDutyClients", null, 0);
-
-            return dt;
+            return Utilities.GetDataTable(pConn, "uspGetCourtDutyClients", null, 0);
 
         }
 

@@ -60,13 +60,13 @@ namespace SOLMELIN
                     if (!rdr.IsDBNull(3)) myDynamicEntity.EntityLabel = rdr.GetString(3);
                     if (!rdr.IsDBNull(4)) myDynamicEntity.Parent = rdr.GetString(4);
                     if (!rdr.IsDBNull(5)) myDynamicEntity.MultiplePerCase = rdr.GetBoolean(5); else myDynamicEntity.MultiplePerCase = false;
-                    if (myDynamicEntity.EntityType == 'O')
+                    if (myDynamicEntity.EntityType == MyEnums.Dynamic_EntityOrg)
                     {
                         if (!rdr.IsDBNull(6)) myDynamicEntity.CaseOrgID = rdr.GetInt32(6);
                         if (!rdr.IsDBNull(7)) myDynamicEntity.OrgID = rdr.GetString(7);
                         if (!rdr.IsDBNull(8)) myDynamicEntity.OrgContactID = rdr.GetString(8);
                     }
-                    else if (myDynamicEntity.EntityType == 'T')
+                    else if (myDynamicEntity.EntityType == MyEnums.Dynamic_EntityPerson)
                     {
                         if (!rdr.IsDBNull(9)) myDynamicEntity.CasePersonID = rdr.GetInt32(9);
                         if (!rdr.IsDBNull(10)) myDynamicEntity.ThirdPartyID = rdr.GetString(10);

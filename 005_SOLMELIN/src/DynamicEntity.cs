@@ -137,7 +137,7 @@ namespace SOLMELIN
             sqlCommand.Parameters.Add("@DisplayEntityName", SqlDbType.VarChar, 50).Value = DisplayEntityName;
             sqlCommand.Parameters.Add("@DetailsIndex", SqlDbType.Int).Value = DetailsIndex;
 
-            if (EntityType == 'O')
+            if (EntityType == MyEnums.Dynamic_EntityOrg)
             {
                 sqlCommand.CommandText = "uspUpdateCaseOrg";
 
@@ -156,10 +156,10 @@ namespace SOLMELIN
                 else
                     sqlCommand.Parameters.Add("@OrgContactID", SqlDbType.VarChar, 10).Value = OrgContactID;
 
-                SqlParameter pList = sqlCommand.Parameters.Add("@NewCaseOrgID", SqlDbType.Int);
-                pList.Direction = ParameterDirection.Output;
+                SqlParameter newCaseOrgIdParam = sqlCommand.Parameters.Add("@NewCaseOrgID", SqlDbType.Int);
+                newCaseOrgIdParam.Direction = ParameterDirection.Output;
             }
-            else if (EntityType == 'T')
+            else if (EntityType == MyEnums.Dynamic_EntityPerson)
             {
                 sqlCommand.CommandText = "uspUpdateCasePerson";
 
@@ -173,10 +173,10 @@ namespace SOLMELIN
                 else
                     sqlCommand.Parameters.Add("@ThirdPartyID", SqlDbType.VarChar, 10).Value = ThirdPartyID;
 
-                SqlParameter pList = sqlCommand.Parameters.Add("@NewCasePersonID", SqlDbType.Int);
-                pList.Direction = ParameterDirection.Output;
+                SqlParameter newCasePersonIdParam = sqlCommand.Parameters.Add("@NewCasePersonID", SqlDbType.Int);
+                newCasePersonIdParam.Direction = ParameterDirection.Output;
             }
-            else if (EntityType == 'D')
+            else if (EntityType == MyEnums.Dynamic_EntityDetails)
             {
                 return;
             }
@@ -186,11 +186,11 @@ namespace SOLMELIN
                 Conn.Open();
                 int numInserted = 0;
                 numInserted = sqlCommand.ExecuteNonQuery();
-                if (EntityType == 'O')
+                if (EntityType == MyEnums.Dynamic_EntityOrg)
                 {
                     CaseOrgID = Convert.ToInt32(sqlCommand.Parameters["@NewCaseOrgID"].Value);
                 }
-                else if (EntityType == 'T')
+                else if (EntityType == MyEnums.Dynamic_EntityPerson)
                 {
                     CasePersonID = Convert.ToInt32(sqlCommand.Parameters["@NewCasePersonID"].Value);
                 }
@@ -280,17 +280,17 @@ namespace SOLMELIN
 
             sqlCommand.Parameters.Add("@CaseID", SqlDbType.Int).Value = CaseID;
 
-            if (EntityType == 'O')
+            if (EntityType == MyEnums.Dynamic_EntityOrg)
             {
                 sqlCommand.CommandText = "uspDeleteCaseOrg";
                 sqlCommand.Parameters.Add("@CaseOrgID", SqlDbType.Int).Value = CaseOrgID;
             }
-            else if (EntityType == 'T')
+            else if (EntityType == MyEnums.Dynamic_EntityPerson)
             {
                 sqlCommand.CommandText = "uspDeleteCasePerson";
                 sqlCommand.Parameters.Add("@CasePersonID", SqlDbType.Int).Value = CasePersonID;
             }
-            else if (EntityType == 'D')
+            else if (EntityType == MyEnums.Dynamic_EntityDetails)
             {
                 sqlCommand.CommandText = "uspDeleteCaseDynamicDataDetails";
                 sqlCommand.Parameters.Add("@EntityID", SqlDbType.Int).Value = ID;
@@ -326,8 +326,8 @@ namespace SOLMELIN
             sqlCommand.Parameters.Add("@CaseID", SqlDbType.Int).Value = CaseID;
             sqlCommand.Parameters.Add("@EntityID", SqlDbType.Int).Value = ID;
             sqlCommand.Parameters.Add("@EntityType", SqlDbType.Char, 1).Value = EntityType;
-            SqlParameter pList = sqlCommand.Parameters.Add("@NextDetailsIndex", SqlDbType.Int);
-            pList.Direction = ParameterDirection.Output;
+            SqlParameter nextDetailsIndexParam = sqlCommand.Parameters.Add("@NextDetailsIndex", SqlDbType.Int);
+            nextDetailsIndexParam.Direction = ParameterDirection.Output;
 
             sqlCommand.CommandText = "uspGetNextDynamicDataDetailsIndex";
 

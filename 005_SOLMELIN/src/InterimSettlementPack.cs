@@ -102,8 +102,8 @@ namespace SOLMELIN
                 cmd = null;
             }
 
-            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, this.PackID, 'I', this.InterimLosses);
-            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, this.PackID, 'F', this.InterimOffer);
+            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, this.PackID, MyEnums.LossesRecType_Interim_Claimed, this.InterimLosses);
+            Utilities.UpdateLossDetails(pConn, pUser.ID, this.CaseID, this.PackID, MyEnums.LossesRecType_Interim_Offered, this.InterimOffer);
 
             return 0;
         }
@@ -247,8 +247,8 @@ namespace SOLMELIN
                 cmd = null;
             }
 
-            this.InterimLosses = Utilities.ReadLossDetails(pConn, this.CaseID, this.PackID, 'I');
-            this.InterimOffer = Utilities.ReadLossDetails(pConn, this.CaseID, this.PackID, 'F');
+            this.InterimLosses = Utilities.ReadLossDetails(pConn, this.CaseID, this.PackID, MyEnums.LossesRecType_Interim_Claimed);
+            this.InterimOffer = Utilities.ReadLossDetails(pConn, this.CaseID, this.PackID, MyEnums.LossesRecType_Interim_Offered);
 
             return bReturn;
         }
