@@ -44,9 +44,9 @@ namespace CSharp.Tests.NorteVoTests
         public void BatchModuleConstantsGiveEmptyText()
         {
             string dir = AppDomain.CurrentDomain.BaseDirectory;
-            while (dir != null && !Directory.Exists(Path.Combine(dir, "002_InsightBatchProcess"))) dir = Path.GetDirectoryName(dir);
+            while (dir != null && !Directory.Exists(Path.Combine(dir, "InsightBatchProcess"))) dir = Path.GetDirectoryName(dir);
             Assert.NotNull(dir);
-            string source = File.ReadAllText(Path.Combine(dir, "002_InsightBatchProcess", "src", "InsightBatch.vb"));
+            string source = File.ReadAllText(Path.Combine(dir, "InsightBatchProcess", "src", "InsightBatch.vb"));
             string[] values = Regex.Matches(source, "Private [psu] As String = \"([^\"]+)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToArray();
 
             Assert.Equal(3, values.Length);
