@@ -157,6 +157,7 @@ namespace CSharp.Tests.Users
                 Assert.Equal(175m, user.GetChargingRate(Conn, caseID, "A", 1));
                 TestDb.Exec("INSERT INTO tblCaseChargingRate (CaseID, UserID, ChargingRate) VALUES (@p0, @p1, 250)", caseID, id);
                 Assert.Equal(250m, user.GetChargingRate(Conn, caseID, "A", 1));
+                Assert.Equal(250m, user.GetChargingRate(Conn, caseID, "Z", 1));
                 Assert.Equal(200m, user.GetChargingRate(Conn, caseID + 1, "A", 1));
             }
             finally
