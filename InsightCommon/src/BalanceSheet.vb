@@ -581,8 +581,8 @@ Public Structure BalanceSheet
             lReader.NextResult()
             CreateBalanceSheetEntries(lReader, True, CapitalAndReservces)
 
-            ' If CreateBalanceSheetEntries returns False, the error has already been reported.
-            ' Reading still goes on to the later sets, so the lists can be partly filled.
+            ' If CreateBalanceSheetEntries fails, the error has already been reported and is
+            ' rethrown, so reading stops at that set.
             lReader.Close()
         Catch ex As Exception
             Throw
@@ -597,8 +597,8 @@ Public Structure BalanceSheet
 
     ''' <summary>
     ''' Reads every row of the reader's current result set into pEntries and validates each row
-    ''' before adding it. Returns False if a row fails; the exception has then already been reported
-    ''' and is not rethrown. The reader is left positioned inside that set.
+    ''' before adding it. If a row fails, the exception is reported and then rethrown. The reader is
+    ''' left positioned inside that set.
     ''' </summary>
     Private Function CreateBalanceSheetEntries(ByVal pReader As Data.SqlClient.SqlDataReader, ByVal pUserEntry As Boolean, ByRef pEntries As List(Of ProfitAndLossCostCentreInfo)) As Boolean
         Try
@@ -637,10 +637,10 @@ Public Structure BalanceSheet
                 pEntries.Add(lCostCentreInfo)
             End While
         Catch ex As Exception
-            ' Errors are reported through the shared handler and not thrown, so Read does not stop
+            ' Errors are reported through the shared handler and then rethrown, so Read stops
             ' on a badly set-up cost centre.
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing, gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
-            Return False
+            Throw
         End Try
 
         Return True
