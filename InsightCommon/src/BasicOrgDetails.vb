@@ -465,34 +465,34 @@ Public Class BasicOrgDetails
         Dim mReturn As String = ""
 
         If AddressLine1 <> Nothing Then mReturn &= mAddressLine1.Trim
-        If AddressLine2 <> Nothing Then mReturn &= ", " & mAddressLine2.Trim
-        If AddressLine3 <> Nothing Then mReturn &= ", " & mAddressLine3.Trim
-        If AddressLine4 <> Nothing Then mReturn &= ", " & mAddressLine4.Trim
-        If AddressLine5 <> Nothing Then mReturn &= ", " & mAddressLine5.Trim
+        If AddressLine2 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & mAddressLine2.Trim
+        If AddressLine3 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & mAddressLine3.Trim
+        If AddressLine4 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & mAddressLine4.Trim
+        If AddressLine5 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & mAddressLine5.Trim
 
-        If Postcode <> Nothing Then mReturn &= ", " & mPostcode
+        If Postcode <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & mPostcode
 
         Return mReturn
 
     End Function
     Public Function AddressLines() As String
         Dim mReturn As String = ""
-        mReturn &= mAddressLine1 & Environment.NewLine
+        mReturn &= mAddressLine1
 
         If Not String.IsNullOrEmpty(mAddressLine2) Then
-            mReturn &= mAddressLine2
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & mAddressLine2
         End If
         If Not String.IsNullOrEmpty(mAddressLine3) Then
-            mReturn &= Environment.NewLine & mAddressLine3
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & mAddressLine3
         End If
         If Not String.IsNullOrEmpty(mAddressLine4) Then
-            mReturn &= Environment.NewLine & mAddressLine4
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & mAddressLine4
         End If
         If Not String.IsNullOrEmpty(mAddressLine5) Then
-            mReturn &= Environment.NewLine & mAddressLine5
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & mAddressLine5
         End If
         If Not String.IsNullOrEmpty(mPostcode) Then
-            mReturn &= Environment.NewLine & mPostcode
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & mPostcode
         End If
 
         Return mReturn
