@@ -206,35 +206,35 @@ Public Class BasicPersonDetails
         Dim mReturn As String = ""
 
         If AddressLine1 <> Nothing Then mReturn &= AddressLine1.Trim
-        If AddressLine2 <> Nothing Then mReturn &= ", " & AddressLine2.Trim
-        If AddressLine3 <> Nothing Then mReturn &= ", " & AddressLine3.Trim
-        If AddressLine4 <> Nothing Then mReturn &= ", " & AddressLine4.Trim
-        If AddressLine5 <> Nothing Then mReturn &= ", " & AddressLine5.Trim
-        If Postcode <> Nothing Then mReturn &= ", " & Postcode
+        If AddressLine2 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & AddressLine2.Trim
+        If AddressLine3 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & AddressLine3.Trim
+        If AddressLine4 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & AddressLine4.Trim
+        If AddressLine5 <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & AddressLine5.Trim
+        If Postcode <> Nothing Then mReturn &= If(mReturn = "", "", ", ") & Postcode
 
         Return mReturn
 
     End Function
     Public Function AddressLines() As String
         Dim mReturn As String = ""
-        mReturn &= AddressLine1 & Environment.NewLine
+        mReturn &= AddressLine1
 
         If Not String.IsNullOrEmpty(AddressLine2) Then
-            mReturn &= AddressLine2
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & AddressLine2
         End If
         If Not String.IsNullOrEmpty(AddressLine3) Then
-            mReturn &= Environment.NewLine & AddressLine3
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & AddressLine3
         End If
         If Not String.IsNullOrEmpty(AddressLine4) Then
-            mReturn &= Environment.NewLine & AddressLine4
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & AddressLine4
         End If
         If Not String.IsNullOrEmpty(AddressLine5) Then
-            mReturn &= Environment.NewLine & AddressLine5
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & AddressLine5
         End If
         ' _Postcode is the backing field of the auto-implemented Postcode property, so this tests
         ' the same value that is written below.
         If Not String.IsNullOrEmpty(Me._Postcode) Then
-            mReturn &= Environment.NewLine & Postcode
+            mReturn &= If(mReturn = "", "", Environment.NewLine) & Postcode
         End If
 
         Return mReturn
