@@ -75,6 +75,7 @@ Partial Public Module CommonFormsubs
 
                 'save AccessToken and RefreshToken to Database
                 UpdateHMRCAuthorisationsinDB(gHMRCAuthorisationAccessToken, gHMRCAuthorisationRefreshToken)
+                VatRetReq = Nothing
             Catch iex1 As Exception
                 ErrorHandler.UnhandledExceptionHandler(iex1, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, vbNullString, gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
                 VatRetReq = Nothing
@@ -148,6 +149,7 @@ Partial Public Module CommonFormsubs
 
                 'save AccessToken and RefreshToken to Database
                 UpdateHMRCAuthorisationsinDB(gHMRCAuthorisationAccessToken, gHMRCAuthorisationRefreshToken)
+                VatLiabResp = Nothing
             Catch iex1 As Exception
                 ErrorHandler.UnhandledExceptionHandler(iex1, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, vbNullString, gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
                 VatLiabResp = Nothing
@@ -221,6 +223,7 @@ Partial Public Module CommonFormsubs
 
                 'save AccessToken and RefreshToken to Database
                 UpdateHMRCAuthorisationsinDB(gHMRCAuthorisationAccessToken, gHMRCAuthorisationRefreshToken)
+                VatPayResp = Nothing
             Catch iex1 As Exception
                 ErrorHandler.UnhandledExceptionHandler(iex1, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, vbNullString, gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
                 VatPayResp = Nothing
