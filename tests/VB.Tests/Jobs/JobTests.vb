@@ -43,6 +43,10 @@ Public Class JobTests
             Assert.True(job.JobPayments.Single.ID > 0)
             Dim listed = CommonFormsubs.GetJobsByClient(client, False).Single
             Assert.Equal((id, 120D, 60D, 60D), (listed.ID, listed.GrossValue, listed.PaymentValue, listed.OSAmount))
+            Dim deleted = job.JobSections.Single.JobDetails.Single
+            deleted.RecDeleted = True
+            job.Update("SYSTEM", Nothing, True, False)
+            Assert.Equal(0L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM tblJobFiles WHERE JobDetailID = @p0", deleted.ID)))
 
             job.DeletedReason = "Raised in error"
             job.Delete("SYSTEM", False, False, False)
