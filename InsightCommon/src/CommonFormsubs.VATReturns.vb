@@ -44,7 +44,9 @@ Partial Public Module CommonFormsubs
         Try
             vConnect.Open()
             vCommand.ExecuteNonQuery()
-            pVATReturnID = vCommand.Parameters("@Identity").Value
+            If Not TypeOf (vCommand.Parameters("@Identity").Value) Is DBNull Then
+                pVATReturnID = vCommand.Parameters("@Identity").Value
+            End If
             ' The return ID is 0 if the procedure never sets @Identity. Negative values are
             ' failure codes. -1 only shows a message box and is still returned to the caller, so
             ' callers must check for it. -2 and -3 throw instead.
