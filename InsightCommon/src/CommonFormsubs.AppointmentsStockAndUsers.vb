@@ -382,11 +382,11 @@ Partial Public Module CommonFormsubs
     End Function
 
     Public Function ConvertToFeetInces(ByVal pMetres As String) As String
-        ' pMetres must be numeric, or CDec throws to the caller. Feet are truncated and the
-        ' leftover inches are rounded with banker's rounding. Example: 1.78 m is 70.08 inches,
-        ' giving 5 feet and 10 inches, so "5'-10""".
-        Dim pFeet As Integer = CInt(Fix(CDbl(CDec(pMetres)) * 39.370079 / 12))
-        Dim pInches As Integer = CInt(Math.Round(CDbl(CDec(pMetres)) * 39.370079 Mod 12, 0))
+        ' pMetres must be numeric, or CDec throws to the caller. Total inches are rounded with
+        ' banker's rounding, then split into whole feet and leftover inches. Example: 1.78 m is
+        ' 70.08 inches, giving 5 feet and 10 inches, so "5'-10""".
+        Dim pFeet As Integer = CInt(Math.Round(CDbl(CDec(pMetres)) * 39.370079, 0)) \ 12
+        Dim pInches As Integer = CInt(Math.Round(CDbl(CDec(pMetres)) * 39.370079, 0)) Mod 12
         Return pFeet.ToString & "'-" & pInches.ToString & """"
 
     End Function
