@@ -398,7 +398,7 @@ Partial Public Module CommonFormsubs
                                     "Proceed with Upgrade now?", "Database Upgrade Required Now. Please ask all other users to exit", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.Yes Then
                         If BackupDatabase(DBUp.ResourceFile) Then
                             If UpdateDatabase(DBUp.ResourceFile) Then
-                                pVersionFrom = DBUp.FromVersion
+                                pVersionFrom = DBUp.ToVersion
                             End If
                         End If
                     Else
@@ -438,16 +438,12 @@ Partial Public Module CommonFormsubs
         ' goes single-user. WITH ROLLBACK IMMEDIATE ends every other session on it and rolls back
         ' their open transactions, which is why users are asked to exit first.
         Dim SQLCode As String = "USE Master" + Environment.NewLine +
-                                "GO" + Environment.NewLine +
                                 "Alter database [" + SafeDBName + "] " +
                                 " set single_user with rollback immediate " + vbCrLf +
-                                "GO" + Environment.NewLine +
                                 "BACKUP DATABASE [" + SafeDBName + "] TO  DISK = N'" + SafeBackupFile + "' WITH NOFORMAT, INIT, " +
                                 " NAME = N'" + SafeDBText + "-Upgrade DB Backup', SKIP, NOREWIND, NOUNLOAD" + Environment.NewLine +
-                                "GO" + Environment.NewLine +
                                 "Alter database [" + SafeDBName + "] " +
-                                " set multi_user" + Environment.NewLine +
-                                "GO" + Environment.NewLine
+                                " set multi_user" + Environment.NewLine
 
         Dim SQLconn As New SqlClient.SqlConnection(gConn)
         ' Clears this process's pooled connections for gConn, so idle pooled sessions do not keep
@@ -484,15 +480,11 @@ Partial Public Module CommonFormsubs
         ' REPLACE overwrites the live database. FILE = 1 takes the first backup set, which is the
         ' only one because BackupDatabase writes WITH INIT.
         Dim SQLcode As String = "USE Master" + Environment.NewLine +
-                        "GO" + Environment.NewLine +
                         "Alter database [" + SafeDBName + "] " +
                         " set single_user with rollback immediate" + Environment.NewLine +
-                        "GO" + Environment.NewLine +
                         "RESTORE DATABASE [" + SafeDBName + "] FROM  DISK = N'" + SafeBackupFile + "' WITH FILE = 1,  NOUNLOAD,  REPLACE" + Environment.NewLine +
-                        "GO" + Environment.NewLine +
                         "Alter database [" + SafeDBName + "] " +
-                        " set multi_user" + Environment.NewLine +
-                        "GO" + Environment.NewLine
+                        " set multi_user" + Environment.NewLine
 
         Dim SQLconn As New SqlClient.SqlConnection(gConn)
         SqlClient.SqlConnection.ClearPool(SQLconn)

@@ -170,21 +170,20 @@ namespace SqlServerStandIn
             return rd.RecordsAffected;
         }
 
-        static readonly Regex Go = new Regex(@"^\s*GO\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase);
         static readonly Regex NoOp = new Regex(@"^\s*(SET\s+\w+\s+(ON|OFF)|USE\s+\[?master\]?|ALTER\s+DATABASE\b.*?)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Multiline);
         static readonly Regex Backup = new Regex(@"^(BACKUP|RESTORE)\s+DATABASE\s+\[((?:[^\]]|\]\])+)\]\s+(TO|FROM)\s+DISK\s*=\s*N?'((?:[^']|'')*)'", RegexOptions.IgnoreCase);
 
         void Batch(string sql, List<Param> ps, Wr w)
         {
-            foreach (var part in Go.Split(sql).Select(s => NoOp.Replace(s, "").Trim()).Where(s => s.Length > 0))
-            {
-                var b = Backup.Match(part);
-                if (b.Success) { Dump(b.Groups[1].Value.ToUpperInvariant() == "BACKUP", b.Groups[2].Value.Replace("]]", "]"), b.Groups[4].Value.Replace("''", "'").Replace('\\', '/')); continue; }
-                using var cmd = new MySqlCommand(Translate(part), db);
-                foreach (var p in ps) cmd.Parameters.AddWithValue("@" + p.Name, p.Value ?? DBNull.Value);
-                long n = Results(cmd, w, 0xFD);
-                if (n >= 0) Done(w, 0xFD, 0x11, 0, n);
-            }
+            // GO is a client-side separator, not T-SQL, so a batch holding it fails as on SQL Server.
+            var part = NoOp.Replace(sql, "").Trim();
+            if (part.Length == 0) return;
+            var b = Backup.Match(part);
+            if (b.Success) { Dump(b.Groups[1].Value.ToUpperInvariant() == "BACKUP", b.Groups[2].Value.Replace("]]", "]"), b.Groups[4].Value.Replace("''", "'").Replace('\\', '/')); return; }
+            using var cmd = new MySqlCommand(Translate(part), db);
+            foreach (var p in ps) cmd.Parameters.AddWithValue("@" + p.Name, p.Value ?? DBNull.Value);
+            long n = Results(cmd, w, 0xFD);
+            if (n >= 0) Done(w, 0xFD, 0x11, 0, n);
         }
 
         // T-SQL to MariaDB: [name] and "dbo." outside literals and comments; N'..' literals lose the N, their backslashes are doubled.
