@@ -115,48 +115,52 @@ Partial Public Module CommonFormsubs
 
         client.ServerCertificateValidationCallback = Function(s, c, h, e) e = System.Net.Security.SslPolicyErrors.None
 
-        client.Connect(gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL)
+        Try
+            client.Connect(gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL)
 
-        'Note: only needed if the SMTP server requires authentication
-        client.Authenticate(gEmailUserName, gEmailPassword)
+            'Note: only needed if the SMTP server requires authentication
+            client.Authenticate(gEmailUserName, gEmailPassword)
 
-        ' Set after Connect and Authenticate, so only the later calls use it. Those two run with
-        ' the client's default timeout.
-        client.Timeout = 1800000 'wait a max of 30 mins
+            ' Set after Connect and Authenticate, so only the later calls use it. Those two run with
+            ' the client's default timeout.
+            client.Timeout = 1800000 'wait a max of 30 mins
 
-        Dim message = New MimeKit.MimeMessage()
+            Dim message = New MimeKit.MimeMessage()
 
-        ' The sender is always the current user's address, with the application and company names
-        ' as the display name.
-        message.From.Add(New MimeKit.MailboxAddress(gAppName & " " & gCompanyName, gUser.EmailAddress.Trim))
+            ' The sender is always the current user's address, with the application and company names
+            ' as the display name.
+            message.From.Add(New MimeKit.MailboxAddress(gAppName & " " & gCompanyName, gUser.EmailAddress.Trim))
 
-        ' Recipients are separated by semicolons. Entries that fail validation are dropped without
-        ' notice. If none pass, Send is still attempted with an empty To list.
-        Dim RecipientEmailAddressList() As String = pRecipientEmailAddress.Split(";"c)
-        Dim i As Integer
+            ' Recipients are separated by semicolons. Entries that fail validation are dropped without
+            ' notice. If none pass, Send is still attempted with an empty To list.
+            Dim RecipientEmailAddressList() As String = pRecipientEmailAddress.Split(";"c)
+            Dim i As Integer
 
-        For i = 0 To RecipientEmailAddressList.Length - 1
-            Dim pRecipientEmailAddress1 As String = RecipientEmailAddressList(i)
-            pRecipientEmailAddress1 = pRecipientEmailAddress1.Trim
-            If NorteVo.Validation.IsEmailAddress(pRecipientEmailAddress1) = True Then
-                message.To.Add(New MimeKit.MailboxAddress(pRecipientEmailAddress1, pRecipientEmailAddress1))
-            End If
-        Next
+            For i = 0 To RecipientEmailAddressList.Length - 1
+                Dim pRecipientEmailAddress1 As String = RecipientEmailAddressList(i)
+                pRecipientEmailAddress1 = pRecipientEmailAddress1.Trim
+                If NorteVo.Validation.IsEmailAddress(pRecipientEmailAddress1) = True Then
+                    message.To.Add(New MimeKit.MailboxAddress(pRecipientEmailAddress1, pRecipientEmailAddress1))
+                End If
+            Next
 
-        message.Subject = pSubject
+            message.Subject = pSubject
 
-        Dim bodyBuilder = New MimeKit.BodyBuilder()
+            Dim bodyBuilder = New MimeKit.BodyBuilder()
 
-        bodyBuilder.TextBody = pMessage
+            bodyBuilder.TextBody = pMessage
 
-        message.Body = bodyBuilder.ToMessageBody()
+            message.Body = bodyBuilder.ToMessageBody()
 
-        ' This method has no Try block, so connection, authentication and send errors reach the
-        ' caller.
-        client.Send(message)
+            ' This method has no Catch block, so connection, authentication and send errors reach the
+            ' caller.
+            client.Send(message)
 
-        ' True sends QUIT to the server before closing the connection.
-        client.Disconnect(True)
+            ' True sends QUIT to the server before closing the connection.
+            client.Disconnect(True)
+        Finally
+            client.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
