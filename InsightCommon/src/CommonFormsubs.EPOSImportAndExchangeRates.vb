@@ -376,8 +376,7 @@ Partial Public Module CommonFormsubs
 
     ''' <summary>
     ''' This returns Nothing when settings are missing, authorisation is declined or an unexpected
-    ''' error occurs. A second authorisation refusal returns the empty response created below
-    ''' instead.
+    ''' error occurs. A second authorisation refusal also returns Nothing.
     ''' </summary>
     Public Function GetObligations(pStartDate As Date, pEndDate As Date, pStatus As String, pScreenWidth As Integer, pScreenHeight As Integer, pFormWidth As Integer, pFormHeight As Integer) As SOLMELIN.HMRC.VAT.obligationsResponse
         Dim API = New SOLMELIN.HMRC.VAT.VATAPI
@@ -446,8 +445,7 @@ Partial Public Module CommonFormsubs
                 ' made.
                 If HMRCAuthorise() = False Then Return Nothing
             End Try
-            ' This is the only retry. A second refusal is swallowed and leaves the empty response
-            ' from above in place.
+            ' This is the only retry. A second refusal returns Nothing.
             Try
                 obligationsResponse = API.obligations(
                    gTestSystem,
@@ -469,6 +467,7 @@ Partial Public Module CommonFormsubs
                 )
             Catch eax As SOLMELIN.HMRC.UnauthorisedException
                 ' Accesstoken is broken or expired. Submit Failed
+                obligationsResponse = Nothing
             Catch exc As Exception
                 ' ************************************************
                 ' Unhandled exception so capture for bug squashing......
@@ -568,6 +567,7 @@ Partial Public Module CommonFormsubs
                 ' starts full authorisation instead of reusing a rejected token.
                 gHMRCAuthorisationRefreshToken = Nothing
                 UpdateHMRCAuthorisationsinDB(gHMRCAuthorisationAccessToken, gHMRCAuthorisationRefreshToken)
+                pVATReturnResult = Nothing
             Catch exc As Exception
                 ' ************************************************
                 ' Unhandled exception so capture for bug squashing......
@@ -583,7 +583,7 @@ Partial Public Module CommonFormsubs
             ErrorHandler.UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing, gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
             pVATReturnResult = Nothing
         End Try
-        ' After a second refusal this is the empty response created at the start, not Nothing.
+        ' After a second refusal this is Nothing.
         Return pVATReturnResult
     End Function
 #End Region
