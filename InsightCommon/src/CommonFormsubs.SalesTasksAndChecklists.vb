@@ -376,7 +376,7 @@ Partial Public Module CommonFormsubs
                 If Not myReader.IsDBNull(10) Then
                     If myReader.GetString(10) = "Y" Then vTask.Overdue = True
                 End If
-                If vTask.DueDate > Today Then
+                If vTask.DueDate < Today AndAlso vTask.DueDate <> Date.MinValue Then
                     vTask.Overdue = True
                 End If
                 ' When column 11 is NULL, AutoReminder keeps the value Initialise gave it.
@@ -580,7 +580,15 @@ Partial Public Module CommonFormsubs
         If pJobSection.JobDetails IsNot Nothing Then
             ' Details are deleted before the section row, on the same connection and transaction.
             For Each vJobDetail In pJobSection.JobDetails
-                DeleteJobDetail(pSQLConn, pSqlTrans, vJobDetail)
+                If DeleteJobDetail(pSQLConn, pSqlTrans, vJobDetail) = -1 Then
+                    If bOpenedConnAndTrans Then
+                        pSqlTrans.Rollback()
+                        pSqlTrans.Dispose()
+                        pSQLConn.Close()
+                        pSQLConn.Dispose()
+                    End If
+                    Return -1
+                End If
             Next
         End If
 
