@@ -372,7 +372,7 @@ Public Class DynamicEntities
                     If Not lReader.IsDBNull(14) Then lCaseField.FieldValueID = lReader.GetInt32(14)
                 End If
                 'get the FieldValue for 'Person' type pEntityName
-                If pPersonID IsNot Nothing Then
+                If Not pPersonID = Nothing Then
                     If Not lReader.IsDBNull(15) Then lCaseField.FieldValue = lReader.GetString(15)
                     If Not lReader.IsDBNull(16) Then lCaseField.FieldValueID = lReader.GetInt32(16)
                 End If
