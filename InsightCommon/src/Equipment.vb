@@ -318,7 +318,7 @@ Public Structure Equipment
             ' Failures go to the error handler and are not rethrown, so the caller gets no
             ' exception from the delete itself.
             Try
-                lCommand.ExecuteNonQuery()
+                lReturn = lCommand.ExecuteNonQuery()
             Catch ex As Exception
                 ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName)
             Finally
