@@ -279,7 +279,9 @@ Public Structure Expense
             cmd.CommandType = CommandType.StoredProcedure
             cmd.ExecuteNonQuery()
             cmd.CommandText = "uspDeleteChildExpenses"
+            cmd.Parameters.Clear()
             cmd.Parameters.Add("@ID", SqlDbType.Int).Value = ID
+            cmd.ExecuteNonQuery()
             If Not String.IsNullOrEmpty(Notes) Then
                 If Notes.StartsWith("Purchase Order") Then
                     Dim PurchaseOrder As New PurchaseOrder
@@ -410,9 +412,9 @@ Public Structure Expense
 
             reader.NextResult()
 
-            Dim child As ChildExpense
             Dim ChildList = New List(Of ChildExpense)
             While reader.Read
+                Dim child As New ChildExpense
                 If Not reader.IsDBNull(0) Then child.ID = reader.GetInt32(0)
                 If Not reader.IsDBNull(1) Then child.PurchaseType = reader.GetString(1)
                 If Not reader.IsDBNull(2) Then child.Department = reader.GetString(2)
