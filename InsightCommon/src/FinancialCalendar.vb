@@ -152,6 +152,9 @@ Public Structure FinancialCalendar
                         Exit For
                     End If
                 Next
+                If Not (pDate.Date >= Me.FinancialYearDates(idx).YearStart And pDate.Date <= Me.FinancialYearDates(idx).YearEnd) Then
+                    Throw New Exception("Financial Year Dates not setup for this Year. Please restart Inisght to setup dates")
+                End If
                 ' Weeks are counted from the date GetWeekStartDate returns for gWeekStartDay and
                 ' pDate, measured against the start of the year.
                 wsDate = (New NorteVo.DateUtils).GetWeekStartDate(gWeekStartDay, pDate)
@@ -190,6 +193,7 @@ Public Structure FinancialCalendar
             Throw New Exception("Financial Year Dates not setup for this Year. Please restart Inisght to setup dates")
         End If
 
+        pDate = pDate.Date
         If pDate >= Me.FinancialYearDates(idx).Q1Start And pDate <= Me.FinancialYearDates(idx).Q2Start.AddDays(-1) Then
             GetQuarterNumber = "Q1 " & Me.FinancialYearDates(idx).Q2Start.AddDays(-1).ToString("MMM yy")
         ElseIf pDate >= Me.FinancialYearDates(idx).Q2Start And pDate <= Me.FinancialYearDates(idx).Q3Start.AddDays(-1) Then
