@@ -226,7 +226,7 @@ Public Structure Income
         cmd.Parameters.Add("@BankAccountID", SqlDbType.Int).Value = Me.BankAccountID
         cmd.Parameters.Add("@TypeOfIncome", SqlDbType.NChar, 1).Value = Me.TypeOfIncome
         cmd.Parameters.Add("@IncomeType", SqlDbType.NVarChar, 50).Value = Me.IncomeType
-        cmd.Parameters.Add("@Ref", SqlDbType.NVarChar, 1024).Value = Me.Ref
+        cmd.Parameters.Add("@Ref", SqlDbType.NVarChar, 2048).Value = Me.Ref
         cmd.Parameters.Add("@InvoiceNumber", SqlDbType.Int).Value = Me.InvoiceNumber
         cmd.Parameters.Add("@InvoiceDate", SqlDbType.DateTime).Value = DBNull.Value
         If Me.InvoiceDate <> Date.MinValue Then
