@@ -861,14 +861,14 @@ Public Class Job
             End If
         Catch wEX As Exception
             ' _ID is reset so the object does not keep a number that has no saved row.
-            wTrans.Rollback()
+            If wTrans IsNot Nothing Then wTrans.Rollback()
             _ID = 0
             Throw
         Finally
             wConn.Close()
             wConn.Dispose()
             wConn = Nothing
-            wTrans.Dispose()
+            If wTrans IsNot Nothing Then wTrans.Dispose()
             wTrans = Nothing
             wCommand.Dispose()
             wCommand = Nothing
@@ -947,12 +947,6 @@ Public Class Job
             Dim wCommand As SqlCommand = wConn.CreateCommand
             wCommand.Transaction = wTrans
 
-            If pRemoveFromDatabase = True And _JobSections IsNot Nothing Then
-                For Each wJobSection In _JobSections
-                    DeleteJobSection(wConn, wTrans, wJobSection, _TypeOfJob)
-                Next
-            End If
-
             wCommand.Parameters.Add("@ID", SqlDbType.Int).Value = _ID
             wCommand.Parameters.Add("@RemoveFromDatabase", SqlDbType.Bit).Value = pRemoveFromDatabase
 
@@ -965,6 +959,12 @@ Public Class Job
             wCommand.CommandText = "uspDeleteJob"
             wCommand.CommandType = CommandType.StoredProcedure
             Try
+                If pRemoveFromDatabase = True And _JobSections IsNot Nothing Then
+                    For Each wJobSection In _JobSections
+                        DeleteJobSection(wConn, wTrans, wJobSection, _TypeOfJob)
+                    Next
+                End If
+
                 wCommand.ExecuteNonQuery()
                 ' The folder step runs before Commit and its errors are ignored, so the folder is
                 ' already gone if the commit later fails. Only an empty folder is removed.
@@ -1208,14 +1208,14 @@ Public Class Job
             wTrans.Commit()
 
         Catch ex As Exception
-            wTrans.Rollback()
+            If wTrans IsNot Nothing Then wTrans.Rollback()
             wRecsaffected = -1
             Throw
         Finally
             wConn.Close()
             wConn.Dispose()
             wConn = Nothing
-            wTrans.Dispose()
+            If wTrans IsNot Nothing Then wTrans.Dispose()
             wTrans = Nothing
             wCommand.Dispose()
             wCommand = Nothing
