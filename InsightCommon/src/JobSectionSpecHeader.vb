@@ -64,7 +64,7 @@ Public Class JobSectionSpecHeader
             End If
 
         Catch ex As Exception
-            If vCloseConnection Then
+            If vCloseConnection AndAlso pSqlTrans IsNot Nothing Then
                 pSqlTrans.Rollback()
             End If
             Throw
@@ -74,7 +74,7 @@ Public Class JobSectionSpecHeader
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
-                pSqlTrans.Dispose()
+                If pSqlTrans IsNot Nothing Then pSqlTrans.Dispose()
                 pSqlTrans = Nothing
             End If
             vCommand.Dispose()
