@@ -31,6 +31,7 @@ Public Structure OrgLastEntry
         LastISOCurrencyCode = gDefault_ISOCurrencyCode
         LastTypeOfDocument = Nothing
         LastSubjectMatter = Nothing
+        LastPropertyID = 0
     End Sub
 
     Public Sub GetDetails()
