@@ -212,7 +212,7 @@ Public Structure Parms
             End If
 
             If ID = Nothing Then
-                lSQLCommand.Parameters.Add("@ParameterID", SqlDbType.NVarChar, 50).Value = Me.ID
+                lSQLCommand.Parameters.Add("@ParameterID", SqlDbType.NVarChar, 50).Value = DBNull.Value
             Else
                 lSQLCommand.Parameters.Add("@ParameterID", SqlDbType.NVarChar, 50).Value = Me.ID
             End If
