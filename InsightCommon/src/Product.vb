@@ -315,13 +315,8 @@ Public Class Product
                         Dim ImageBytes() As Byte
                         ImageBytes = CType(SQLReader(4), Byte())
                         If Not ImageBytes Is Nothing Then
-                            Using ms As New System.IO.MemoryStream(ImageBytes, 0, ImageBytes.Length)
-                                ms.Write(ImageBytes, 0, ImageBytes.Length)
-
-                                ' Set image variable value using memory stream. 
-                                m_Thumbnail = Image.FromStream(ms, True)
-
-                            End Using
+                            ' The stream is left open, as the image reads from it for as long as it lives.
+                            m_Thumbnail = Image.FromStream(New System.IO.MemoryStream(ImageBytes), True)
                         End If
                     Else
                         m_Thumbnail = Nothing
@@ -336,13 +331,8 @@ Public Class Product
                         Dim ImageBytes() As Byte
                         ImageBytes = CType(SQLReader(5), Byte())
                         If Not ImageBytes Is Nothing Then
-                            Using ms As New System.IO.MemoryStream(ImageBytes, 0, ImageBytes.Length)
-                                ms.Write(ImageBytes, 0, ImageBytes.Length)
-
-                                ' Set image variable value using memory stream. 
-                                m_Image = Image.FromStream(ms, True)
-
-                            End Using
+                            ' The stream is left open, as the image reads from it for as long as it lives.
+                            m_Image = Image.FromStream(New System.IO.MemoryStream(ImageBytes), True)
                         End If
                     Else
                         m_Image = Nothing
@@ -513,145 +503,145 @@ Public Class Product
         SQLComm.Transaction = pSqlTrans
         SQLComm.CommandType = CommandType.StoredProcedure
         SQLComm.CommandText = "uspUpdateProduct"
-
-        'ProductCode
-        If m_ProductCode = Nothing Then
-            SQLComm.Parameters.Add("@ProductCode", SqlDbType.NVarChar, 20).Value = DBNull.Value
-        Else
-            SQLComm.Parameters.Add("@ProductCode", SqlDbType.NVarChar, 20).Value = m_ProductCode
-        End If
-
-        'Size
-        If m_Size = Nothing Then
-            SQLComm.Parameters.Add("@Size", SqlDbType.NVarChar, 20).Value = DBNull.Value
-        Else
-            SQLComm.Parameters.Add("@Size", SqlDbType.NVarChar, 20).Value = m_Size
-        End If
-
-        'ShortDescription
-        SQLComm.Parameters.Add("@ShortDescription", SqlDbType.NVarChar, 30).Value = m_ShortDescription
-
-        'LongDescription
-        SQLComm.Parameters.Add("@LongDescription", SqlDbType.NVarChar, 254).Value = m_LongDescription
-
-        'Thumbnail
-        If m_Thumbnail Is Nothing Then
-            SQLComm.Parameters.Add("@Thumbnail", SqlDbType.Image).Value = DBNull.Value
-        Else
-            Dim imgTypeConv As ImageConverter = New ImageConverter
-            ' The picture is serialized and sent in full on every save, whether or not it changed.
-            Dim arrData() As Byte = CType(imgTypeConv.ConvertTo(m_Thumbnail, GetType(Byte())), Byte())
-            SQLComm.Parameters.Add("@Thumbnail", SqlDbType.VarBinary).Value = arrData
-        End If
-
-        'Image
-        If m_Image Is Nothing Then
-            SQLComm.Parameters.Add("@Image", SqlDbType.VarBinary).Value = DBNull.Value
-        Else
-            Dim imgTypeConv As ImageConverter = New ImageConverter
-            Dim arrData() As Byte = CType(imgTypeConv.ConvertTo(m_Image, GetType(Byte())), Byte())
-            SQLComm.Parameters.Add("@Image", SqlDbType.VarBinary).Value = arrData
-        End If
-
-        'CategoryID
-        SQLComm.Parameters.Add("@CategoryID", SqlDbType.NVarChar, 10).Value = m_CategoryID
-
-        'SubCategoryID
-        If m_SubCategoryID = Nothing Then
-            SQLComm.Parameters.Add("@SubCategoryID", SqlDbType.NVarChar, 10).Value = DBNull.Value
-        Else
-            SQLComm.Parameters.Add("@SubCategoryID", SqlDbType.NVarChar, 10).Value = m_SubCategoryID
-        End If
-
-        'Status
-        SQLComm.Parameters.Add("@Status", SqlDbType.NVarChar, 10).Value = m_Status
-
-        'Manufacturer
-        If m_Manufacturer = Nothing Then
-            SQLComm.Parameters.Add("@Manufacturer", SqlDbType.NVarChar, 25).Value = DBNull.Value
-        Else
-            SQLComm.Parameters.Add("@Manufacturer", SqlDbType.NVarChar, 25).Value = m_Manufacturer
-        End If
-
-        'ReorderLevel
-        SQLComm.Parameters.Add("@ReOrderLevel", SqlDbType.Decimal).Value = m_ReOrderLevel
-
-        'VATRateType
-        SQLComm.Parameters.Add("@VATRateType", SqlDbType.NVarChar, 10).Value = m_VATRateType
-
-        'Chargeable
-        SQLComm.Parameters.Add("@Chargeable", SqlDbType.Bit).Value = m_Chargeable
-
-        'StockItem
-        SQLComm.Parameters.Add("@StockItem", SqlDbType.Bit).Value = m_StockItem
-
-        'UserID
-        SQLComm.Parameters.Add("@UserID", SqlDbType.NVarChar, 10).Value = pUserID
-
-        'WeightInGrams
-        Dim sqlParam As SqlParameter
-        sqlParam = New SqlParameter
-        sqlParam.ParameterName = "@WeightInGrams"
-        ' Precision 7 and scale 2 allow at most five digits before the point, so the largest value
-        ' that fits is 99999.99. The width, height and depth parameters below use the same limits.
-        sqlParam.DbType = DbType.Decimal
-        sqlParam.Value = m_WeightInGrams
-        sqlParam.Precision = 7
-        sqlParam.Scale = 2
-        SQLComm.Parameters.Add(sqlParam)
-
-        'DimensionWidthInMM
-        sqlParam = New SqlParameter
-        sqlParam.ParameterName = "@DimensionWidthInMM"
-        sqlParam.DbType = DbType.Decimal
-        sqlParam.Value = m_DimensionWidthInMM
-        sqlParam.Precision = 7
-        sqlParam.Scale = 2
-        SQLComm.Parameters.Add(sqlParam)
-
-        'DimensionHeightInMM
-        sqlParam = New SqlParameter
-        sqlParam.ParameterName = "@DimensionHeightInMM"
-        sqlParam.DbType = DbType.Decimal
-        sqlParam.Value = m_DimensionHeightInMM
-        sqlParam.Precision = 7
-        sqlParam.Scale = 2
-        SQLComm.Parameters.Add(sqlParam)
-
-        'DimensionDepthInMM
-        sqlParam = New SqlParameter
-        sqlParam.ParameterName = "@DimensionDepthInMM"
-        sqlParam.DbType = DbType.Decimal
-        sqlParam.Value = m_DimensionDepthInMM
-        sqlParam.Precision = 7
-        sqlParam.Scale = 2
-        SQLComm.Parameters.Add(sqlParam)
-
-        'BarcodeNumber
-        If m_BarcodeNumber = Nothing Then
-            SQLComm.Parameters.Add("@BarcodeNumber", SqlDbType.NVarChar, 40).Value = DBNull.Value
-        Else
-            SQLComm.Parameters.Add("@BarcodeNumber", SqlDbType.NVarChar, 40).Value = m_BarcodeNumber
-        End If
-
-        'Notes
-        If m_Notes = Nothing Then
-            SQLComm.Parameters.Add("@Notes", SqlDbType.NVarChar, 2048).Value = DBNull.Value
-        Else
-            SQLComm.Parameters.Add("@Notes", SqlDbType.NVarChar, 2048).Value = m_Notes
-        End If
-
-        'AlternativeID
-        If m_AlternativeID = Nothing Then
-            SQLComm.Parameters.Add("@AlternativeID", SqlDbType.NVarChar, 20).Value = DBNull.Value
-        Else
-            SQLComm.Parameters.Add("@AlternativeID", SqlDbType.NVarChar, 20).Value = m_AlternativeID
-        End If
-
-        ' The procedure returns the product code here, and it replaces ProductCode after the save.
-        SQLComm.Parameters.Add("@OutID", SqlDbType.NVarChar, 20).Direction = ParameterDirection.Output
-
         Try
+
+            'ProductCode
+            If m_ProductCode = Nothing Then
+                SQLComm.Parameters.Add("@ProductCode", SqlDbType.NVarChar, 20).Value = DBNull.Value
+            Else
+                SQLComm.Parameters.Add("@ProductCode", SqlDbType.NVarChar, 20).Value = m_ProductCode
+            End If
+
+            'Size
+            If m_Size = Nothing Then
+                SQLComm.Parameters.Add("@Size", SqlDbType.NVarChar, 20).Value = DBNull.Value
+            Else
+                SQLComm.Parameters.Add("@Size", SqlDbType.NVarChar, 20).Value = m_Size
+            End If
+
+            'ShortDescription
+            SQLComm.Parameters.Add("@ShortDescription", SqlDbType.NVarChar, 30).Value = m_ShortDescription
+
+            'LongDescription
+            SQLComm.Parameters.Add("@LongDescription", SqlDbType.NVarChar, 254).Value = m_LongDescription
+
+            'Thumbnail
+            If m_Thumbnail Is Nothing Then
+                SQLComm.Parameters.Add("@Thumbnail", SqlDbType.Image).Value = DBNull.Value
+            Else
+                Dim imgTypeConv As ImageConverter = New ImageConverter
+                ' The picture is serialized and sent in full on every save, whether or not it changed.
+                Dim arrData() As Byte = CType(imgTypeConv.ConvertTo(m_Thumbnail, GetType(Byte())), Byte())
+                SQLComm.Parameters.Add("@Thumbnail", SqlDbType.VarBinary).Value = arrData
+            End If
+
+            'Image
+            If m_Image Is Nothing Then
+                SQLComm.Parameters.Add("@Image", SqlDbType.VarBinary).Value = DBNull.Value
+            Else
+                Dim imgTypeConv As ImageConverter = New ImageConverter
+                Dim arrData() As Byte = CType(imgTypeConv.ConvertTo(m_Image, GetType(Byte())), Byte())
+                SQLComm.Parameters.Add("@Image", SqlDbType.VarBinary).Value = arrData
+            End If
+
+            'CategoryID
+            SQLComm.Parameters.Add("@CategoryID", SqlDbType.NVarChar, 10).Value = m_CategoryID
+
+            'SubCategoryID
+            If m_SubCategoryID = Nothing Then
+                SQLComm.Parameters.Add("@SubCategoryID", SqlDbType.NVarChar, 10).Value = DBNull.Value
+            Else
+                SQLComm.Parameters.Add("@SubCategoryID", SqlDbType.NVarChar, 10).Value = m_SubCategoryID
+            End If
+
+            'Status
+            SQLComm.Parameters.Add("@Status", SqlDbType.NVarChar, 10).Value = m_Status
+
+            'Manufacturer
+            If m_Manufacturer = Nothing Then
+                SQLComm.Parameters.Add("@Manufacturer", SqlDbType.NVarChar, 25).Value = DBNull.Value
+            Else
+                SQLComm.Parameters.Add("@Manufacturer", SqlDbType.NVarChar, 25).Value = m_Manufacturer
+            End If
+
+            'ReorderLevel
+            SQLComm.Parameters.Add("@ReOrderLevel", SqlDbType.Decimal).Value = m_ReOrderLevel
+
+            'VATRateType
+            SQLComm.Parameters.Add("@VATRateType", SqlDbType.NVarChar, 10).Value = m_VATRateType
+
+            'Chargeable
+            SQLComm.Parameters.Add("@Chargeable", SqlDbType.Bit).Value = m_Chargeable
+
+            'StockItem
+            SQLComm.Parameters.Add("@StockItem", SqlDbType.Bit).Value = m_StockItem
+
+            'UserID
+            SQLComm.Parameters.Add("@UserID", SqlDbType.NVarChar, 10).Value = pUserID
+
+            'WeightInGrams
+            Dim sqlParam As SqlParameter
+            sqlParam = New SqlParameter
+            sqlParam.ParameterName = "@WeightInGrams"
+            ' Precision 7 and scale 2 allow at most five digits before the point, so the largest value
+            ' that fits is 99999.99. The width, height and depth parameters below use the same limits.
+            sqlParam.DbType = DbType.Decimal
+            sqlParam.Value = m_WeightInGrams
+            sqlParam.Precision = 7
+            sqlParam.Scale = 2
+            SQLComm.Parameters.Add(sqlParam)
+
+            'DimensionWidthInMM
+            sqlParam = New SqlParameter
+            sqlParam.ParameterName = "@DimensionWidthInMM"
+            sqlParam.DbType = DbType.Decimal
+            sqlParam.Value = m_DimensionWidthInMM
+            sqlParam.Precision = 7
+            sqlParam.Scale = 2
+            SQLComm.Parameters.Add(sqlParam)
+
+            'DimensionHeightInMM
+            sqlParam = New SqlParameter
+            sqlParam.ParameterName = "@DimensionHeightInMM"
+            sqlParam.DbType = DbType.Decimal
+            sqlParam.Value = m_DimensionHeightInMM
+            sqlParam.Precision = 7
+            sqlParam.Scale = 2
+            SQLComm.Parameters.Add(sqlParam)
+
+            'DimensionDepthInMM
+            sqlParam = New SqlParameter
+            sqlParam.ParameterName = "@DimensionDepthInMM"
+            sqlParam.DbType = DbType.Decimal
+            sqlParam.Value = m_DimensionDepthInMM
+            sqlParam.Precision = 7
+            sqlParam.Scale = 2
+            SQLComm.Parameters.Add(sqlParam)
+
+            'BarcodeNumber
+            If m_BarcodeNumber = Nothing Then
+                SQLComm.Parameters.Add("@BarcodeNumber", SqlDbType.NVarChar, 40).Value = DBNull.Value
+            Else
+                SQLComm.Parameters.Add("@BarcodeNumber", SqlDbType.NVarChar, 40).Value = m_BarcodeNumber
+            End If
+
+            'Notes
+            If m_Notes = Nothing Then
+                SQLComm.Parameters.Add("@Notes", SqlDbType.NVarChar, 2048).Value = DBNull.Value
+            Else
+                SQLComm.Parameters.Add("@Notes", SqlDbType.NVarChar, 2048).Value = m_Notes
+            End If
+
+            'AlternativeID
+            If m_AlternativeID = Nothing Then
+                SQLComm.Parameters.Add("@AlternativeID", SqlDbType.NVarChar, 20).Value = DBNull.Value
+            Else
+                SQLComm.Parameters.Add("@AlternativeID", SqlDbType.NVarChar, 20).Value = m_AlternativeID
+            End If
+
+            ' The procedure returns the product code here, and it replaces ProductCode after the save.
+            SQLComm.Parameters.Add("@OutID", SqlDbType.NVarChar, 20).Direction = ParameterDirection.Output
+
             SQLComm.ExecuteNonQuery()
 
             ' The field is written directly, so HasChanged is not touched here. AddUpdate never
