@@ -147,6 +147,12 @@ Public Structure SaleEntries
             Dim objReader As SqlDataReader = InsightCmd.ExecuteReader
 
             Do While objReader.Read
+                wType = 0
+                wDepartment = ""
+                wControl = ""
+                wVAT = 0
+                wAmount = 0
+                wRef = ""
                 ' Expected column order: 0 type, 1 department, 2 form box name, 3 net, 4 VAT, 5
                 ' amount, 6 reference.
                 If Not objReader.IsDBNull(0) Then
