@@ -275,7 +275,7 @@ Public Structure Task
         Else
             lCommand.Parameters.Add("@StartDate", SqlDbType.DateTime).Value = StartDate.Date
         End If
-        lCommand.Parameters.Add("@AutoReminder", SqlDbType.NChar, 1).Value = AutoReminder
+        lCommand.Parameters.Add("@AutoReminder", SqlDbType.NChar, 1).Value = If(AutoReminder, "Y"c, "N"c)
         ' Uses the same five-day default as AddTask, but keeps the due date's time of day.
         If ReminderDate = Date.MinValue Then
             If AutoReminder Then
@@ -362,7 +362,7 @@ Public Structure Task
             lCommand.Parameters.Add("@StartDate", SqlDbType.DateTime).Value = StartDate.Date
         End If
 
-        lCommand.Parameters.Add("@AutoReminder", SqlDbType.NChar, 1).Value = AutoReminder
+        lCommand.Parameters.Add("@AutoReminder", SqlDbType.NChar, 1).Value = If(AutoReminder, "Y"c, "N"c)
         If ReminderDate = Date.MinValue Then
             If AutoReminder Then
                 If DueDate = Date.MinValue Then

@@ -1,10 +1,6 @@
 DELIMITER //
--- Tasks. AutoReminder arrives as 'Y'/'N', or as 'T'/'F' where the caller sends a Boolean as one character: both are kept as 'Y'/'N'.
+-- Tasks. AutoReminder arrives as 'Y'/'N'.
 -- Column 15 describes LinkedReference: the property for type P, else the organisation.
-CREATE OR REPLACE FUNCTION PropertyTaskFlag(Flag VARCHAR(5)) RETURNS CHAR(1) DETERMINISTIC
-  RETURN IF(Flag IS NULL, NULL, IF(LEFT(Flag, 1) IN ('Y', 'T', '1'), 'Y', 'N'));
-//
-
 CREATE OR REPLACE PROCEDURE uspRetrieveTask(IN ID INT)
 BEGIN
   SELECT t.ID, t.Status, t.Type, t.UserID, t.LinkedReference, t.Task, t.Priority, t.StartDate, t.DueDate, t.CompletedDate, t.Overdue,
@@ -31,24 +27,24 @@ END //
 
 CREATE OR REPLACE PROCEDURE uspInsertTask(IN Type CHAR(1), IN Status CHAR(1), IN UserID VARCHAR(50), IN LinkedReference VARCHAR(20),
   IN Task VARCHAR(1000), IN Priority CHAR(1), IN DueDate DATETIME, IN Overdue CHAR(1), IN StartDate DATETIME, IN CompletedDate DATETIME,
-  IN AutoReminder VARCHAR(5), IN ReminderDate DATETIME, IN UpdateTime DATETIME, IN UpdateUser VARCHAR(50), IN ExpireOnOpen TINYINT(1),
+  IN AutoReminder CHAR(1), IN ReminderDate DATETIME, IN UpdateTime DATETIME, IN UpdateUser VARCHAR(50), IN ExpireOnOpen TINYINT(1),
   IN AppointmentID INT, OUT `Identity` INT)
 BEGIN
   INSERT INTO tblTask (Status, Type, UserID, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, Overdue, AutoReminder,
     ReminderDate, UpdateTime, UpdateUser, ExpireOnOpen, AppointmentID)
   VALUES (Status, Type, UserID, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, IFNULL(Overdue, 'N'),
-    IFNULL(PropertyTaskFlag(AutoReminder), 'N'), ReminderDate, IFNULL(UpdateTime, NOW()), UpdateUser, IFNULL(ExpireOnOpen, 0), AppointmentID);
+    IFNULL(AutoReminder, 'N'), ReminderDate, IFNULL(UpdateTime, NOW()), UpdateUser, IFNULL(ExpireOnOpen, 0), AppointmentID);
   SET `Identity` = LAST_INSERT_ID();
 END //
 
 CREATE OR REPLACE PROCEDURE uspUpdateTask(IN ID INT, IN Type CHAR(1), IN Status CHAR(1), IN UserID VARCHAR(50), IN LinkedReference VARCHAR(20),
   IN Task VARCHAR(1000), IN Priority CHAR(1), IN DueDate DATETIME, IN Overdue CHAR(1), IN CompletedDate DATETIME, IN StartDate DATETIME,
-  IN AutoReminder VARCHAR(5), IN ReminderDate DATETIME, IN UpdateTime DATETIME, IN UpdateUser VARCHAR(50), IN ExpireOnOpen TINYINT(1),
+  IN AutoReminder CHAR(1), IN ReminderDate DATETIME, IN UpdateTime DATETIME, IN UpdateUser VARCHAR(50), IN ExpireOnOpen TINYINT(1),
   IN AppointmentID INT)
 BEGIN
   UPDATE tblTask t SET t.Type = Type, t.Status = Status, t.UserID = UserID, t.LinkedReference = LinkedReference, t.Task = Task,
     t.Priority = Priority, t.DueDate = DueDate, t.Overdue = IFNULL(Overdue, 'N'), t.CompletedDate = CompletedDate, t.StartDate = StartDate,
-    t.AutoReminder = IFNULL(PropertyTaskFlag(AutoReminder), 'N'), t.ReminderDate = ReminderDate, t.UpdateTime = IFNULL(UpdateTime, NOW()),
+    t.AutoReminder = IFNULL(AutoReminder, 'N'), t.ReminderDate = ReminderDate, t.UpdateTime = IFNULL(UpdateTime, NOW()),
     t.UpdateUser = UpdateUser, t.ExpireOnOpen = IFNULL(ExpireOnOpen, 0), t.AppointmentID = AppointmentID,
     t.CompletedUser = IF(Status = 'C', IFNULL(t.CompletedUser, UpdateUser), NULL)
   WHERE t.ID = ID;
@@ -58,7 +54,7 @@ END //
 -- Without one (DeleteTaskByLinkedReference): deletes the tasks linked to LinkedReference, only those with this text when given.
 CREATE OR REPLACE PROCEDURE uspUpdateTaskByLinkedReferenceTask(IN ID INT, IN Type CHAR(1), IN Status CHAR(1), IN LinkedReference VARCHAR(20),
   IN Task VARCHAR(1000), IN Priority CHAR(1), IN DueDate DATETIME, IN Overdue CHAR(1), IN CompletedDate DATETIME, IN StartDate DATETIME,
-  IN AutoReminder VARCHAR(5), IN ReminderDate DATETIME, IN UpdateTime DATETIME, IN UpdateUser VARCHAR(50))
+  IN AutoReminder CHAR(1), IN ReminderDate DATETIME, IN UpdateTime DATETIME, IN UpdateUser VARCHAR(50))
 BEGIN
   DECLARE tid INT;
   IF Type IS NULL THEN
@@ -70,11 +66,11 @@ BEGIN
       INSERT INTO tblTask (Status, Type, UserID, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, Overdue, AutoReminder,
         ReminderDate, UpdateTime, UpdateUser)
       VALUES (Status, Type, UpdateUser, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, IFNULL(Overdue, 'N'),
-        IFNULL(PropertyTaskFlag(AutoReminder), 'N'), ReminderDate, IFNULL(UpdateTime, NOW()), UpdateUser);
+        IFNULL(AutoReminder, 'N'), ReminderDate, IFNULL(UpdateTime, NOW()), UpdateUser);
     ELSE
       UPDATE tblTask t SET t.Type = Type, t.Status = Status, t.LinkedReference = LinkedReference, t.Task = Task, t.Priority = Priority,
         t.DueDate = DueDate, t.Overdue = IFNULL(Overdue, 'N'), t.CompletedDate = CompletedDate, t.StartDate = StartDate,
-        t.AutoReminder = IFNULL(PropertyTaskFlag(AutoReminder), 'N'), t.ReminderDate = ReminderDate, t.UpdateTime = IFNULL(UpdateTime, NOW()),
+        t.AutoReminder = IFNULL(AutoReminder, 'N'), t.ReminderDate = ReminderDate, t.UpdateTime = IFNULL(UpdateTime, NOW()),
         t.UpdateUser = UpdateUser
       WHERE t.ID = tid;
     END IF;
