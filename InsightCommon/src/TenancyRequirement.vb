@@ -102,7 +102,11 @@ Public Structure TenancyRequirements
         lCmd.Parameters.Add("@PetsAllowedNotes", SqlDbType.NVarChar, 2048).Value = PetsAllowedNotes
         lCmd.Parameters.Add("@BenefitsAllowed", SqlDbType.Bit).Value = BenefitsAllowed
         lCmd.Parameters.Add("@SmokingAllowed", SqlDbType.Bit).Value = SmokingAllowed
-        lCmd.Parameters.Add("@AvailableFrom", SqlDbType.DateTime).Value = AvailableFrom
+        If AvailableFrom = Nothing Then
+            lCmd.Parameters.Add("@AvailableFrom", SqlDbType.DateTime).Value = System.DBNull.Value
+        Else
+            lCmd.Parameters.Add("@AvailableFrom", SqlDbType.DateTime).Value = AvailableFrom
+        End If
         lCmd.Parameters.Add("@Notes", SqlDbType.NVarChar, 2048).Value = Notes
         lCmd.Parameters.Add("@UserID", SqlDbType.NVarChar, 10).Value = PUserID
         Try
@@ -274,17 +278,19 @@ Public Structure TenancyDetails
 
         lCmd.Parameters.Add("@UserID", SqlDbType.NVarChar, 10).Value = PUserID
         lCmd.Parameters.Add("@OutID", SqlDbType.Int).Direction = ParameterDirection.Output
+        Dim lSaved As Boolean = False
         Try
             lConn.Open()
             lCmd.ExecuteNonQuery()
             ' The procedure returns the record's ID through @OutID, so a new tenancy gets its ID
             ' here. The folder below is created after this so that its name uses that ID.
             ID = CInt(lCmd.Parameters("@OutID").Value)
+            lSaved = True
             If Not String.IsNullOrEmpty(pInsightPathCurrent) Then CreateDirectory(pInsightPathCurrent)
         Catch ex As Exception
-            ' On any failure ID goes back to 0 before the rethrow, so the caller is never left
-            ' holding an ID that may not have been saved.
-            ID = 0
+            ' If the save itself failed, ID goes back to 0 before the rethrow, so the caller is
+            ' never left holding an ID that may not have been saved.
+            If Not lSaved Then ID = 0
             Throw
         Finally
             lConn.Close()
@@ -435,7 +441,7 @@ Public Structure TenancyDetails
                 Next
                 Dim lFiles As String() = System.IO.Directory.GetFiles(lPropDir, "*.*", System.IO.SearchOption.AllDirectories)
                 For Each lFile As String In lFiles
-                    If lFile.Contains("Room") Then
+                    If lFile.Contains("Room") AndAlso Not lFile.StartsWith(lPropDir & "\Tenancy ", StringComparison.OrdinalIgnoreCase) Then
                         ' Overwrite is on, so running this again replaces the tenancy's copies
                         ' with the property's current files.
                         System.IO.File.Copy(lFile, lFile.Replace(lPropDir, lTenDir), True)
@@ -479,9 +485,9 @@ Public Structure TenancyDetails
                 Dim lDirInfo As New DirectoryInfo(Dir)
                 If lDirInfo.Exists Then
                     Try
-                        ' Delete without the recursive flag only removes an empty folder. Any
+                        ' Delete with the recursive flag removes the folder and its contents. Any
                         ' failure is ignored and the database delete already done is not undone.
-                        lDirInfo.Delete()
+                        lDirInfo.Delete(True)
                     Catch
                     End Try
                 End If

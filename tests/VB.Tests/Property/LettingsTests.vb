@@ -45,6 +45,10 @@ Namespace PropertyArea
                 Dim readTerms As New TenancyRequirements With {.PropertyID = saved.ID}
                 readTerms.GetDetails()
                 Assert.Equal(("Furnished", 725D, 800D, True, New Date(2030, 1, 1)), (readTerms.FurnishedStatus, readTerms.Rent, readTerms.Deposit, readTerms.PetsAllowed, readTerms.AvailableFrom))
+                readTerms.AvailableFrom = Nothing
+                readTerms.AddUpdate("SYSTEM")
+                readTerms.GetDetails()
+                Assert.Equal((725D, Date.MinValue), (readTerms.Rent, readTerms.AvailableFrom))
                 read.GetPropertyTenancies()
                 Assert.Equal({(tenancy.ID, "Active", "Tenant Ann", New Date(2031, 1, 31))}, read.Tenancies.Select(Function(t) (t.ID, t.Status, t.TenantNames, t.EndDate)).ToArray)
                 Dim readTenancy As New TenancyDetails With {.ID = tenancy.ID}
