@@ -98,6 +98,7 @@ Public Structure ThirdParty
         Gender = " "
         Suffix = ""
         DateofBirth = Nothing
+        Age = 0
         AddressLine1 = ""
         AddressLine2 = ""
         AddressLine3 = ""
@@ -760,8 +761,8 @@ Public Structure ThirdParty
             End If
         Catch ex As SqlException
             ' This relies on the English wording of the SQL Server reference-constraint error. Any
-            ' other SqlException, or the same error in another language, ends the function with
-            ' False and no message.
+            ' other SqlException, or the same error in another language, is thrown to the
+            ' caller.
             If ex.Message.Contains("The DELETE statement conflicted with the REFERENCE constraint ") Then
                 ' "constraint " is 11 characters long, so adding 12 also skips the opening quote
                 ' around the constraint name. If the text is absent, IndexOf gives -1 and this
@@ -783,6 +784,8 @@ Public Structure ThirdParty
                  "Unable To Delete", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
                 End If
+            Else
+                Throw
             End If
         Catch ex As Exception
             Throw
@@ -946,39 +949,39 @@ Public Structure ThirdParty
             AddressCSV = AddressCSV + AddressLine1.Trim
         End If
         If Not String.IsNullOrEmpty(AddressLine2) Then
-            AddressCSV = AddressCSV + ", " + AddressLine2.Trim
+            AddressCSV = AddressCSV + If(AddressCSV = "", "", ", ") + AddressLine2.Trim
         End If
         If Not String.IsNullOrEmpty(AddressLine3) Then
-            AddressCSV = AddressCSV + ", " + AddressLine3.Trim
+            AddressCSV = AddressCSV + If(AddressCSV = "", "", ", ") + AddressLine3.Trim
         End If
         If Not String.IsNullOrEmpty(AddressLine4) Then
-            AddressCSV = AddressCSV + ", " + AddressLine4.Trim
+            AddressCSV = AddressCSV + If(AddressCSV = "", "", ", ") + AddressLine4.Trim
         End If
         If Not String.IsNullOrEmpty(AddressLine5) Then
-            AddressCSV = AddressCSV + ", " + AddressLine5.Trim
+            AddressCSV = AddressCSV + If(AddressCSV = "", "", ", ") + AddressLine5.Trim
         End If
         If Not String.IsNullOrEmpty(Postcode) Then
-            AddressCSV = AddressCSV + ", " + Postcode
+            AddressCSV = AddressCSV + If(AddressCSV = "", "", ", ") + Postcode
         End If
 
     End Function
     Public Function AddressLines() As String
         AddressLines = ""
-        AddressLines = AddressLines + AddressLine1 + Environment.NewLine
+        AddressLines = AddressLines + AddressLine1
         If Not String.IsNullOrEmpty(AddressLine2) Then
-            AddressLines = AddressLines + AddressLine2
+            AddressLines = AddressLines + If(AddressLines = "", "", Environment.NewLine) + AddressLine2
         End If
         If Not String.IsNullOrEmpty(AddressLine3) Then
-            AddressLines = AddressLines + Environment.NewLine + AddressLine3
+            AddressLines = AddressLines + If(AddressLines = "", "", Environment.NewLine) + AddressLine3
         End If
         If Not String.IsNullOrEmpty(AddressLine4) Then
-            AddressLines = AddressLines + Environment.NewLine + AddressLine4
+            AddressLines = AddressLines + If(AddressLines = "", "", Environment.NewLine) + AddressLine4
         End If
         If Not String.IsNullOrEmpty(AddressLine5) Then
-            AddressLines = AddressLines + Environment.NewLine + AddressLine5
+            AddressLines = AddressLines + If(AddressLines = "", "", Environment.NewLine) + AddressLine5
         End If
         If Not String.IsNullOrEmpty(Postcode) Then
-            AddressLines = AddressLines + Environment.NewLine + Postcode
+            AddressLines = AddressLines + If(AddressLines = "", "", Environment.NewLine) + Postcode
         End If
     End Function
     ''' <summary>
