@@ -407,6 +407,9 @@ Public Class TimeSheetEntry
                 If pMode <> DataRowState.Deleted Then
                     ' Update the generated ID
                     _ID = CInt(mSqlCmd.Parameters("@CreatedID").Value)
+                    If Not IsDBNull(mSqlCmd.Parameters("@NewRowVersion").Value) Then
+                        _RowVersion = Convert.ToBase64String(CType(mSqlCmd.Parameters("@NewRowVersion").Value, Byte()))
+                    End If
                 End If
 
             End If
