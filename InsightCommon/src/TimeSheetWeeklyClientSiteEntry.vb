@@ -631,6 +631,11 @@ Public Class TimeSheetWeeklyClientSiteEntry
                 ' throw.
                 If pMode <> DataRowState.Deleted Then
                     lNewID = CInt(lcmd.Parameters("@CreatedID").Value)
+                    ' Keep the row version returned by the save so the next save sends it.
+                    Dim lNewRowVersion As Object = lcmd.Parameters("@NewRowVersion").Value
+                    If lReturnValue >= 0 AndAlso lNewRowVersion IsNot Nothing AndAlso Not IsDBNull(lNewRowVersion) Then
+                        SetDayRowVersion(pDate, Convert.ToBase64String(CType(lNewRowVersion, Byte())))
+                    End If
                 End If
 
             End If
@@ -659,5 +664,17 @@ Public Class TimeSheetWeeklyClientSiteEntry
         Return lNewID
 
     End Function
+
+    Private Sub SetDayRowVersion(ByVal pDate As DateTime, ByVal pRowVersion As String)
+        Select Case pDate.Subtract(WeekStartingDate).Days
+            Case 0 : MonRowVersion = pRowVersion
+            Case 1 : TueRowVersion = pRowVersion
+            Case 2 : WedRowVersion = pRowVersion
+            Case 3 : ThuRowVersion = pRowVersion
+            Case 4 : FriRowVersion = pRowVersion
+            Case 5 : SatRowVersion = pRowVersion
+            Case 6 : SunRowVersion = pRowVersion
+        End Select
+    End Sub
 
 End Class

@@ -95,10 +95,13 @@ Namespace People
                 Dim entry As New TimeSheetWeeklyClientSiteEntry With {.EmployeeID = employee, .Type = "W"c, .WeekStartingDate = Monday, .OrgID = section.OrgID,
                     .ClientSectionID = section.ID, .Narrative = "Main site", .Rate = "STD", .MonID = CInt(row("MonID")), .MonHours = New TimeSpan(4, 15, 0),
                     .MonStatus = CInt(row("MonStatus")), .MonRowVersion = CStr(row("MonRowVersion")), .FriHours = New TimeSpan(1, 0, 0)}
+                Dim readVersion = entry.MonRowVersion
                 Assert.True(entry.AddUpdateDelete(DataRowState.Modified, "15"))
                 Assert.Equal(CInt(row("MonID")), entry.MonID)
                 row = Week(employee, Monday, locked)
                 Assert.Equal((New TimeSpan(4, 15, 0), New TimeSpan(1, 0, 0), entry.FriID), (CType(row("MonHours"), TimeSpan), CType(row("FriHours"), TimeSpan), CInt(row("FriID"))))
+                Assert.True(entry.AddUpdateDelete(DataRowState.Modified, "15"))
+                entry.MonRowVersion = readVersion
                 Dim stale = Assert.ThrowsAny(Of Exception)(Function() entry.AddUpdateDelete(DataRowState.Modified, "1"))
                 Assert.Equal("Record Not Updated as it was changed by someone else", stale.Message)
 
