@@ -113,7 +113,6 @@ Public Structure VehicleMaintenance
     ''' connection or setting up the command.
     ''' </summary>
     Public Function Delete() As Integer
-        Dim lcount As Integer
         Dim lret As Integer
         Try
 
@@ -141,7 +140,7 @@ Public Structure VehicleMaintenance
             Throw
         End Try
 
-        Return lcount
+        Return lret
     End Function
 
 End Structure
