@@ -61,6 +61,7 @@ Public Structure _Property
   ''' instead of the previous property's value.
   ''' </summary>
   Public Sub GetDetails(ByVal pInsightPathCurrent As String)
+    ParentID = 0
     Status = ""
     BranchID = 0
     BuildingType = ""
@@ -391,7 +392,9 @@ Public Structure _Property
     End Try
     ' The folder step runs only when the procedure returned a positive ID.
     If Copy > 0 Then
-      CreateDirectory(pInsightPathCurrent)
+      Dim lNewProperty As _Property = Me
+      lNewProperty.ID = Copy
+      lNewProperty.CreateDirectory(pInsightPathCurrent)
     End If
     Return Copy
   End Function
