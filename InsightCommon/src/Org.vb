@@ -1326,23 +1326,23 @@ Public Class Org
         End If
 
         If Me.AddressLine2 <> Nothing Then
-            lAddress = lAddress & ", " & Me.cAddressLine2.Trim
+            lAddress = lAddress & If(lAddress = "", "", ", ") & Me.cAddressLine2.Trim
         End If
 
         If Me.AddressLine3 <> Nothing Then
-            lAddress = lAddress & ", " & Me.cAddressLine3.Trim
+            lAddress = lAddress & If(lAddress = "", "", ", ") & Me.cAddressLine3.Trim
         End If
 
         If Me.AddressLine4 <> Nothing Then
-            lAddress = lAddress & ", " & Me.cAddressLine4.Trim
+            lAddress = lAddress & If(lAddress = "", "", ", ") & Me.cAddressLine4.Trim
         End If
 
         If Me.AddressLine5 <> Nothing Then
-            lAddress = lAddress & ", " & Me.cAddressLine5.Trim
+            lAddress = lAddress & If(lAddress = "", "", ", ") & Me.cAddressLine5.Trim
         End If
 
         If Me.Postcode <> Nothing Then
-            lAddress = lAddress & ", " & Me.cPostcode
+            lAddress = lAddress & If(lAddress = "", "", ", ") & Me.cPostcode
         End If
 
         Return lAddress
@@ -1351,24 +1351,24 @@ Public Class Org
     Public Function AddressLines() As String
         Dim lAddress As String = ""
 
-        lAddress = lAddress & Me.cAddressLine1 & System.Environment.NewLine
+        lAddress = lAddress & Me.cAddressLine1
         If Not String.IsNullOrEmpty(Me.cAddressLine2) Then
-            lAddress = lAddress & Me.cAddressLine2
+            lAddress = lAddress & If(lAddress = "", "", System.Environment.NewLine) & Me.cAddressLine2
         End If
         If Not String.IsNullOrEmpty(Me.cAddressLine3) Then
-            lAddress = lAddress & System.Environment.NewLine & Me.cAddressLine3
+            lAddress = lAddress & If(lAddress = "", "", System.Environment.NewLine) & Me.cAddressLine3
         End If
 
         If Not String.IsNullOrEmpty(Me.cAddressLine4) Then
-            lAddress = lAddress & System.Environment.NewLine & Me.cAddressLine4
+            lAddress = lAddress & If(lAddress = "", "", System.Environment.NewLine) & Me.cAddressLine4
         End If
 
         If Not String.IsNullOrEmpty(Me.cAddressLine5) Then
-            lAddress = lAddress & System.Environment.NewLine & Me.cAddressLine5
+            lAddress = lAddress & If(lAddress = "", "", System.Environment.NewLine) & Me.cAddressLine5
         End If
 
         If Not String.IsNullOrEmpty(Me.cPostcode) Then
-            lAddress = lAddress & System.Environment.NewLine & Me.cPostcode
+            lAddress = lAddress & If(lAddress = "", "", System.Environment.NewLine) & Me.cPostcode
         End If
 
         Return lAddress
