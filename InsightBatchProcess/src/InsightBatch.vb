@@ -1163,10 +1163,11 @@ Module InsightBatch
             Catch ex2 As SOLMELIN.HMRC.UnauthorisedException
                 ' A second unauthorised response clears both tokens in memory and in the database,
                 ' so the next run takes the no-token branch and creates the authorise task. The
-                ' result is then the empty response made above, not Nothing.
+                ' result is then Nothing.
                 gHMRCAuthorisationAccessToken = Nothing
                 gHMRCAuthorisationRefreshToken = Nothing
                 CommonFormsubs.UpdateHMRCAuthorisationsinDB(gHMRCAuthorisationAccessToken, gHMRCAuthorisationRefreshToken)
+                _obligationsResponse = Nothing
 
             Catch ex As Exception
                 ErrorHandler.UnhandledExceptionHandler(ex, "Insight batch Error.", False, False, "BatchUser", gAppName, gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing, TDES.DecryptString(s), Port, SecureSSL, TDES.DecryptString(u), TDES.DecryptString(p))
