@@ -92,7 +92,7 @@ namespace NorteVo
                 //Email support
                 if (!string.IsNullOrEmpty(pSMTPServer))
                 {
-                    SmtpClient c = new SmtpClient();
+                    using SmtpClient c = new SmtpClient();
                     c.Connect(pSMTPServer, pSMTPServerPort, pSMTPServerUseSSL);
                     c.Authenticate(pSMTPUserID, pSMTPPassword);
                     c.Timeout = 30 * 60 * 1000;
