@@ -160,7 +160,7 @@ Partial Public Module CommonFormsubs
 
         Catch lEX As Exception
 
-            If lCloseDBConn Then pSqlTrans.Rollback()
+            If lCloseDBConn AndAlso pSqlTrans IsNot Nothing Then pSqlTrans.Rollback()
 
             ' The error is logged and reported through the shared handler but not rethrown, so
             ' execution continues to Return.
@@ -188,7 +188,7 @@ Partial Public Module CommonFormsubs
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
-                pSqlTrans.Dispose()
+                If pSqlTrans IsNot Nothing Then pSqlTrans.Dispose()
                 pSqlTrans = Nothing
             End If
 

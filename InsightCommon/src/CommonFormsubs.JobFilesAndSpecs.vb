@@ -125,7 +125,7 @@ Partial Public Module CommonFormsubs
             End If
         Catch ex As Exception
             If bOwnsConnection Then
-                pSqlTrans.Rollback()
+                If pSqlTrans IsNot Nothing Then pSqlTrans.Rollback()
             End If
             Throw
         Finally
@@ -133,7 +133,7 @@ Partial Public Module CommonFormsubs
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
-                pSqlTrans.Dispose()
+                If pSqlTrans IsNot Nothing Then pSqlTrans.Dispose()
                 pSqlTrans = Nothing
             End If
             mComm.Dispose()
@@ -239,7 +239,7 @@ Partial Public Module CommonFormsubs
             If bOwnsConnection Then pSqlTrans.Commit()
         Catch ex As Exception
             If bOwnsConnection Then
-                pSqlTrans.Rollback()
+                If pSqlTrans IsNot Nothing Then pSqlTrans.Rollback()
             End If
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName, InsightSettings.gAppVersionMajor & "." & InsightSettings.gAppVersionMinor, InsightSettings.gCompanyName, Nothing, InsightSettings.gSMTPServer, InsightSettings.gSMTPServerPort, InsightSettings.gSMTPServerUseSSL, InsightSettings.gEmailUserName, InsightSettings.gEmailPassword)
             Return -1
@@ -248,7 +248,7 @@ Partial Public Module CommonFormsubs
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
-                pSqlTrans.Dispose()
+                If pSqlTrans IsNot Nothing Then pSqlTrans.Dispose()
                 pSqlTrans = Nothing
             End If
             mComm.Dispose()
@@ -303,7 +303,7 @@ Partial Public Module CommonFormsubs
             End If
         Catch ex As Exception
             If bOwnsConnection Then
-                pSQlTrans.Rollback()
+                If pSQlTrans IsNot Nothing Then pSQlTrans.Rollback()
             End If
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", InsightSettings.gDebug, True, InsightSettings.gUser.ID, InsightSettings.gAppName, InsightSettings.gAppVersionMajor & "." & InsightSettings.gAppVersionMinor, InsightSettings.gCompanyName, Nothing, InsightSettings.gSMTPServer, InsightSettings.gSMTPServerPort, InsightSettings.gSMTPServerUseSSL, InsightSettings.gEmailUserName, InsightSettings.gEmailPassword)
         Finally
@@ -311,7 +311,7 @@ Partial Public Module CommonFormsubs
                 pSQLConn.Close()
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
-                pSQlTrans.Dispose()
+                If pSQlTrans IsNot Nothing Then pSQlTrans.Dispose()
                 pSQlTrans = Nothing
             End If
             mComm.Dispose()

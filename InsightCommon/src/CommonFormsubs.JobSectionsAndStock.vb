@@ -200,7 +200,7 @@ Partial Public Module CommonFormsubs
         Catch myException As Exception
             ' Rollback happens only when this function began the transaction. A caller's
             ' transaction is left for the caller to end after the exception is rethrown.
-            If lOpenedConn Then pSqlTrans.Rollback()
+            If lOpenedConn AndAlso pSqlTrans IsNot Nothing Then pSqlTrans.Rollback()
             Throw
 
         Finally
@@ -211,7 +211,7 @@ Partial Public Module CommonFormsubs
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
 
-                pSqlTrans.Dispose()
+                If pSqlTrans IsNot Nothing Then pSqlTrans.Dispose()
                 pSqlTrans = Nothing
             End If
             lSQLComm.Dispose()
@@ -354,7 +354,7 @@ Partial Public Module CommonFormsubs
             If lOpenedConn Then pSQlTrans.Commit()
 
         Catch myException As Exception
-            If lOpenedConn Then pSQlTrans.Rollback()
+            If lOpenedConn AndAlso pSQlTrans IsNot Nothing Then pSQlTrans.Rollback()
             Throw
 
         Finally
@@ -363,7 +363,7 @@ Partial Public Module CommonFormsubs
                 pSQLConn.Dispose()
                 pSQLConn = Nothing
 
-                pSQlTrans.Dispose()
+                If pSQlTrans IsNot Nothing Then pSQlTrans.Dispose()
                 pSQlTrans = Nothing
             End If
             lSQLComm.Dispose()
