@@ -156,7 +156,7 @@ Partial Public Module CommonFormsubs
         Dim pParms As Parms
 
         pParms = (From p In gParameters
-                      Where p.Code = 28 And p.ID = "1").FirstOrDefault
+                      Where p.Code = Parms.enumParameterType.VATScheme And p.ID = "1").FirstOrDefault
         If pParms.ID IsNot Nothing Then
             If pParms.TextValue IsNot Nothing Then
                 If pParms.TextValue.Contains("::") Then

@@ -418,9 +418,9 @@ Partial Public Module CommonFormsubs
             ' Same test for the job type. Without a DEFAULT row the type falls back to "P",
             ' "Professional Services".
             lJobType = (From p In lParms
-                        Where p.Code = 10021 And p.SubID = "DEFAULT").FirstOrDefault()
+                        Where p.Code = SOLMELIN.MyEnums.Parm_SaleTypeList And p.SubID = "DEFAULT").FirstOrDefault()
 
-            If lJobType.Code = 10021 Then
+            If lJobType.Code = SOLMELIN.MyEnums.Parm_SaleTypeList Then
                 gDefaultJobType = lJobType.ID
                 gDefaultJobTypeDescription = lJobType.CharValue
             Else
