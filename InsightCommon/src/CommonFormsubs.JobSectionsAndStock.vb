@@ -168,12 +168,12 @@ Partial Public Module CommonFormsubs
                 ' ID 0 means a new task, RecDeleted marks one to remove, and any other task is
                 ' updated.
                 For Each lJobDet As JobDetail In pJobSection.JobDetails
-                    Dim lTaskDeleted As Boolean = (lJobDet.ID <> 0 AndAlso lJobDet.RecDeleted = True)
                     If lJobDet.ID = 0 Then
                         lJobDet = AddJobDetail(pSQLConn, pSqlTrans, lJobDet, pTypeOfJob, pJobSection.ID, pISOCurrencyCode, pBaseISOCurrencyCode)
                         lJobDetailColl.Add(lJobDet)
                     ElseIf lJobDet.RecDeleted = True Then
                         If DeleteJobDetail(pSQLConn, pSqlTrans, lJobDet) = -1 Then Throw (New Exception("Record Not Deleted - Task ID " & lJobDet.ID.ToString))
+                        Continue For
                     Else
                         lJobDet = UpdateJobDetail(pSQLConn, pSqlTrans, lJobDet, pTypeOfJob, pJobSection.ID, pISOCurrencyCode, pBaseISOCurrencyCode)
                         lJobDetailColl.Add(lJobDet)
@@ -183,10 +183,8 @@ Partial Public Module CommonFormsubs
                     ' existing file rows are deleted and FilesOut is written again, so FilesOut
                     ' must hold the full set each time. This runs after the task is saved because
                     ' a new task only gets its ID from AddJobDetail.
-                    If Not lTaskDeleted Then
-                        DeleteJobFiles(pSQLConn, pSqlTrans, 0, lJobDet.ID)
-                        AddJobFiles(pSQLConn, pSqlTrans, "Out", 0, lJobDet.ID, lJobDet.FilesOut, pTypeOfJob)
-                    End If
+                    DeleteJobFiles(pSQLConn, pSqlTrans, 0, lJobDet.ID)
+                    AddJobFiles(pSQLConn, pSqlTrans, "Out", 0, lJobDet.ID, lJobDet.FilesOut, pTypeOfJob)
 
                 Next
 
@@ -327,12 +325,12 @@ Partial Public Module CommonFormsubs
                 Dim lJobDetailColl As New List(Of JobDetail)
 
                 For Each lJobDet As JobDetail In pJobSection.JobDetails
-                    Dim lTaskDeleted As Boolean = (lJobDet.ID <> 0 AndAlso lJobDet.RecDeleted = True)
                     If lJobDet.ID = 0 Then
                         lJobDet = AddJobDetail(pSQLConn, pSQlTrans, lJobDet, pTypeOfJob, pJobSection.ID, pISOCurrencyCode, pBaseISOCurrencyCode)
                         lJobDetailColl.Add(lJobDet)
                     ElseIf lJobDet.RecDeleted = True Then
                         If DeleteJobDetail(pSQLConn, pSQlTrans, lJobDet) = -1 Then Throw (New Exception("Record Not Deleted - Task ID " & lJobDet.ID.ToString))
+                        Continue For
                     Else
                         lJobDet = UpdateJobDetail(pSQLConn, pSQlTrans, lJobDet, pTypeOfJob, pJobSection.ID, pISOCurrencyCode, pBaseISOCurrencyCode)
                         lJobDetailColl.Add(lJobDet)
@@ -341,10 +339,8 @@ Partial Public Module CommonFormsubs
                     ' As in AddJobSection, each saved task's file rows are deleted and FilesOut is
                     ' rewritten after the task is saved, so FilesOut must hold every file the task
                     ' should keep.
-                    If Not lTaskDeleted Then
-                        DeleteJobFiles(pSQLConn, pSQlTrans, 0, lJobDet.ID)
-                        AddJobFiles(pSQLConn, pSQlTrans, "Out", 0, lJobDet.ID, lJobDet.FilesOut, pTypeOfJob)
-                    End If
+                    DeleteJobFiles(pSQLConn, pSQlTrans, 0, lJobDet.ID)
+                    AddJobFiles(pSQLConn, pSQlTrans, "Out", 0, lJobDet.ID, lJobDet.FilesOut, pTypeOfJob)
 
                 Next
 

@@ -144,15 +144,17 @@ Public Structure FinancialCalendar
             Dim weekNo As Integer
             Dim wsDate As Date
             Dim ts As TimeSpan
+            Dim foundIt As Boolean
             Try
                 idx = -1
                 For Each FinDate In Me.FinancialYearDates
                     idx = idx + 1
                     If pDate.Date >= FinDate.YearStart And pDate.Date <= FinDate.YearEnd Then
+                        foundIt = True
                         Exit For
                     End If
                 Next
-                If Not (pDate.Date >= Me.FinancialYearDates(idx).YearStart And pDate.Date <= Me.FinancialYearDates(idx).YearEnd) Then
+                If Not foundIt Then
                     Throw New Exception("Financial Year Dates not setup for this Year. Please restart Inisght to setup dates")
                 End If
                 ' Weeks are counted from the date GetWeekStartDate returns for gWeekStartDay and
