@@ -579,12 +579,15 @@ Public Structure ThirdParty
         Else
             lSqlCommand.Parameters.Add("@LineManager", SqlDbType.NVarChar, 10).Value = LineManager
         End If
-        ' A missing password is replaced with the first 6 characters of a new GUID in upper case,
-        ' so "a1b2c3d4-..." gives "A1B2C3". The generated value is kept in Password so the caller
+        ' A missing password is replaced with 16 upper-case hex characters (8 bytes) from a
+        ' cryptographic random source. The generated value is kept in Password so the caller
         ' can read it after the save.
         If Password = Nothing Then
-            Dim newGuid As Guid = Guid.NewGuid()
-            Password = newGuid.ToString().Substring(0, 6).ToUpper()
+            Dim lRandomBytes(7) As Byte
+            Using lRandom As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
+                lRandom.GetBytes(lRandomBytes)
+            End Using
+            Password = BitConverter.ToString(lRandomBytes).Replace("-", "")
         End If
         lSqlCommand.Parameters.Add("@Password", SqlDbType.NVarChar, 50).Value = Password
         lSqlCommand.Parameters.Add("@RegistrationNumber", SqlDbType.NVarChar, 50).Value = RegistrationNumber
@@ -706,8 +709,11 @@ Public Structure ThirdParty
             lSqlCommand.Parameters.Add("@LineManager", SqlDbType.NVarChar, 10).Value = LineManager
         End If
         If Password = Nothing Then
-            Dim newGuid As Guid = Guid.NewGuid()
-            Password = newGuid.ToString().Substring(0, 6).ToUpper()
+            Dim lRandomBytes(7) As Byte
+            Using lRandom As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
+                lRandom.GetBytes(lRandomBytes)
+            End Using
+            Password = BitConverter.ToString(lRandomBytes).Replace("-", "")
         End If
         lSqlCommand.Parameters.Add("@Password", SqlDbType.NVarChar, 50).Value = Password
         lSqlCommand.Parameters.Add("@RegistrationNumber", SqlDbType.NVarChar, 50).Value = RegistrationNumber

@@ -33,6 +33,7 @@ Namespace Staff
 
                 Dim read As New ThirdParty With {.ID = staff.ID}
                 read.GetDetails(Nothing, Nothing)
+                Assert.Matches("^[0-9A-F]{16}$", read.Password)
                 Assert.Equal(("Staff", surname, "F"c, 28D, "Dispenser", 1), (read.TypeOfPerson, read.Surname, read.Gender, read.HolidayEntitlement, read.JobTitle, read.BranchID))
                 Assert.True(read.Age > 30)
                 Dim k = read.EmployeeNextOfKins.Single
