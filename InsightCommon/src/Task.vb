@@ -434,7 +434,7 @@ Public Structure Task
         Dim lConnection As New SqlClient.SqlConnection(gConn)
         lConnection.Open()
         Dim lCommand As SqlClient.SqlCommand = lConnection.CreateCommand
-        lCommand.CommandText = "uspUpdateTaskByLinkedReferenceTask"
+        lCommand.CommandText = "uspDeleteTaskByLinkedReferenceTask"
         lCommand.CommandType = CommandType.StoredProcedure
         lCommand.Parameters.Add("@LinkedReference", SqlDbType.NVarChar, 20).Value = LinkedReference
         lCommand.Parameters.Add("@Task", SqlDbType.NVarChar, 1000).Value = TaskDetails

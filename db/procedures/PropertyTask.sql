@@ -50,31 +50,32 @@ BEGIN
   WHERE t.ID = ID;
 END //
 
--- With a Type: updates the task of this type linked to LinkedReference (the given ID first), adding it when there is none.
--- Without one (DeleteTaskByLinkedReference): deletes the tasks linked to LinkedReference, only those with this text when given.
+-- Updates the task of this type linked to LinkedReference (the given ID first), adding it when there is none.
 CREATE OR REPLACE PROCEDURE uspUpdateTaskByLinkedReferenceTask(IN ID INT, IN Type CHAR(1), IN Status CHAR(1), IN LinkedReference VARCHAR(20),
   IN Task VARCHAR(1000), IN Priority CHAR(1), IN DueDate DATETIME, IN Overdue CHAR(1), IN CompletedDate DATETIME, IN StartDate DATETIME,
   IN AutoReminder CHAR(1), IN ReminderDate DATETIME, IN UpdateTime DATETIME, IN UpdateUser VARCHAR(50))
 BEGIN
   DECLARE tid INT;
-  IF Type IS NULL THEN
-    DELETE t FROM tblTask t WHERE t.LinkedReference = LinkedReference AND (Task IS NULL OR t.Task = Task);
+  SELECT t.ID INTO tid FROM tblTask t WHERE (t.ID = ID OR (t.LinkedReference = LinkedReference AND t.Type = Type AND t.Task = Task))
+  ORDER BY t.ID = ID DESC, t.ID DESC LIMIT 1;
+  IF tid IS NULL THEN
+    INSERT INTO tblTask (Status, Type, UserID, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, Overdue, AutoReminder,
+      ReminderDate, UpdateTime, UpdateUser)
+    VALUES (Status, Type, UpdateUser, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, IFNULL(Overdue, 'N'),
+      IFNULL(AutoReminder, 'N'), ReminderDate, IFNULL(UpdateTime, NOW()), UpdateUser);
   ELSE
-    SELECT t.ID INTO tid FROM tblTask t WHERE (t.ID = ID OR (t.LinkedReference = LinkedReference AND t.Type = Type AND t.Task = Task))
-    ORDER BY t.ID = ID DESC, t.ID DESC LIMIT 1;
-    IF tid IS NULL THEN
-      INSERT INTO tblTask (Status, Type, UserID, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, Overdue, AutoReminder,
-        ReminderDate, UpdateTime, UpdateUser)
-      VALUES (Status, Type, UpdateUser, LinkedReference, Task, Priority, StartDate, DueDate, CompletedDate, IFNULL(Overdue, 'N'),
-        IFNULL(AutoReminder, 'N'), ReminderDate, IFNULL(UpdateTime, NOW()), UpdateUser);
-    ELSE
-      UPDATE tblTask t SET t.Type = Type, t.Status = Status, t.LinkedReference = LinkedReference, t.Task = Task, t.Priority = Priority,
-        t.DueDate = DueDate, t.Overdue = IFNULL(Overdue, 'N'), t.CompletedDate = CompletedDate, t.StartDate = StartDate,
-        t.AutoReminder = IFNULL(AutoReminder, 'N'), t.ReminderDate = ReminderDate, t.UpdateTime = IFNULL(UpdateTime, NOW()),
-        t.UpdateUser = UpdateUser
-      WHERE t.ID = tid;
-    END IF;
+    UPDATE tblTask t SET t.Type = Type, t.Status = Status, t.LinkedReference = LinkedReference, t.Task = Task, t.Priority = Priority,
+      t.DueDate = DueDate, t.Overdue = IFNULL(Overdue, 'N'), t.CompletedDate = CompletedDate, t.StartDate = StartDate,
+      t.AutoReminder = IFNULL(AutoReminder, 'N'), t.ReminderDate = ReminderDate, t.UpdateTime = IFNULL(UpdateTime, NOW()),
+      t.UpdateUser = UpdateUser
+    WHERE t.ID = tid;
   END IF;
+END //
+
+-- The tasks linked to LinkedReference, only those with this text when given.
+CREATE OR REPLACE PROCEDURE uspDeleteTaskByLinkedReferenceTask(IN LinkedReference VARCHAR(20), IN Task VARCHAR(1000))
+BEGIN
+  DELETE t FROM tblTask t WHERE t.LinkedReference = LinkedReference AND (Task IS NULL OR t.Task = Task);
 END //
 
 CREATE OR REPLACE PROCEDURE uspCompleteTask(IN ID INT, IN UserID VARCHAR(50))
