@@ -246,7 +246,7 @@ namespace SOLMELIN
                         this.PaymentPeriod = Convert.ToChar(reader.GetString(3));
 
                     if (!reader.IsDBNull(4))
-                        this.Salary = reader.GetFloat(4);
+                        this.Salary = (float)reader.GetDouble(4);
 
                     if (!reader.IsDBNull(5))
                         this.EmployerID = reader.GetString(5);

@@ -88,7 +88,7 @@ BEGIN
 END //
 
 CREATE OR REPLACE PROCEDURE uspUpdateCaseClientEmployement(IN CaseID INT, IN ClientID VARCHAR(10), IN EmploymentStatus CHAR(1), IN Profession VARCHAR(50),
-  IN PayrollReference VARCHAR(15), IN PaymentPeriod CHAR(1), IN Salary FLOAT, IN EmployerID VARCHAR(10), IN AccountantID VARCHAR(10),
+  IN PayrollReference VARCHAR(15), IN PaymentPeriod CHAR(1), IN Salary DOUBLE, IN EmployerID VARCHAR(10), IN AccountantID VARCHAR(10),
   IN AccountantContactID VARCHAR(10), IN AccountantRef VARCHAR(50), IN EmployerContactID VARCHAR(10), IN StillOffWork CHAR(1), IN AbsentFrom DATETIME,
   IN AbsentTo DATETIME, IN EmploymentPeriod VARCHAR(500))
 BEGIN
