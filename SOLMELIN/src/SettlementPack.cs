@@ -232,6 +232,10 @@ namespace SOLMELIN
                     {
                         this.S2OfferComments = rs.GetString(2);
                     }
+                    if (!rs.IsDBNull(3))
+                    {
+                        this.InterimPaymentReceived = rs.GetSqlMoney(3).Value;
+                    }
                     if (!rs.IsDBNull(5))
                     {
                         this.LossesOfferedToDate = rs.GetSqlMoney(5).Value;

@@ -81,7 +81,7 @@ namespace CSharp.Tests.Claims
         {
             int caseID = TestDb.NewID();
             SettlementPack pack = new SettlementPack { CaseID = caseID, S2LossComments = "losses", AgreementReached = true, DateOfAgreement = new DateTime(2024, 6, 1),
-                AgreedGrossAmount = 2500m, CRUReference = "CRU1",
+                AgreedGrossAmount = 2500m, InterimPaymentReceived = 300m, CRUReference = "CRU1",
                 S2Losses = new List<LossDetails> { new LossDetails { added = true, LossType = 3, GrossValue = 800m, GrossValueAfterContrib = 600m } },
                 Disbursements = new List<Disbursement> { new Disbursement { DisbursementDetails = "Medical report", AmountClaimed = 180m }, new Disbursement { DisbursementDetails = "Court fee", AmountClaimed = 25m } } };
             try
@@ -96,6 +96,7 @@ namespace CSharp.Tests.Claims
                 Assert.True(read.AgreementReached);
                 Assert.Equal(new DateTime(2024, 6, 1), read.DateOfAgreement);
                 Assert.Equal(2500m, read.AgreedGrossAmount);
+                Assert.Equal(300m, read.InterimPaymentReceived);
                 Assert.Equal(600m, Assert.Single(read.S2Losses).GrossValueAfterContrib);
                 Assert.Empty(read.CPLosses);
                 Disbursement d = Assert.Single(read.Disbursements);
