@@ -205,8 +205,8 @@ Partial Public Module CommonFormsubs
 
     ''' <summary>
     ''' Status is a single character: P for part redeemed and F for fully redeemed, as set by the
-    ''' caller above. Errors are reported and not rethrown, so the caller carries on as if the
-    ''' redemption succeeded.
+    ''' caller above. Errors are reported and then rethrown, so the caller does not carry on as if
+    ''' the redemption succeeded.
     ''' </summary>
     Public Sub RedeemCreditNote(pCreditNoteId As Integer,
                                 pCreditNoteDetailId As Integer,
@@ -234,6 +234,7 @@ Partial Public Module CommonFormsubs
         Catch ex As Exception
             NorteVo.ErrorHandler.UnhandledExceptionHandler(ex, "", gDebug, True, gUser.ID, gAppName,
                                    gAppVersionMajor & "." & gAppVersionMinor, gCompanyName, Nothing, gSMTPServer, gSMTPServerPort, gSMTPServerUseSSL, gEmailUserName, gEmailPassword)
+            Throw
         Finally
             sqlConn.Close()
             sqlConn.Dispose()

@@ -4,6 +4,7 @@ Imports System.Net
 Namespace People
 
     ''' <summary>I14: client sites (geocoded through the web stand-in), rotas and timesheets through InsightCommon's ClientSection, TimeSheet* and CommonFormsubs.</summary>
+    <Collection("Batch")>
     Public Class TimesheetTests
 
         ''' <summary>Monday of ISO week 11 (odd); the week after is even.</summary>
@@ -199,6 +200,15 @@ Namespace People
                 CommonFormsubs.RedeemCreditNote(note, detail, -20D, "F"c, 102)
                 Assert.Equal("F", Sql("SELECT Status FROM tblCreditNote WHERE ID = @p0", note))
                 Assert.Equal("-50.0000/102", Sql("SELECT CONCAT(RedeemAmount, '/', RedeemInvoiceNumber) FROM tblCreditNoteDetail WHERE ID = @p0", detail))
+                ' A redemption that fails (an amount beyond SmallMoney) is reported in a message box, closed here as the user would, and then passed on.
+                Dim user As New Windows.Forms.Timer With {.Interval = 50}
+                AddHandler user.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(f) f.Modal)?.Close()
+                user.Start()
+                Try
+                    Assert.ThrowsAny(Of Exception)(Sub() CommonFormsubs.RedeemCreditNote(note, detail, -300000D, "F"c, 103))
+                Finally
+                    user.Dispose()
+                End Try
             Finally
                 Sql("DELETE FROM tblCreditNoteDetail WHERE CreditNoteID = @p0", note)
                 Sql("DELETE FROM tblCreditNote WHERE ID = @p0", note)
