@@ -36,9 +36,9 @@ namespace NorteVo
             }
         }
 
-        public static void CopyDirectory(string Source, string Target)
+        public static bool CopyDirectory(string Source, string Target)
         {
-            CopyDirectory(Source, Target, false);
+            return CopyDirectory(Source, Target, false);
         }
         public static bool CopyDirectory(string Source, string Target, bool Overwrite)
         {

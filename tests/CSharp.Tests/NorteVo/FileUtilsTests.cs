@@ -43,6 +43,7 @@ namespace CSharp.Tests.NorteVoTests
             File.WriteAllText(P("dst", "a.txt"), "old");
 
             Assert.False(FileUtils.CopyDirectory(P("src"), P("dst"), false));
+            Assert.False(FileUtils.CopyDirectory(P("src"), P("dst")));
             Assert.Equal("old", File.ReadAllText(P("dst", "a.txt")));
 
             Assert.True(FileUtils.CopyDirectory(P("src"), P("dst"), true));
