@@ -579,15 +579,10 @@ Public Structure ThirdParty
         Else
             lSqlCommand.Parameters.Add("@LineManager", SqlDbType.NVarChar, 10).Value = LineManager
         End If
-        ' A missing password is replaced with 16 upper-case hex characters (8 bytes) from a
-        ' cryptographic random source. The generated value is kept in Password so the caller
-        ' can read it after the save.
+        ' A missing password is replaced with a new one (NewPassword). The generated value is kept
+        ' in Password so the caller can read it after the save.
         If Password = Nothing Then
-            Dim lRandomBytes(7) As Byte
-            Using lRandom As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
-                lRandom.GetBytes(lRandomBytes)
-            End Using
-            Password = BitConverter.ToString(lRandomBytes).Replace("-", "")
+            Password = NewPassword()
         End If
         lSqlCommand.Parameters.Add("@Password", SqlDbType.NVarChar, 50).Value = Password
         lSqlCommand.Parameters.Add("@RegistrationNumber", SqlDbType.NVarChar, 50).Value = RegistrationNumber
@@ -624,6 +619,17 @@ Public Structure ThirdParty
             CreateDirectory(pInsightPathCurrent, pInsightStaffPathCurrent)
         End If
     End Sub
+    ''' <summary>
+    ''' A portal password for Add and Update: 16 upper-case hex characters (8 bytes) from a
+    ''' cryptographic random source.
+    ''' </summary>
+    Private Shared Function NewPassword() As String
+        Dim lRandomBytes(7) As Byte
+        Using lRandom As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
+            lRandom.GetBytes(lRandomBytes)
+        End Using
+        Return BitConverter.ToString(lRandomBytes).Replace("-", "")
+    End Function
     Public Sub Add(pUserId As String, pInsightPathCurrent As String, pInsightStaffPathCurrent As String)
         ' The new ID is taken before the insert and stays in ID even if the insert fails. GetNewId
         ' uses Surname and AddressLine1, so set those first.
@@ -709,11 +715,7 @@ Public Structure ThirdParty
             lSqlCommand.Parameters.Add("@LineManager", SqlDbType.NVarChar, 10).Value = LineManager
         End If
         If Password = Nothing Then
-            Dim lRandomBytes(7) As Byte
-            Using lRandom As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
-                lRandom.GetBytes(lRandomBytes)
-            End Using
-            Password = BitConverter.ToString(lRandomBytes).Replace("-", "")
+            Password = NewPassword()
         End If
         lSqlCommand.Parameters.Add("@Password", SqlDbType.NVarChar, 50).Value = Password
         lSqlCommand.Parameters.Add("@RegistrationNumber", SqlDbType.NVarChar, 50).Value = RegistrationNumber
